@@ -1,0 +1,13 @@
+using SiMon_Common.Models;
+
+using System.Windows;
+
+namespace PelroVan.WPF.Extensions;
+public static class ThicknessExtensions
+{
+    public static Point ToPoint(this Thickness thickness) => new Point(thickness.Left, thickness.Top);
+    /// <summary>
+    /// Only Left and Top are kept. Example: margin (10, 20, 5, 5) gives point (10, 20).
+    /// </summary>
+    public static Point2D ToPoint2D(this Margin thickness) => new Point2D(thickness.Left, thickness.Top);
+}

@@ -1,0 +1,14 @@
+namespace PelroVan.WPF.Messages
+{
+	/// <summary>
+	/// This message should be sent, in order to cancel an ongoing, <see href="BusyMessage">cancellable</see> activity.
+	/// </summary>
+	public class BusyCancelMessage : Interfaces.IMessage
+	{
+		/// <summary>
+		/// The message carries no data; it only signals that cancellation was requested.
+		/// </summary>
+		public BusyCancelMessage()
+		{}
+	}
+}

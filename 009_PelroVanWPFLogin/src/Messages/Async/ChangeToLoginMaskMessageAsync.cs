@@ -1,0 +1,18 @@
+using Microsoft.Toolkit.Mvvm.Messaging.Messages;
+using PelroVan.WPF.Interfaces;
+
+namespace PelroVan.WPF.Login.Messages.Async
+{
+    /// <summary>
+    /// Asks to switch to the login form for a host; the bool reply arrives asynchronously.
+    /// </summary>
+    public class ChangeToLoginMaskMessageAsync : AsyncRequestMessage<bool>, IMessage
+    {
+        public string HostIdentifier { get; }
+
+        public ChangeToLoginMaskMessageAsync(string hostidentifier)
+        {
+            HostIdentifier = hostidentifier;
+        }
+    }
+}

@@ -1,0 +1,19 @@
+using Microsoft.Toolkit.Mvvm.Messaging.Messages;
+using SiMon_Classes;
+using PelroVan.WPF.Interfaces;
+
+namespace PelroVan.WPF.Login.Messages
+{
+    /// <summary>
+    /// Receivers reply with a bool saying whether the profile settings window completed.
+    /// </summary>
+    public class OpenProfileSettingsWindowMessage : RequestMessage<bool>, IMessage
+    {
+        public clsUserProfile Profile { get; }
+
+        public OpenProfileSettingsWindowMessage(clsUserProfile profile)
+        {
+            Profile = profile;
+        }
+    }
+}

@@ -1,0 +1,15 @@
+using System.Windows.Controls;
+
+namespace PelroVan.WPF.Login.Views
+{
+    public partial class SelectOnlineProfileView : UserControl
+    {
+        /// <summary>
+        /// Code-behind only loads the XAML; behaviour lives in bindings.
+        /// </summary>
+        public SelectOnlineProfileView()
+        {
+            InitializeComponent();
+        }
+    }
+}

@@ -1,0 +1,4 @@
+Public Class simonVerticalSlider
+    Inherits simonSlider
+
+End Class
