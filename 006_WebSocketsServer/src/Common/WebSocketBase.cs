@@ -1,0 +1,7 @@
+namespace WebSockets.Common
+{
+    // placeholder, completed in issue B
+    public abstract class WebSocketBase
+    {
+    }
+}
