@@ -19,6 +19,7 @@ namespace SiMon_Logging
         {
             unknown = -1,
             desktop = 0,
+            Windows = desktop,
             ios = 1,
             android = 2
         }
@@ -37,6 +38,7 @@ namespace SiMon_Logging
         
         private SemaphoreSlim MySemaphore = new SemaphoreSlim(1, 1);
         private bool IsFirstMessage = true;
+        private readonly bool WriteStartMessage;
 
         /// <summary>
         /// Action run before each message is written; replaces itself after the first message
@@ -66,6 +68,7 @@ namespace SiMon_Logging
                 // EmptyMessageActions after the first message, so the start-up work runs only once
                 // per instance.
                 MessageActionObj = FirstMessageActions;
+                WriteStartMessage = writeStartMessage;
 
                 LoggingLocation = DefaultLoggingLocation;
                 this.SystemName = systemname;
@@ -141,11 +144,8 @@ namespace SiMon_Logging
 
                             if (file)
                             {
-                                // This template has no {Message}, so LogError(string) writes only
-                                // the timestamp, level and thread id to the file; the message text
-                                // reaches the console only.
                                 errorLoggerConfig.WriteTo.File(errorLogLocation, LogEventLevel.Verbose, 
-                                    outputTemplate: "{Timestamp:HH:mm:ss.fff zzz} [{Level:u3}] ({ThreadId}) {Exception}", 
+                                    outputTemplate: "{Timestamp:HH:mm:ss.fff zzz} [{Level:u3}] ({ThreadId}) {Message:lj}{NewLine}{Exception}", 
                                     fileSizeLimitBytes: 1073741824, rollingInterval: RollingInterval.Day, rollOnFileSizeLimit: true, retainedFileCountLimit: 10, 
                                     encoding: System.Text.Encoding.ASCII);
                             }
@@ -297,7 +297,10 @@ namespace SiMon_Logging
                         Directory.CreateDirectory(systemLoggingLocation);
                     }
 
-                    MyInfoLogger?.Information("SiMon says...");
+                    if (WriteStartMessage)
+                    {
+                        MyInfoLogger?.Information("SiMon says...");
+                    }
 
                     // Assigning through ref overwrites MessageActionObj itself, so later messages
                     // skip the semaphore entirely.
