@@ -1,0 +1,9 @@
+namespace WebSockets.Server
+{
+    public enum ConnectionType
+    {
+        Unknown,
+        Http,
+        WebSocket
+    }
+}
