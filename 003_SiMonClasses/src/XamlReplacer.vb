@@ -421,7 +421,7 @@ Partial Public MustInherit Class XamlReplacer
                     dk.lastvaluetext(True, 1) = Value
                     dk.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 Case clsDataKonfig.DataKonfigTyp._Numeric
-                    dk.lastvalue(True, 1) = Double.Parse(Value)
+                    dk.lastvaluenumeric(True, 1) = Double.Parse(Value)
                     dk.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
                 Case clsDataKonfig.DataKonfigTyp._String
                     dk.lastvaluetext(True, 1) = Value

@@ -283,9 +283,7 @@ Imports SiMon_Logging
                         lastvaluebool() = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    ' lastvalueint is a Long, but the text is parsed as Integer. Text outside the
-                    ' Int32 range, such as "3000000000", fails and stores 0.
-                    If Integer.TryParse(value, lastvalueint) Then
+                    If Long.TryParse(value, lastvalueint) Then
 
                     Else
                         lastvalueint() = 0
@@ -344,7 +342,7 @@ Imports SiMon_Logging
                         lastvaluebool() = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    If Integer.TryParse(value, lastvalueint) Then
+                    If Long.TryParse(value, lastvalueint) Then
 
                     Else
                         lastvalueint() = 0
@@ -404,7 +402,7 @@ Imports SiMon_Logging
                         lastvaluebool() = 0
                     End If
                 Case DataKonfigTyp._Integer
-                    If Integer.TryParse(value, lastvalueint) Then
+                    If Long.TryParse(value, lastvalueint) Then
 
                     Else
                         lastvalueint() = 0
@@ -458,7 +456,7 @@ Imports SiMon_Logging
             ' Writes only the "before" field; course and the current value stay as they are.
             Select Case m_valuetyp
                 Case DataKonfigTyp._Integer
-                    If Integer.TryParse(value, m_beforelastvalueint) Then
+                    If Long.TryParse(value, m_beforelastvalueint) Then
                         m_beforelastvalueint = value
                     Else
                         m_beforelastvalueint = 0
@@ -1627,14 +1625,14 @@ Imports SiMon_Logging
 
 #Region "Interface Persistence.IVariable"
 
-    Public Function GetIdentifier() As String
+    Public Function GetIdentifier() As String Implements IDevOpsChangeable(Of clsDataKonfig).GetIdentifier
         Return sName
     End Function
 
     ''' <summary>
     ''' Only the first value is used. An empty or missing array leaves sName unchanged.
     ''' </summary>
-    Public Sub SetIdentifier(ParamArray identifierValues() As String)
+    Public Sub SetIdentifier(ParamArray identifierValues() As String) Implements IDevOpsChangeable(Of clsDataKonfig).SetIdentifier
         If identifierValues Is Nothing OrElse identifierValues.Length = 0 Then
             Exit Sub
         End If

@@ -76,7 +76,7 @@ Public Class clsWWWSchema
         End Set
     End Property
 
-    <ShallowEqualProperty(IdentifaqyingProperty:=False)>
+    <ShallowEqualProperty>
     Property bez() As String
         Get
             Return m_bez

@@ -1,0 +1,7 @@
+''' <summary>
+''' Mode of the schema editor.
+''' </summary>
+Public Enum CurrentEditorMode
+    None = 0
+    Selecting
+End Enum
