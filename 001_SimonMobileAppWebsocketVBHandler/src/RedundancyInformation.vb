@@ -10,7 +10,7 @@ Public Class RedundancyInformation
     Public Function IsRedundancyMaster() As Boolean
         ' IsRedundancyMasterDK must be set first, for example by LoadAfterCacheReload, or this
         ' call throws.
-        Return 1 = IsRedundancyMasterDK.lastvaluebool(your_default:=1)
+        Return 1 = IsRedundancyMasterDK.lastvaluebool(Nullval:=1)
     End Function
 
 End Class

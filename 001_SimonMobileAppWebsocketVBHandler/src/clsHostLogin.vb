@@ -443,7 +443,7 @@ Public Class clsHostLogin
 
     Public Async Function TryLoginAsync(profile As clsUserProfile,
                                         password As String,
-                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs)
+                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
         ' The profile counts as remote only when its type is Remote. A Nothing profile throws
         ' here before any connection is made.
         Return Await TryLoginAsync(profile.HostIdentifier,
@@ -455,7 +455,7 @@ Public Class clsHostLogin
 
     Public Async Function TryLoginAsync(profile As clsUserProfile,
                                         password As SecureString,
-                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs)
+                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
         Return Await TryLoginAsync(profile.HostIdentifier,
                                    profile.ProfileType = UserProfileType.Remote,
                                    profile.LoginName,
@@ -467,7 +467,7 @@ Public Class clsHostLogin
                                         isRemote As Boolean,
                                         username As String,
                                         password As SecureString,
-                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs)
+                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
         ' TryLogin blocks until its wait ends, so it runs on the thread pool.
         ' ConfigureAwait(False) means the result is not marshalled back to the caller's
         ' context.
@@ -478,7 +478,7 @@ Public Class clsHostLogin
                                         isRemote As Boolean,
                                         username As String,
                                         password As String,
-                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs)
+                                        Optional options As clsHostLoginOptions = Nothing) As Task(Of clsHostLoginResultArgs) Implements IHostLogin.TryLoginAsync
         Return Await Task.Run(Function() TryLogin(hostname, isRemote, username, password, options)).ConfigureAwait(False)
     End Function
 

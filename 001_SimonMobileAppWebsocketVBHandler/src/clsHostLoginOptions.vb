@@ -1,12 +1,18 @@
 Imports SiMon_Classes
 
-Public Class clsHostLoginOptions
+Partial Public Class clsHostLoginOptions
     ''' <summary>
     ''' Defaults to 30.
     ''' </summary>
     Public Property WaitingTimeInSeconds = 30
 
     Public Property ForceRouter As Boolean
+
+    ''' <summary>
+    ''' Set by the login screens from the profile (port 443 rather than 80). The websocket client
+    ''' speaks plain ws://, so this only carries the choice.
+    ''' </summary>
+    Public Property IsSecureConnection As Boolean
 
     ''' <summary>
     ''' To set the current state of cancellation allowance by the client information,

@@ -253,22 +253,22 @@ Public MustInherit Class clsWebsocketHandlerBase
         End If
         'only an other way to store value in dk
         Select Case foundDK.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 ' Booleans arrive as integer text, so "0" or "1" parses and "true" throws.
                 foundDK.lastvaluebool(False, 1) = Integer.Parse(value)
-            Case clsDataKonfig.DataKonfigTyp.Int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 foundDK.lastvalueint(False, 1) = Integer.Parse(value)
-            Case clsDataKonfig.DataKonfigTyp.Num
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 ' Parsed with _WebsocketCulture rather than the device culture, so the decimal
                 ' separator does not depend on the phone's settings.
                 foundDK.lastvaluenumeric(False, 1) = Double.Parse(value, SiMon_Classes._WebsocketCulture)
-            Case clsDataKonfig.DataKonfigTyp.Text
+            Case clsDataKonfig.DataKonfigTyp._String
                 foundDK.lastvaluetext(False, 1) = value
-            Case clsDataKonfig.DataKonfigTyp.Pic
+            Case clsDataKonfig.DataKonfigTyp._XAML
                 foundDK.lastvaluetext(False, 1) = value
-            Case clsDataKonfig.DataKonfigTyp.TimeStamp
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 foundDK.lastvaluedatetime(False, 1) = DateTime.Parse(value, SiMon_Classes._WebsocketCulture)
-            Case clsDataKonfig.DataKonfigTyp.None
+            Case clsDataKonfig.DataKonfigTyp._nix
                 Throw New Exception(String.Format("Dk with type: {0}", foundDK.valuetyp))
             Case Else
                 Throw New Exception(String.Format("Dk with unknown type: {0}", foundDK.valuetyp))
@@ -307,19 +307,19 @@ Public MustInherit Class clsWebsocketHandlerBase
 
                 'only an other way to store value in dk
                 Select Case datenkonfig.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         datenkonfig.lastvaluebool(False, 1) = Integer.Parse(dtDK)
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         datenkonfig.lastvalueint(False, 1) = Integer.Parse(dtDK)
-                    Case clsDataKonfig.DataKonfigTyp.Num
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         datenkonfig.lastvaluenumeric(False, 1) = Double.Parse(dtDK, SiMon_Classes._WebsocketCulture)
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         datenkonfig.lastvaluetext(False, 1) = dtDK
-                    Case clsDataKonfig.DataKonfigTyp.Pic
+                    Case clsDataKonfig.DataKonfigTyp._XAML
                         datenkonfig.lastvaluetext(False, 1) = dtDK
-                    Case clsDataKonfig.DataKonfigTyp.TimeStamp
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         datenkonfig.lastvaluedatetime(False, 1) = DateTime.Parse(dtDK, SiMon_Classes._WebsocketCulture)
-                    Case clsDataKonfig.DataKonfigTyp.None
+                    Case clsDataKonfig.DataKonfigTyp._nix
                         Throw New Exception(String.Format("Dk with type: {0}", datenkonfig.valuetyp))
                     Case Else
                         Throw New Exception(String.Format("Dk with unknown type: {0}", datenkonfig.valuetyp))
@@ -387,21 +387,21 @@ Public MustInherit Class clsWebsocketHandlerBase
                 ' type.
                 check.valuetyp = dk.valuetyp
                 Select Case check.valuetyp
-                    Case clsDataKonfig.DataKonfigTyp.Bool
+                    Case clsDataKonfig.DataKonfigTyp._Bool
                         check.lastvaluebool(True, 1) = dk.lastvaluebool(True, 1)
-                    Case clsDataKonfig.DataKonfigTyp.Int
+                    Case clsDataKonfig.DataKonfigTyp._Integer
                         check.lastvalueint(True, 1) = dk.lastvalueint(True, 1)
-                    Case clsDataKonfig.DataKonfigTyp.Num
+                    Case clsDataKonfig.DataKonfigTyp._Numeric
                         check.lastvaluenumeric(True, 1) = dk.lastvaluenumeric(True, 1)
-                    Case clsDataKonfig.DataKonfigTyp.Text
+                    Case clsDataKonfig.DataKonfigTyp._String
                         ' Text and picture values are taken from LastValue rather than
                         ' lastvaluetext.
                         check.lastvaluetext(True, 1) = dk.LastValue
-                    Case clsDataKonfig.DataKonfigTyp.Pic
+                    Case clsDataKonfig.DataKonfigTyp._XAML
                         check.lastvaluetext(True, 1) = dk.LastValue
-                    Case clsDataKonfig.DataKonfigTyp.TimeStamp
+                    Case clsDataKonfig.DataKonfigTyp._DateTime
                         check.lastvaluedatetime(True, 1) = dk.lastvaluedatetime(True, 1)
-                    Case clsDataKonfig.DataKonfigTyp.None
+                    Case clsDataKonfig.DataKonfigTyp._nix
                 End Select
                 ' The timestamp is copied for every type, including None, which copies no value.
                 check.lastvalueupdate(True, 1) = dk.lastvalueupdate(True, 1)

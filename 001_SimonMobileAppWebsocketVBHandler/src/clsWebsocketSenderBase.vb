@@ -354,8 +354,8 @@ Public MustInherit Class clsWebsocketSenderBase
     End Function
 
     ''' <summary>
-    ''' Requires _Cache.xNetDKOnStartUp. Any change of its "lastvalueval" ends the wait, and only a
-    ''' value of 1 sets success.
+    ''' Requires _Cache.xNetDKOnStartUp. Any change of its "lastvalueupdate" (raised once a pushed
+    ''' value is written) ends the wait, and only a value of 1 sets success.
     ''' </summary>
     Public Function SendReloadHostRequestAndWaitUntilFinished(ByVal token As CancellationToken, Optional waitingInterval As Integer = 30, Optional ByVal progress As IProgress(Of String) = Nothing) As Boolean Implements IWebsocketSender.SendReloadHostRequestAndWaitUntilFinished
 
@@ -384,7 +384,7 @@ Public MustInherit Class clsWebsocketSenderBase
                 If wasInit Then Return
                 ' A Nothing PropertyName does not return here, for the same nullable-comparison
                 ' reason as in the images request.
-                If args?.PropertyName?.Equals("lastvalueval") = False Then Return
+                If args?.PropertyName?.Equals("lastvalueupdate") = False Then Return
                 If (token.IsCancellationRequested) Then
                     progress?.Report("Reload: Received answer, but operation was cancelled")
                     Return

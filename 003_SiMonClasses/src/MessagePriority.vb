@@ -16,4 +16,15 @@ Public Enum MessagePriority
     ''' Error is cricital, means usually I/o Wertung wenn in Kombination mit ERGEBNIS:NIO -> TestSchrittNio wäre
     ''' </summary>
     Severe = 31
+    [Information] = 101
+    [Info] = 102
+    [Low] = 103
+    [Medium] = 104
+    [Normal] = 105
+    [PriorityInfo] = 106
+    [Success] = 107
+    [Trace] = 108
+    [Warn] = 109
+    [Error] = 110
+    [iDefaultList] = 111
 End Enum

@@ -7,5 +7,12 @@ public enum ExportDatakonfigMenuType
 {
   SelectingProperties = 0,
   OrderingProperties,
-  ConfigureExport
+  ConfigureExport,
+  // The names the export window and its view model use for the same three steps.
+  ExportProperties = SelectingProperties,
+  SelectColumns = SelectingProperties,
+  ExportOrder = OrderingProperties,
+  OrderColumns = OrderingProperties,
+  ExportSettings = ConfigureExport,
+  ExportKonfigs = ConfigureExport
 }

@@ -11,5 +11,8 @@ public enum ExportDatakonfigProperty
     LastValueUpdate,
     Unit,
     History,
-    ValueType
+    ValueType,
+    // The names the export view model uses.
+    Name = SName,
+    LastValueDate = LastValueUpdate
 }

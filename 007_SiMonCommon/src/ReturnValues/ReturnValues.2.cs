@@ -4,6 +4,7 @@ using OneOf;
 using OneOf.Types;
 using SiMon_Classes;
 using SiMon_Common.Models;
+using Version = System.Version;
 
 
 namespace SiMon_Common.ReturnValues;

@@ -31,7 +31,7 @@ namespace SiMon_Common.Services
 
                 // Only numeric-type entries whose text parses as a double go out as a number;
                 // anything else is sent as text.
-                if (dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp.DataValuetyp
+                if (dataKonfig.valuetyp == clsDataKonfig.DataKonfigTyp._Numeric
                     && double.TryParse(strValue, out double value_double))
                 {
                     _WebsocketSender.PostDKToWebsocket(dataKonfig, value_double);

@@ -1,7 +1,6 @@
 using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Classes;
 using SiMon_Common.Enumerations;
-using SiMon_Common.ExtensionMethods;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
 using SiMon_Common.ReturnValues;

@@ -659,19 +659,11 @@ namespace SiMon_Common.Utility
             return allProjects;
         }
 
-        public async Task<List<RecentIniDevOpsProject>> GetRecentDevOpsProjects(
-            System.Linq.Expressions.Expression<Func<RecentIniDevOpsProject, bool>> predicateExpression)
+        public async Task<List<TProject>> GetRecentDevOpsProjects<TProject>(
+            System.Linq.Expressions.Expression<Func<TProject, bool>> predicateExpression)
+            where TProject : RecentDevOpsProject, new()
         {
-            var projects = await DBConn.Table<RecentIniDevOpsProject>().Where(predicateExpression).ToListAsync();
-            await InitialiseProjects(projects);
-
-            return projects;
-        }
-
-        public async Task<List<RecentDockerDevOpsProject>> GetRecentDevOpsProjects(
-            System.Linq.Expressions.Expression<Func<RecentDockerDevOpsProject, bool>> predicateExpression)
-        {
-            var projects = await DBConn.Table<RecentDockerDevOpsProject>().Where(predicateExpression).ToListAsync();
+            var projects = await DBConn.Table<TProject>().Where(predicateExpression).ToListAsync();
             await InitialiseProjects(projects);
 
             return projects;

@@ -304,7 +304,7 @@ public class SqliteSetting<T>
     /// <summary>
     /// the key
     /// </summary>
-    [PrimaryKey, NotNull]
+    [PrimaryKey, SQLite.NotNull]
     public string SettingKey { get; set; } = null!;
 
     /// <summary>
@@ -315,7 +315,7 @@ public class SqliteSetting<T>
     /// <summary>
     /// generic type
     /// </summary>
-    [NotNull]
+    [SQLite.NotNull]
     public T Value { get; set; } = default!;
 }
 

@@ -93,7 +93,7 @@ public class MsSqlDockerDatabaseService : IMsSqlDockerDatabaseService
 		return tempDirectory;
 	}
 
-	public async Task<RunningContainerResult> GetRunningSqlDBContainer()
+	public async Task<RunningContainerResult> GetRunningMsSqlServerContainers()
 	{
 		var running = await _DockerService.ListContainers();
 
@@ -382,12 +382,32 @@ public class MsSqlDockerDatabaseService : IMsSqlDockerDatabaseService
 	}
 
 	/// <summary>
+	/// Runs a trivial query in the started container. It succeeds once SQL Server accepts logins, so
+	/// callers poll it after the start; any text on stderr counts as not ready yet.
+	/// </summary>
+	public async Task<DockerResult> CheckHealth(CancellationToken token = default)
+	{
+		if (!ContainerHasBeenStarted)
+			return ErrorDataExtensions.AsError(new ErrorData("Container has not been started"));
+
+		CommandBuilder commandBuilder = new();
+		commandBuilder.AppendCommand("/opt/mssql-tools18/bin/sqlcmd");
+		commandBuilder.AppendProperty("-U", "sa");
+		commandBuilder.AppendProperty("-P", _CurrentSAPassword);
+		commandBuilder.AppendSwitch("-No");
+		commandBuilder.AppendProperty("-Q", "SELECT 1");
+
+		var runResult = await _DockerService.RunContainerCommand(CurrentActiveContainerID, commandBuilder.GetCommand(), token);
+		return runResult.Match<DockerResult>(_ => new OneOf.Types.Success(), error => error, daemonOffline => daemonOffline);
+	}
+
+	/// <summary>
 	/// Only works for a container that is running and has stored startup data; all three databases
 	/// share one server, port and login.
 	/// </summary>
 	public async Task<DatabaseSettingsResult> GetDatabaseSettings(string containerID)
 	{
-		var resultRunningContainer = await GetRunningSqlDBContainer();
+		var resultRunningContainer = await GetRunningMsSqlServerContainers();
 
 		if (resultRunningContainer.TryPickT2(out var daemonOfflineResult, out var errorResult))
 			return daemonOfflineResult;

@@ -1,6 +1,5 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
-using SiMon_Common.Properties;
 using System.Diagnostics.CodeAnalysis;
 
 namespace SiMon_Common.Services.Notifications;

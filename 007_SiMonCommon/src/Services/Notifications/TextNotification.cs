@@ -1,5 +1,4 @@
 using CommunityToolkit.Mvvm.ComponentModel;
-using SiMon_Common.Properties;
 using System.Diagnostics.CodeAnalysis;
 
 namespace SiMon_Common.Services.Notifications;

@@ -1,4 +1,3 @@
-using SiMon_Common.Properties;
 
 namespace SiMon_Common.Services.Notifications;
 

@@ -1,0 +1,9 @@
+''' <summary>
+''' The direction in which a value bar fills.
+''' </summary>
+Public Enum Orientation
+    LeftToRight = 0
+    RightToLeft
+    TopToBottom
+    BottomToTop
+End Enum

@@ -1,0 +1,6 @@
+namespace SiMon_Common.Interfaces.Services;
+
+public interface ITimeService
+{
+    DateTime GetCurrentTime();
+}

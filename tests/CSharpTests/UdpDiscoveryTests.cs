@@ -1,0 +1,57 @@
+using System;
+using System.Collections.Generic;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using CryptoLib;
+using SiMon_Classes;
+using SiMon_Common.Services;
+using SiMon_Common.Web;
+using Xunit;
+
+namespace CSharpTests
+{
+    /// <summary>
+    /// LAN discovery on loopback only: 003's modNetwork sends a host hello to 127.0.0.1, 007's UdpListener takes
+    /// it and DefaultCryptoService decrypts it, as the find-connections screen does.
+    /// </summary>
+    public class UdpDiscoveryTests
+    {
+        private static int FreeUdpPort()
+        {
+            using var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+            return ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+        }
+
+        [Fact]
+        public async Task HostHelloSentToLoopbackIsReceivedAndDecrypted()
+        {
+            var crypt = new CryptWithSalt("discovery test pass", "discovery test salt");
+            var cryptoService = new DefaultCryptoService(crypt);
+            int port = FreeUdpPort();
+            var listener = new UdpListener(IPAddress.Loopback, port);
+            var received = new TaskCompletionSource<string>(TaskCreationOptions.RunContinuationsAsynchronously);
+            using var cancel = new CancellationTokenSource();
+
+            var listening = listener.StartListening((_, datagram) => received.TrySetResult(cryptoService.Decrypt(datagram.Buffer)), cancel.Token);
+            // A second start on the same listener returns at once while the first one listens.
+            Assert.True(listener.StartListening((_, _) => { }, cancel.Token).IsCompletedSuccessfully);
+
+            modNetwork.SendUDP("HOST-A", clsSiMonInstanz.InstanzTyp._Host, IPAddress.Loopback, port, new List<string> { "@hello", "8080" }, crypt);
+
+            Assert.Equal("HOST-A|_Host|@hello|SiMon", await received.Task.WaitAsync(TimeSpan.FromSeconds(10)));
+            cancel.Cancel();
+            await Assert.ThrowsAnyAsync<OperationCanceledException>(() => listening);
+        }
+
+        [Fact]
+        public void BlankDatagramIsNotHandedToTheDecryptor()
+        {
+            var (crypt, calls) = Fake.Of<ICrypt>();
+            Assert.Null(new DefaultCryptoService(crypt).Decrypt(Encoding.ASCII.GetBytes("  ")));
+            Assert.Empty(calls.Calls);
+        }
+    }
+}
