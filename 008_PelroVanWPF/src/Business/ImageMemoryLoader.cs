@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Windows.Media.Imaging;
 
-using PrinoMex_Classes;
+using SiMon_Classes;
 
 namespace PelroVan.WPF.Business;
 

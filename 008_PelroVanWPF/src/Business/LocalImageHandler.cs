@@ -6,10 +6,11 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading;
 using System.Threading.Tasks;
-using PrinoMex_Common.Models;
-using PrinoMex_Classes;
-using Prinomex_MobileAppWebsocketVBHandler;
-using PrinoMex_Logging;
+using SiMon_Common.Models;
+using PelroVan.WPF.Models;
+using SiMon_Classes;
+using Simon_MobileAppWebsocketVBHandler;
+using SiMon_Logging;
 using System.Windows.Media.Imaging;
 
 namespace PelroVan.WPF.Business;

@@ -9,6 +9,7 @@ using ICSharpCode.AvalonEdit.Search;
 using MahApps.Metro.Controls;
 using CommunityToolkit.Mvvm.Input;
 using PelroVan.WPF.Business;
+using PelroVan.WPF.Components.AvalonEditorHelpers;
 using PelroVan.WPF.Helper;
 using PelroVan.WPF.Static;
 using SiMon_Common.Models;

@@ -28,11 +28,11 @@ public partial class DataKonfigTypeCombobox : UserControl, INotifyPropertyChange
         InitializeComponent();
 
         // Built once per instance, after InitializeComponent so bindings receive the change
-        // notification. Undefined is left out, so it can never be picked from the list.
-        AvailableEnumValues = new(modEnumHelper.GetAllValuesAndDescriptions(typeof(clsDataKonfig.DataKonfigTyp)).Where(x => (clsDataKonfig.DataKonfigTyp)x.EnumValue != clsDataKonfig.DataKonfigTyp.Undefined));
+        // notification. _nix is left out, so it can never be picked from the list.
+        AvailableEnumValues = new(modEnumHelper.GetAllValuesAndDescriptions(typeof(clsDataKonfig.DataKonfigTyp)).Where(x => (clsDataKonfig.DataKonfigTyp)x.EnumValue != clsDataKonfig.DataKonfigTyp._nix));
 
         // Runs before any caller can set SelectedEnumValue, so this matches the registered default
-        // Nummer. Find yields null if no entry matches. Later changes to SelectedEnumValue do not
+        // _Numeric. Find yields null if no entry matches. Later changes to SelectedEnumValue do not
         // update this description.
         SelectedEnumValueDescription = AvailableEnumValues.Find(x => (clsDataKonfig.DataKonfigTyp)x.EnumValue == SelectedEnumValue);
     }
@@ -50,7 +50,7 @@ public partial class DataKonfigTypeCombobox : UserControl, INotifyPropertyChange
 
         new PropertyMetadata(
 
-            clsDataKonfig.DataKonfigTyp.Nummer,   // Standard-Wert
+            clsDataKonfig.DataKonfigTyp._Numeric,   // Standard-Wert
 
             SelectedEnumValuePropertyChanged));
 

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls.Primitives;
 using SiMon_Common.Models;
+using PelroVan.WPF.Models;
 using static System.Math;
 
 namespace PelroVan.WPF.Controls

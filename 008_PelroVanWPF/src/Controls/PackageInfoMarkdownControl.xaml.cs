@@ -1,5 +1,4 @@
 #region Include
-using PelroVan.WPF.Controls.UX;
 using PelroVan.WPF.Models;
 using System.Linq;
 using System.Windows;

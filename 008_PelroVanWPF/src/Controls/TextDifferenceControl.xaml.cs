@@ -2,6 +2,7 @@ using CommunityToolkit.Mvvm.Input;
 using ICSharpCode.AvalonEdit.Rendering;
 using SiMon_Classes;
 using SiMon_Common.Models;
+using PelroVan.WPF.Components.AvalonEditorHelpers;
 using PelroVan.WPF.Helper;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
@@ -167,6 +168,8 @@ namespace PelroVan.WPF.Controls
 
         private async void Control_Loaded(object sender, RoutedEventArgs e)
         {
+            LeftEditor.SetEditorSyntaxHighlighting(HighlightingIdentifier);
+            RightEditor.SetEditorSyntaxHighlighting(HighlightingIdentifier);
             await AnalyseTexts();
         }
 

@@ -3,7 +3,7 @@ using System;
 using System.Globalization;
 using System.Windows.Data;
 using static SiMon_Classes.clsDataKonfig;
-using static SiMon_Common.Enums;
+using SiMon_Common.Enums;
 
 namespace PelroVan.WPF.Converter;
 
@@ -11,9 +11,9 @@ public class DataKonfigTypeDisplayConverter : IValueConverter
 {
     public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
     {
-        // Null or any other value type stays Undefined, so the label reads "Undefined" rather than
+        // Null or any other value type stays _nix, so the label reads "Undefined" rather than
         // failing.
-        DataKonfigTyp type = DataKonfigTyp.Undefined;
+        DataKonfigTyp type = DataKonfigTyp._nix;
         if (value is clsDataKonfig konfig) type = konfig.valuetyp;
         else if (value is DataKonfigTyp t) type = t;
 
@@ -31,13 +31,13 @@ public class DataKonfigTypeDisplayConverter : IValueConverter
     /// </summary>
     private static string GetDisplayName(DataKonfigTyp type) => type switch
     {
-        DataKonfigTyp.Boolean => "Boolean",
-        DataKonfigTyp.Undefined => "Undefined",
-        DataKonfigTyp.Integer => "Integer",
-        DataKonfigTyp.FloatingPoint => "Floating point number",
-        DataKonfigTyp.Text => "Text",
-        DataKonfigTyp.BLOB => "BLOB",
-        DataKonfigTyp.TimeStamp => "Timestamp",
+        DataKonfigTyp._Bool => "Boolean",
+        DataKonfigTyp._nix => "Undefined",
+        DataKonfigTyp._Integer => "Integer",
+        DataKonfigTyp._Numeric => "Floating point number",
+        DataKonfigTyp._String => "Text",
+        DataKonfigTyp._XAML => "BLOB",
+        DataKonfigTyp._DateTime => "Timestamp",
         _ => "Unknown"
     };
 }

@@ -3,7 +3,7 @@ using System.Globalization;
 using System.Windows.Data;
 using MahApps.Metro.IconPacks;
 using PelroVan.WPF.Utility;
-using static SiMon_Common.Enums;
+using SiMon_Common.Enums;
 
 namespace PelroVan.WPF.Converter;
 

@@ -2,6 +2,7 @@ using System;
 using System.Globalization;
 using System.Windows.Data;
 using SiMon_Common.Models;
+using PelroVan.WPF.Models;
 
 namespace PelroVan.WPF.Converter;
 

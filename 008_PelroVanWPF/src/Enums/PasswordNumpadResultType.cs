@@ -1,12 +1,12 @@
 namespace PelroVan.WPF.Enums
 {
     /// <summary>
-    /// The outcome of the password numpad: a value was entered, no value was entered, or unknown.
+    /// What a key of the password numpad gave: nothing, a digit, or a command to run.
     /// </summary>
     public enum PasswordNumpadResultType
     {
-        unknown,
-        value,
-        novalue
+        None,
+        Number,
+        Command
     }
 }

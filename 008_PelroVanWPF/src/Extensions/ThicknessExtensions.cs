@@ -1,4 +1,5 @@
 using SiMon_Common.Models;
+using PelroVan.WPF.Models;
 
 using System.Windows;
 

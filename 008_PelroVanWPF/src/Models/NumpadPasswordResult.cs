@@ -1,3 +1,4 @@
+using PelroVan.WPF.Enums;
 using SiMon_Common.Enums;
 using System.Windows.Input;
 

@@ -5,6 +5,7 @@ using SiMon_Common.Models;
 using SiMon_Common.Services.Docker;
 using SiMon_Common.Utility;
 using PelroVan.WPF.Business;
+using PelroVan.WPF.Models;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -576,7 +577,7 @@ namespace PelroVan.WPF.Services
                 return;
             }
 
-            var currentStartupSettings = item.StartupSettings?.GetPrintableString(printOnlyKnownSettings: true);
+            var currentStartupSettings = item.StartupSettings?.GetPrintableString();
             // If entries for this file exist but the item has no printable settings, nothing is
             // inserted or updated.
             if (string.IsNullOrWhiteSpace(currentStartupSettings))
@@ -585,7 +586,7 @@ namespace PelroVan.WPF.Services
             // Existing entries without startup settings are never matched. Settings strings are
             // compared ordinally and case-sensitively.
             var foundProjectTuple = projectsWithSameDatabaseFile
-                .Select(x => new { Item = x, StartupSettings = x.StartupSettings?.GetPrintableString(printOnlyKnownSettings: true) })
+                .Select(x => new { Item = x, StartupSettings = x.StartupSettings?.GetPrintableString() })
                 .Where(x => x.StartupSettings != null)
                 .FirstOrDefault(x => string.Equals(x.StartupSettings, currentStartupSettings));
 
@@ -615,14 +616,14 @@ namespace PelroVan.WPF.Services
                 return;
             }
 
-            var currentStartupSettings = item.StartupSettings?.GetPrintableString(printOnlyKnownSettings: true);
+            var currentStartupSettings = item.StartupSettings?.GetPrintableString();
             // If entries for this container exist but the item has no printable settings, nothing
             // is inserted or updated.
             if (string.IsNullOrWhiteSpace(currentStartupSettings))
                 return;
 
             var foundProjectTuple = projectsWithSameContainerID
-                .Select(x => new { Item = x, StartupSettings = x.StartupSettings?.GetPrintableString(printOnlyKnownSettings: true) })
+                .Select(x => new { Item = x, StartupSettings = x.StartupSettings?.GetPrintableString() })
                 .Where(x => x.StartupSettings != null)
                 .FirstOrDefault(x => string.Equals(x.StartupSettings, currentStartupSettings));
 

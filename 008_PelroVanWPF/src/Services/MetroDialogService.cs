@@ -4,19 +4,20 @@ using MahApps.Metro.Controls.Dialogs;
 using MahApps.Metro.IconPacks;
 using Microsoft.Win32;
 using OneOf;
-using PrinoMex_Classes;
-using PrinoMex_Common.Interfaces.Services;
-using PrinoMex_Common.Messages;
-using PrinoMex_Common.Messages.Async;
-using PrinoMex_Common.Models;
-using PrinoMex_Common.ReturnValues;
+using SiMon_Classes;
+using SiMon_Common.Interfaces.Services;
+using SiMon_Common.Messages;
+using SiMon_Common.Messages.Async;
+using SiMon_Common.Models;
+using SiMon_Common.ReturnValues;
 using PelroVan.WPF.Controls;
 using PelroVan.WPF.Models;
 using PelroVan.WPF.ViewModels;
 using PelroVan.WPF.Controls.CustomDialogs;
 using PelroVan.WPF.Views;
 using PelroVan.WPF.Utility;
-using PrinoMex_Common.Enums;
+using PelroVan.WPF.Windows;
+using SiMon_Common.Enums;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -29,11 +30,10 @@ using System.Windows.Forms;
 using System.Windows.Media;
 using Application = System.Windows.Application;
 using OpenFileDialog = Microsoft.Win32.OpenFileDialog;
-using PrinoMex_Common.Interfaces.ViewModels;
 
 namespace PelroVan.WPF.Services
 {
-    public class MetroDialogService : ICustomizablePrinomexDialogService
+    public class MetroDialogService : ISimonDialogService
     {
         private readonly ILocalStorageService _LocalStorageService;
 
@@ -69,8 +69,14 @@ namespace PelroVan.WPF.Services
         private bool _RequestXamlTypeHandlerRegistered;
         private bool _RequestMissingPackagesHandlerRegistered;
         private bool _RequestTriggerHandlerRegistered;
+        private bool _OpenDataKonfigWindowHandlerRegistered;
 
-        public MetroDialogService(PrinoMex_Common.Interfaces.Services.ILocalStorageService localStorageService, IMessenger messenger, MetroWindow ownerWindow, bool registerHandler = true)
+        /// <summary>
+        /// allowDialogGuard and isUserInterActionService are taken as the callers pass them; this
+        /// service shows each dialog as it is requested either way.
+        /// </summary>
+        public MetroDialogService(ILocalStorageService localStorageService, IMessenger messenger, MetroWindow ownerWindow, bool registerHandler = true,
+            bool allowDialogGuard = false, bool isUserInterActionService = false)
         {
             _LocalStorageService = localStorageService;
             _Messenger = messenger;
@@ -81,7 +87,7 @@ namespace PelroVan.WPF.Services
             InitValues();
         }
 
-        public MetroDialogService(PrinoMex_Common.Interfaces.Services.ILocalStorageService localStorageService, IMessenger messenger)
+        public MetroDialogService(ILocalStorageService localStorageService, IMessenger messenger)
         {
             _LocalStorageService = localStorageService;
             _Messenger = messenger;
@@ -95,10 +101,10 @@ namespace PelroVan.WPF.Services
             ShowAnimations = true;
         }
 
-        public async Task Init(MetroWindow window, bool registerHandler = true)
+        public async Task Init(MetroWindow window, bool createDialogHandler = true)
         {
             _OwnerWindow = window;
-            if (registerHandler) RegisterHandler();
+            if (createDialogHandler) RegisterHandler();
             await InitValues();
         }
 
@@ -197,6 +203,7 @@ namespace PelroVan.WPF.Services
                 RegisterMissingPackagesMessageHandler(HandleMissingPackageMessage);
                 RegisterRequestTriggerMessageHandler(HandleRequestTriggerMessageAsync);
                 RegisterRequestImageSelectionMessageHandler(HandleRequestImageSelectionMessageAsync);
+                RegisterOpenDataKonfigWindowMessageHandler();
 
                 // Set only after every single registration has run; each single Register call
                 // keeps its own flag, so calling RegisterHandler after a partial registration only
@@ -387,6 +394,33 @@ namespace PelroVan.WPF.Services
             }
         }
 
+        /// <summary>
+        /// The diagram and the export window of DataKonfigs open on their messages, as the editor
+        /// window does.
+        /// </summary>
+        public void RegisterOpenDataKonfigWindowMessageHandler()
+        {
+            lock (_RegisterLock)
+            {
+                if (_OpenDataKonfigWindowHandlerRegistered) return;
+                _Messenger.Register<OpenDataKonfigDiagramMessage>(this, HandleOpenDataKonfigDiagramMessage);
+                _Messenger.Register<OpenDataKonfigExportWindowMessage>(this, HandleOpenDataKonfigExportWindowMessage);
+                _OpenDataKonfigWindowHandlerRegistered = true;
+            }
+        }
+
+        public void UnregisterOpenDataKonfigWindowMessageHandler()
+        {
+            lock (_RegisterLock)
+            {
+                if (!_OpenDataKonfigWindowHandlerRegistered) return;
+                _Messenger.Unregister<OpenDataKonfigDiagramMessage>(this);
+                _Messenger.Unregister<OpenDataKonfigExportWindowMessage>(this);
+                _OpenDataKonfigWindowHandlerRegistered = false;
+                _AllHandlerRegistered = false;
+            }
+        }
+
         public void UnregisterHandler()
         {
             lock (_RegisterLock)
@@ -407,6 +441,7 @@ namespace PelroVan.WPF.Services
                 if (_RequestImageSelectionHandlerRegistered) UnregisterRequestImageSelectionHandler();
                 if (_SendGenericSelectionHandlerRegistered) UnregisterGenericSelectionMessageHandler();
                 if (_SendSimpleSelectionHandlerRegistered) UnregisterSimpleSelectionMessageHandler();
+                if (_OpenDataKonfigWindowHandlerRegistered) UnregisterOpenDataKonfigWindowMessageHandler();
 
                 // Neither value-selection handler is unregistered here, so after this call both
                 // stay registered while _AllHandlerRegistered is false.
@@ -1642,7 +1677,7 @@ namespace PelroVan.WPF.Services
             }
         }
 
-        private static MahApps.Metro.IconPacks.PackIconForkAwesomeKind TranslateDialogIconKind(PrinoMex_Common.Enums.DialogIconKind dialogIconKind)
+        private static MahApps.Metro.IconPacks.PackIconForkAwesomeKind TranslateDialogIconKind(DialogIconKind dialogIconKind)
         {
             return IconKindTranslator.ToForkAwesome(dialogIconKind);
         }
@@ -1662,6 +1697,22 @@ namespace PelroVan.WPF.Services
             window.Show();
             await Task.CompletedTask;
             return true;
+        }
+
+        /// <summary>
+        /// The windows are shown modeless beside the owner and log through Trace; the reply only
+        /// confirms that the window was opened.
+        /// </summary>
+        private void HandleOpenDataKonfigDiagramMessage(object r, OpenDataKonfigDiagramMessage m)
+        {
+            new DataKonfigDiagramWindow(m.Cache, m.DataKonfigs, new TraceLogger()) { Owner = _OwnerWindow }.Show();
+            m.Reply(DialogResultType.Accept);
+        }
+
+        private void HandleOpenDataKonfigExportWindowMessage(object r, OpenDataKonfigExportWindowMessage m)
+        {
+            new ExportDataKonfigsWindow(m.Cache, m.DataKonfigs, this, new TraceLogger()) { Owner = _OwnerWindow }.Show();
+            m.Reply(DialogResultType.Accept);
         }
 
         private void HandleRequestTriggerMessageAsync(object r, RequestTriggerMessageAsync m)

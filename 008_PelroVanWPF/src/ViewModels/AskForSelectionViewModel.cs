@@ -1,5 +1,6 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
+using PelroVan.WPF.Interfaces;
 using SiMon_Common.Interfaces;
 using System.ComponentModel;
 using System.Windows.Data;

@@ -1,6 +1,7 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using PelroVan.WPF.Models;
+using PelroVan.WPF.Interfaces;
 using SiMon_Common.Interfaces;
 using System.Collections.ObjectModel;
 

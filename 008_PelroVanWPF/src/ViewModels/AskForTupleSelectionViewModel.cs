@@ -1,7 +1,8 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
+using PelroVan.WPF.Interfaces;
 using SiMon_Common.Interfaces;
-using PelroVan.WPF.Helpers;
+using PelroVan.WPF.Helper;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

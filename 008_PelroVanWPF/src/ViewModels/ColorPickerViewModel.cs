@@ -2,6 +2,7 @@ using System.Windows.Input;
 using System.Windows.Media;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
+using PelroVan.WPF.Interfaces;
 using SiMon_Common.Interfaces;
 
 namespace PelroVan.WPF.ViewModels

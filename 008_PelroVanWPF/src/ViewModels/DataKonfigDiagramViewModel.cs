@@ -285,27 +285,27 @@ namespace PelroVan.WPF.ViewModels
 
             switch (dk.valuetyp)
             {
-                case clsDataKonfig.DataKonfigTyp.nummerisch:
+                case clsDataKonfig.DataKonfigTyp._nix:
                 {
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.logi:
+                case clsDataKonfig.DataKonfigTyp._Integer:
                 {
                     value = dk.get_beforelastvalueint(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.logiboolean:
+                case clsDataKonfig.DataKonfigTyp._Bool:
                 {
                     value = dk.get_beforelastvaluebool(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.reell:
+                case clsDataKonfig.DataKonfigTyp._Numeric:
                 {
                     value = dk.get_beforelastvaluenumeric(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.text:
-                case clsDataKonfig.DataKonfigTyp.memotext:
+                case clsDataKonfig.DataKonfigTyp._String:
+                case clsDataKonfig.DataKonfigTyp._XAML:
                 {
                     var text = dk.get_beforelastvaluetext(true, 1);
                     // Text is plotted by its length, with empty or whitespace text counted as 0;
@@ -313,7 +313,7 @@ namespace PelroVan.WPF.ViewModels
                     value = string.IsNullOrWhiteSpace(text) ? 0 : text.Length;
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.datetime:
+                case clsDataKonfig.DataKonfigTyp._DateTime:
                 {
                     var timestamp = dk.get_beforelastvaluedatetime(true, 1);
                     // A DateTime value is plotted as its ticks, for example 1 second is
@@ -323,7 +323,7 @@ namespace PelroVan.WPF.ViewModels
                 }
             }
 
-            // nummerisch and unhandled types keep NaN and return a default DataPoint instead of a
+            // _nix and unhandled types keep NaN and return a default DataPoint instead of a
             // real value.
             if(double.IsNaN(value)) return default;
 
@@ -340,33 +340,33 @@ namespace PelroVan.WPF.ViewModels
 
             switch (dk.valuetyp)
             {
-                case clsDataKonfig.DataKonfigTyp.nummerisch:
+                case clsDataKonfig.DataKonfigTyp._nix:
                 {
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.logi:
+                case clsDataKonfig.DataKonfigTyp._Integer:
                 {
                     value = dk.get_lastvalueint(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.logiboolean:
+                case clsDataKonfig.DataKonfigTyp._Bool:
                 {
                     value = dk.get_lastvaluebool(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.reell:
+                case clsDataKonfig.DataKonfigTyp._Numeric:
                 {
                     value = dk.get_lastvaluenumeric(true, 1);
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.text:
-                case clsDataKonfig.DataKonfigTyp.memotext:
+                case clsDataKonfig.DataKonfigTyp._String:
+                case clsDataKonfig.DataKonfigTyp._XAML:
                 {
                     var text = dk.get_lastvaluetext(true, 1);
                     value = string.IsNullOrWhiteSpace(text) ? 0 : text.Length;
                     break;
                 }
-                case clsDataKonfig.DataKonfigTyp.datetime:
+                case clsDataKonfig.DataKonfigTyp._DateTime:
                 {
                     var timestamp = dk.get_lastvaluedatetime(true, 1);
                     value = timestamp.Ticks;

@@ -1,11 +1,5 @@
 #region Using Directives
 
-using SiMon.CommonControls.WPF.Helper;
-using SiMon.CommonControls.WPF.Helper.MessageService;
-using SiMon.CommonControls.WPF.Models;
-using SiMon.CommonControls.WPF.Services;
-using SiMon.CommonControls.WPF.ViewModels.SubViewModels;
-using SiMon.CommonControls.WPF.Views.ReceivedMessageViewModels;
 using PelroVan.WPF.Helper;
 using PelroVan.WPF.Views;
 using CommunityToolkit.Mvvm.ComponentModel;
@@ -15,7 +9,6 @@ using Microsoft.Extensions.DependencyInjection;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using SiMon_Classes;
-using SiMon_Classes.Helper;
 using SiMon_Common.Interfaces.Services;
 using System;
 using System.ComponentModel;

@@ -194,8 +194,6 @@ public partial class LocalHostViewModel : ObservableObject
         _HostInstance.StatusChanged += HostInstance_StatusChanged;
         _HostInstance.HostLog += HostInstance_HostLog;
 
-        RegisterMessageHandler();
-
         // This goes through AddLogItem, so it appears once the dispatcher runs the queued add
         // rather than during construction.
         AddSystemMessage("Press [Start] to start the host instance");
@@ -420,7 +418,7 @@ public partial class LocalHostViewModel : ObservableObject
     {
         // System messages use the source name "SYSTEM", so they also appear as a selectable source
         // in the filter list.
-        AddLogItem(new HostLoggingItem("SYSTEM", message, DateTime.Now, reportBackToHost: false), refresh);
+        AddLogItem(new HostLoggingItem("SYSTEM", message, DateTime.Now), refresh);
     }
 
     /// <summary>
@@ -483,7 +481,7 @@ public partial class LocalHostViewModel : ObservableObject
     /// <summary>
     /// Registers message handlers for incoming messages.
     /// </summary>
-    private void RegisterMessageHandler()
+    public void RegisterMessageHandler()
     {
         _Messenger.Register<ToastMessage>(this, (_, o) => ShowToastMessage(o.Message));
         _Messenger.Register<BusyMessage>(this, (_, o) => ShowBusy(o.IsBusy, o.Message));

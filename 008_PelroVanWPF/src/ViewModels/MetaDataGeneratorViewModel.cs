@@ -667,14 +667,14 @@ public partial class MetaDataGeneratorViewModel : ObservableObject
                 switch (ioType)
                 {
                     case IOElementType.Input:
-                        newItem.DKType = clsDataKonfig.DataKonfigTyp.Number;
+                        newItem.DKType = clsDataKonfig.DataKonfigTyp._Numeric;
                         newItem.IsRequired = true;
                         newItem.IsTrigger = true;
                         newItem.IsPlaceholder = true;
                         newItem.IsHidden = false;
                         break;
                     case IOElementType.Output:
-                        newItem.DKType = clsDataKonfig.DataKonfigTyp.Number;
+                        newItem.DKType = clsDataKonfig.DataKonfigTyp._Numeric;
                         newItem.PName = $"out{resultPosition}";
                         newItem.SName = $"$NAME$_DK{resultPosition}";
                         break;

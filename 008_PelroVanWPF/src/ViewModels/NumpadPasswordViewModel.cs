@@ -6,11 +6,12 @@ using System.Windows.Input;
 using PelroVan.WPF.Interfaces;
 using PelroVan.WPF.Models;
 
+using PelroVan.WPF.Enums;
 using SiMon_Common.Enums;
 
 namespace PelroVan.WPF.ViewModels
 {
-    public partial class NumpadPasswordViewModel : ObservableObject, IDialogView<string>
+    public partial class NumpadPasswordViewModel : ObservableObject, IDialogViewModel<string>
     {
 
         [ObservableProperty]

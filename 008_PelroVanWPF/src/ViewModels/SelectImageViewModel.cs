@@ -1,6 +1,7 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using SiMon_Classes;
+using PelroVan.WPF.Interfaces;
 using SiMon_Common.Interfaces;
 using SiMon_Common.Messages.Async;
 using System;

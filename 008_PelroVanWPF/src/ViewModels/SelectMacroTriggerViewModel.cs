@@ -10,7 +10,7 @@ using PelroVan.WPF.Interfaces;
 
 namespace PelroVan.WPF.ViewModels
 {
-    public partial class SelectMacroTriggerViewModel : ObservableObject, IDialogView<string>
+    public partial class SelectMacroTriggerViewModel : ObservableObject, IDialogViewModel<string>
     {
         #region properties
 

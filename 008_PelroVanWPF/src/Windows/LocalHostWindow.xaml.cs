@@ -78,6 +78,17 @@ public partial class LocalHostWindow : MetroWindow
         // a separate container.
         IMessenger messenger = Ioc.Default.GetRequiredService<IMessenger>();
         messenger.Register<HostStatusChangeMessage>(this, HandleHostStatusChangedMessage);
+        messenger.Register<ShowLocalHostWindowMessage>(this, HandleShowLocalHostWindowMessage);
+    }
+
+    /// <summary>
+    /// Brings the window back when it was hidden or minimised.
+    /// </summary>
+    private void HandleShowLocalHostWindowMessage(object recipient, ShowLocalHostWindowMessage message)
+    {
+        Show();
+        if (WindowState == WindowState.Minimized) WindowState = WindowState.Normal;
+        Activate();
     }
 
     private void HandleHostStatusChangedMessage(object recipient, HostStatusChangeMessage message)

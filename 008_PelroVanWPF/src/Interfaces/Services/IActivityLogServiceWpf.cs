@@ -1,5 +1,4 @@
 using SiMon_Classes;
-using PelroVan.WPF.DTO;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 
@@ -9,7 +8,7 @@ namespace PelroVan.WPF.Interfaces.Services
     /// Holds the activity log entries and a view over them. Pass refreshView as false while adding
     /// many entries in a row, then refresh the view once.
     /// </summary>
-    public interface IActivityLogService
+    public interface IActivityLogServiceWpf
     {
         public ICollectionView ActivityLogView { get; }
         public ObservableCollection<clsDateString> ActivityLogItems { get; }
