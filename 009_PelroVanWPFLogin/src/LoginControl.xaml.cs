@@ -26,7 +26,6 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Threading;
 using PelroVan.WPF.Business;
-using SiMon_Common.Helpers;
 
 namespace PelroVan.WPF.Login;
 
@@ -293,7 +292,7 @@ public partial class LoginControl : UserControl,
 
         if (preconfiguredServices is not null)
         {
-            serviceCollection.AddBasicServices(preconfiguredServices, configuration);
+            serviceCollection.AddBasicServices(preconfiguredServices, options, configuration);
         }
         else
         {

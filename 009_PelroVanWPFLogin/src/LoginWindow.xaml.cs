@@ -13,24 +13,11 @@ using MahApps.Metro.Controls;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using SiMon_Common;
-using SiMon_Common.DB.API;
-using SiMon_Common.DB.API.Clients;
-using SiMon_Common.DB.Communication.WebSocketCommunication;
-using SiMon_Common.DB.Communication.WebSocketCommunication.Extensions;
-using SiMon_Common.DB.Communication.WebSocketCommunication.WSOpCodes;
-using SiMon_Common.DB.DataReceiver;
-using SiMon_Common.DB.DataReceiver.DataCollectors;
-using SiMon_Common.Dialogs;
-using SiMon_Common.Functions;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Messages;
-using SiMon_Common.Networking;
-using PelroVan.Services.Logging;
 using PelroVan.WPF.Login.Models;
 using PelroVan.WPF.Login.Services;
-using PelroVan.WPF.Login.ViewModel.Validators;
 using PelroVan.WPF.Login.Views;
-using PelroVan.WPF.Login.WebsocketCommunication.MobileAppWebsocket;
 using SiMon_Languages;
 
 namespace PelroVan.WPF.Login;
@@ -89,7 +76,7 @@ public partial class LoginWindow : MetroWindow
             
         }
 
-        LoginControl = new LoginControl(this,loginOptions: options,configuration: configuration);
+        LoginControl = new LoginControl(this,options: options,configuration: configuration);
         LoginControl.SuccessfulUserLogin += LoginControl_SuccessfulUserLogin;
 
         if (iconSource != null)

@@ -26,7 +26,7 @@ using SiMon_Common.Services;
 using SiMon_Common.Services.Docker;
 using SiMon_Host.Instance;
 using SiMon_Classes;
-using SiMon_Common.DB;
+using PelroVan.WPF.Login.Services;
 using SiMon_Common.Utility;
 
 namespace PelroVan.WPF.Login;
@@ -54,7 +54,7 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
     /// <summary>
     /// Callers read the selection from this enum property. It hides Window.DialogResult.
     /// </summary>
-    [ObservableProperty] private OnlineOrOfflineResult _DialogResult = OnlineOrOfflineResult.Unknown;
+    [ObservableProperty] private OnlineOrOfflineResult _DialogResult = OnlineOrOfflineResult.Cancelled;
 
     [ObservableProperty] private Task<OfflineHostParameter> _OfflineHostStartupParameterTask;
     
@@ -98,7 +98,10 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
         RegisterMessageHandler();
 
         var loginAttemptViewModel = _ServiceProvider.GetRequiredService<OnlineOrOfflineSelectionViewModel>();
+        // The window shows the busy and toast state of the selection view model over every screen.
+        DataContext = loginAttemptViewModel;
         CurrentContent = loginAttemptViewModel;
+        await loginAttemptViewModel.ReloadDataCommand.ExecuteAsync(null);
     }
 
     private void RegisterMessageHandler()
@@ -242,8 +245,8 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
     {
         switch (message.Mode)
         {
-            // Unknown is treated the same as Online.
-            case OnlineOrOfflineResult.Unknown:
+            // Cancelled is treated the same as Online.
+            case OnlineOrOfflineResult.Cancelled:
             case OnlineOrOfflineResult.Online:
                 SwitchViewModel<SelectOnlineProfileViewModel>();
                 break;

@@ -4,7 +4,6 @@ using Microsoft.Extensions.DependencyInjection;
 using SiMon_Common.Interfaces.Services;
 using PelroVan.WPF.Login.Models;
 using PelroVan.WPF.Login.Services;
-using PelroVan.WPF.Login.ViewModel.Validators;
 
 namespace PelroVan.WPF.Login;
 

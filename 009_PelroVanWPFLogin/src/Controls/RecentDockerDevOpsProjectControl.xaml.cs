@@ -56,7 +56,7 @@ namespace PelroVan.WPF.Login.Controls
         {
             if (settings == null) return "<unknown settings>";
 
-            return settings.GetPrintableString("", true);
+            return settings.GetPrintableString();
         }
 
 

@@ -61,7 +61,7 @@ namespace PelroVan.WPF.Login.Controls
         {
             if (settings == null) return "<unknown settings>";
 
-            return settings.GetPrintableString("", true);
+            return settings.GetPrintableString();
         }
 
         /// <summary>

@@ -1,5 +1,5 @@
 using CommunityToolkit.Mvvm.Input;
-using PrinoMex_Classes;
+using SiMon_Classes;
 using PelroVan.WPF.Login.Enums;
 using PelroVan.WPF.Login.Models;
 using System;

@@ -16,10 +16,10 @@ namespace PelroVan.WPF.Login.Extensions;
 static class IServiceCollectionExtensions
 {
     /// <summary>
-    /// Registers instances the caller has already built. Unlike the other overload, it adds neither
-    /// ILoginService nor LoginOptions.
+    /// Registers instances the caller has already built, then ILoginService and LoginOptions as the
+    /// other overload does.
     /// </summary>
-    public static IServiceCollection AddBasicServices(this IServiceCollection collection, ILoginControlServices preconfiguredServices, IConfiguration? configuration = null)
+    public static IServiceCollection AddBasicServices(this IServiceCollection collection, ILoginControlServices preconfiguredServices, LoginOptions? options = null, IConfiguration? configuration = null)
     {
         var loggingService = preconfiguredServices.LoggingService;
         var cryptoService = preconfiguredServices.CryptoService;
@@ -43,6 +43,8 @@ static class IServiceCollectionExtensions
         collection.AddSingleton<IMessenger>(messengerService);
         collection.AddSingleton<ILocalisationService>(localisationService);
         collection.AddSingleton<ITimeService>(timeService);
+        if (options != null) collection.AddSingleton<LoginOptions>(options);
+        collection.AddSingleton<Interfaces.ILoginService, Services.LoginService>();
 
         // A null configuration becomes an empty one, so IConfiguration always resolves.
         if (configuration == null) configuration = MemoryConfiguration.EmptyConfiguration();
@@ -70,7 +72,9 @@ static class IServiceCollectionExtensions
         IMessenger messengerService = new StrongReferenceMessenger();
 
         ISimonDialogService dialogService = new MetroDialogService(localStorageService, messengerService, settings.Owner, allowDialogGuard: true);
-        IHostLoginService hostLoginService = new DefaultHostLoginService("router.example", 80, 80);
+        // The router comes from the configuration (router-ip, router-port).
+        if (configuration == null) configuration = MemoryConfiguration.EmptyConfiguration();
+        IHostLoginService hostLoginService = new DefaultHostLoginService(configuration.GetValue("router-ip", "router.example"), configuration.GetValue("router-port", 80), 80);
 
         // Registered only when supplied. Without it, anything that requires LoginOptions fails to
         // resolve.

@@ -1,6 +1,6 @@
-using Microsoft.Toolkit.Mvvm.Messaging.Messages;
+using CommunityToolkit.Mvvm.Messaging.Messages;
 using SiMon_Classes;
-using PelroVan.WPF.Interfaces;
+using SiMon_Common.Interfaces;
 
 namespace PelroVan.WPF.Login.Messages
 {

@@ -1,6 +1,6 @@
 using System;
 using System.Net;
-using Microsoft.Toolkit.Mvvm.ComponentModel;
+using CommunityToolkit.Mvvm.ComponentModel;
 
 namespace PelroVan.WPF.Login.Models
 {
@@ -15,12 +15,13 @@ namespace PelroVan.WPF.Login.Models
         private string _ReadableSenderIP;
         private string _ReadableSenderIPOnly;
 
-        public HostHelloSignal(string hostname, IPEndPoint senderEndPoint)
+        public HostHelloSignal(string hostname, IPEndPoint senderEndPoint, int port = 80)
         {
             _Hostname = hostname;
 
             // Dereferenced right below, so a null endpoint throws here.
             SenderEndPoint = senderEndPoint;
+            Port = port;
 
             _ReadableSenderIP = senderEndPoint.ToString();
 
@@ -34,6 +35,11 @@ namespace PelroVan.WPF.Login.Models
         /// Read-only while the readable strings are settable, so they can drift from it.
         /// </summary>
         public IPEndPoint SenderEndPoint { get; }
+
+        /// <summary>
+        /// The port the host announced for logins.
+        /// </summary>
+        public int Port { get; }
 
         public string Hostname
         {

@@ -163,12 +163,13 @@ namespace PelroVan.WPF.Login.Services
 
                 // 10 is passed as the default for the stored timeout setting.
                 var loginTimeout = await _LocalStorageService.GetStoredTimeoutSetting(nameof(LoginSettings.TimeoutLoginAttempt), 10);
-                var globalForceRouterSetting = await _LocalStorageService.GetStoredBoolSetting(nameof(LoginSettings.ForceRouterConnection)); // default: false
+                var globalForceRouterSetting = await _LocalStorageService.GetStoredBoolSetting(nameof(LoginSettings.ForceRouterConnection), false); // default: false
                 // Either the global setting or the profile flag forces the router. Neither one can
                 // switch the other off.
                 var forceRouter = globalForceRouterSetting || localForceRouter;
 
-                clsUserProfile profile = clsUserProfile.CreateUser(username, hostIdentifier, isRemote, port: port, isSecureConnection: isSecureConnection, forceRouterConnection: forceRouter);
+                clsUserProfile profile = clsUserProfile.CreateUser(username, hostIdentifier, isRemote, hostPort: port, forceRouter: forceRouter);
+                profile.IsSecureConnection = isSecureConnection;
                 
                 var routerAddress = _Configuration.GetValue<string>("router-ip", "router.example");
                 // Without a configured router port, the profile's own port is used.
@@ -194,7 +195,7 @@ namespace PelroVan.WPF.Login.Services
                 clsHostLoginResultArgs result = await hostLogin.TryLoginAsync(profile, password, hostLoginOptions);
 
                 // A null result counts as a failure.
-                bool success = result is not null && result.IsSuccessful();
+                bool success = result is not null && result.WasSuccessful;
                 if (success)
                 {
                     return new LoginResult(true, profile, result);
@@ -253,9 +254,9 @@ namespace PelroVan.WPF.Login.Services
         /// </summary>
         private async Task<CurrentAppTheme> EvaluateAppTheme()
         {
-            var defaultTheme = CurrentAppTheme.DARK;
+            var defaultTheme = CurrentAppTheme.Dark;
             var theme = await _LocalStorageService.GetStoredThemeSetting(defaultTheme);
-            if (theme is CurrentAppTheme.AUTO)
+            if (theme is CurrentAppTheme.Auto)
                 theme = defaultTheme;
 
             return theme;

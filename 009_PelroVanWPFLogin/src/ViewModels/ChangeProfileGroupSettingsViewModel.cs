@@ -10,7 +10,6 @@ using SiMon_Common.Messages;
 using SiMon_Common.Messages.Async;
 using SiMon_Classes;
 using SiMon_Languages;
-using static SiMon_Common.Messages.LanguageChangedMessages;
 
 namespace PelroVan.WPF.Login.ViewModels
 {
@@ -28,8 +27,8 @@ namespace PelroVan.WPF.Login.ViewModels
         private bool _IsToastVisible;
         private string _ToastMessage = "";
 
-        private readonly string _GroupnameMustBeValid = Resources.changeprofilegroupsettings_groupname_mustbevalid;
-        private readonly string _GroupnameAlreadyExists = Resources.changeprofilegroupsettings_groupname_nameexists;
+        private readonly string _GroupnameMustBeValid = SiMon_Languages.Resources.changeprofilegroupsettings_groupname_mustbevalid;
+        private readonly string _GroupnameAlreadyExists = SiMon_Languages.Resources.changeprofilegroupsettings_groupname_nameexists;
 
         public ChangeProfileGroupSettingsViewModel(
             ILocalStorageService storageService,

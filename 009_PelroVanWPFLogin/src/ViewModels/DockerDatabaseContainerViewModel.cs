@@ -12,7 +12,6 @@ using MahApps.Metro.IconPacks;
 using OneOf.Types;
 using SiMon_Classes;
 using SiMon_Common;
-using SiMon_Common.ErrorHandling;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Models;
 using SiMon_Common.ReturnValues;
@@ -267,6 +266,7 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
                 containerParameterBuilder.SetDataVolume(HostDataFolder);
 
             containerParameterBuilder.SetDatabasePort(ContainerPort);
+            containerParameterBuilder.SetSAPassword(SAPassword);
 
             var containerData = containerParameterBuilder.Build();
             var result = await _MsSqlDockerDatabaseService.CreateAndStartContainer(containerData);

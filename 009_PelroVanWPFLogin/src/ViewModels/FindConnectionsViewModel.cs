@@ -14,15 +14,16 @@ using SiMon_Common.Models;
 using SiMon_Common.Web;
 using PelroVan.WPF.Login.Interfaces;
 using PelroVan.WPF.Login.Messages;
+using PelroVan.WPF.Login.Models;
 using SiMon_Languages;
 
 namespace PelroVan.WPF.Login.ViewModels;
 
 public partial class FindConnectionsViewModel : ObservableObject, ILoginViewModel {
-    private static readonly string _UDPListenerStartedOnIP = Resources.findconnections_startedudplistener;
-    private static readonly string _CurrentData            = Resources.findconnections_currentdata;
-    private static readonly string _NoData                 = Resources.findconnections_nodata;
-    private static readonly string _WantsToLogin           = Resources.findconnections_wantstologin;
+    private static readonly string _UDPListenerStartedOnIP = SiMon_Languages.Resources.findconnections_startedudplistener;
+    private static readonly string _CurrentData            = SiMon_Languages.Resources.findconnections_currentdata;
+    private static readonly string _NoData                 = SiMon_Languages.Resources.findconnections_nodata;
+    private static readonly string _WantsToLogin           = SiMon_Languages.Resources.findconnections_wantstologin;
 
     private readonly object                            _UdpDataLock = new();
     private readonly ICryptoService                    _CryptoService;
@@ -72,7 +73,7 @@ public partial class FindConnectionsViewModel : ObservableObject, ILoginViewMode
         try {
             _CancellationTokenSource = new CancellationTokenSource();
             var token = _CancellationTokenSource.Token;
-            var localIps = modNetwork.GetLocalIPv4Addresses(null);
+            var localIps = modNetwork.GetLocalIPv4Addresses();
             foreach (var ipAddress in localIps) {
                 var listener = new UdpListener(ipAddress, 18978);
                 _UdpListener.Add(listener);

@@ -112,7 +112,7 @@ public partial class LocalDBServiceViewModel : OfflineHostParameterViewModel
         if (!string.IsNullOrWhiteSpace(PathToIniFile))
         {
             result.OriginFilePath = PathToIniFile;
-            result.OriginType = DbSettingOrigin.IniFile;
+            result.OriginType = IniFileOrigin.File;
         }
 
         return result;

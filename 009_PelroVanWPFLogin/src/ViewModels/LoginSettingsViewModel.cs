@@ -28,16 +28,16 @@ namespace PelroVan.WPF.Login.ViewModels
         internal readonly ObservableCollection<LocalisationHelper> _AvailableLocalisations;
         internal readonly ObservableCollection<ThemeHelper> _AvailableThemes;
 
-        private static readonly string _TimeoutLoginInvalid = Resources.loginsettings_timeout_loginattempt_invalid_reset;
-        private static readonly string _TimeoutFetchingInitDataInvalid = Resources.loginsettings_timeout_fetchinginitdata_invalid_reset;
-        private static readonly string _ShowLastXConnectionsInvalid = Resources.loginsettings_otherprefs_showlastxlogins_invalid_reset;
-        private static readonly string _LocalisationInvalid = Resources.loginsettings_locale_invalid;
-        private static readonly string _ThemeInvalid = Resources.loginsettings_theme_invalid;
+        private static readonly string _TimeoutLoginInvalid = SiMon_Languages.Resources.loginsettings_timeout_loginattempt_invalid_reset;
+        private static readonly string _TimeoutFetchingInitDataInvalid = SiMon_Languages.Resources.loginsettings_timeout_fetchinginitdata_invalid_reset;
+        private static readonly string _ShowLastXConnectionsInvalid = SiMon_Languages.Resources.loginsettings_otherprefs_showlastxlogins_invalid_reset;
+        private static readonly string _LocalisationInvalid = SiMon_Languages.Resources.loginsettings_locale_invalid;
+        private static readonly string _ThemeInvalid = SiMon_Languages.Resources.loginsettings_theme_invalid;
 
-        private static readonly string _AreYouSure = Resources.loginsettings_areyousure;
-        private static readonly string _RemoveStoredPWConfirmation = Resources.loginsettings_storedprofiles_removepasswords_confirmation;
-        private static readonly string _RemoveAllConfirmation = Resources.loginsettings_storedprofiles_removeall_confirmation;
-        private static readonly string _RemovingProfiles = Resources.loginsettings_storedprofiles_removingprofiles;
+        private static readonly string _AreYouSure = SiMon_Languages.Resources.loginsettings_areyousure;
+        private static readonly string _RemoveStoredPWConfirmation = SiMon_Languages.Resources.loginsettings_storedprofiles_removepasswords_confirmation;
+        private static readonly string _RemoveAllConfirmation = SiMon_Languages.Resources.loginsettings_storedprofiles_removeall_confirmation;
+        private static readonly string _RemovingProfiles = SiMon_Languages.Resources.loginsettings_storedprofiles_removingprofiles;
 
         private bool _IsCurrentlyLoading = false;
 
@@ -146,7 +146,7 @@ namespace PelroVan.WPF.Login.ViewModels
                         return;
                     }
                     await StoreTimeoutValue("TimeoutLoginAttempt", loginValue);
-                    formatMessage = Resources.loginsettings_timeout_loginattempt_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_timeout_loginattempt_now;
                     realMessage = string.Format(formatMessage, loginValue);
                     SendToastMessage(realMessage, debug: true);
                     break;
@@ -163,7 +163,7 @@ namespace PelroVan.WPF.Login.ViewModels
                         return;
                     }
                     await StoreTimeoutValue("TimeoutFetchingInitData", initValue);
-                    formatMessage = Resources.loginsettings_timeout_fetchingdata_description;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_timeout_fetchingdata_description;
                     realMessage = string.Format(formatMessage, initValue);
 
                     SendToastMessage(realMessage, debug: true);
@@ -181,7 +181,7 @@ namespace PelroVan.WPF.Login.ViewModels
                         return;
                     }
                     await StoreIntValue("ShowLastXLogins", showLastXLogins);
-                    formatMessage = Resources.loginsettings_otherprefs_showlastxlogins_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_otherprefs_showlastxlogins_now;
                     realMessage = string.Format(formatMessage, showLastXLogins);
 
                     SendToastMessage(realMessage, debug: true);
@@ -205,14 +205,14 @@ namespace PelroVan.WPF.Login.ViewModels
                     var localValue = localisationType.GetEnumDescription();
                     await StoreStringValue("Localisation", localValue);
 
-                    formatMessage = Resources.loginsettings_locale_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_locale_now;
                     realMessage = string.Format(formatMessage, localValue);
 
                     SendToastMessage(realMessage, debug: true);
                     // Delays the restart notice by 3.5 seconds so it follows the confirmation
                     // toast instead of arriving at the same time.
                     await Task.Delay(3500);
-                    string needToRestartMessage = Resources.change_language_switch_message_restart;
+                    string needToRestartMessage = SiMon_Languages.Resources.change_language_switch_message_restart;
                     SendToastMessage(needToRestartMessage, debug: true);
                     break;
 
@@ -229,7 +229,7 @@ namespace PelroVan.WPF.Login.ViewModels
                     var theme = localThemeSelection.Theme;
 
                     await _LocalStorageService.StoreThemeSetting(theme);
-                    formatMessage = Resources.loginsettings_theme_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_theme_now;
                     realMessage = string.Format(formatMessage, theme.ToString());
                     SendToastMessage(realMessage, debug: true);
                     break;
@@ -241,7 +241,7 @@ namespace PelroVan.WPF.Login.ViewModels
                     // is plural; LoadSettings reads the same singular key, so the two must stay
                     // identical.
                     await _LocalStorageService.StoreBoolSetting("ForceRouterConnection", forceRouter);
-                    formatMessage = Resources.loginsettings_forcerouterconnection_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_forcerouterconnection_now;
                     realMessage = string.Format(formatMessage, forceRouter);
                     SendToastMessage(realMessage, debug: true);
                     break;
@@ -250,7 +250,7 @@ namespace PelroVan.WPF.Login.ViewModels
 
                     var showDialogAnimations = ShowDialogAnimations;
                     await _LocalStorageService.StoreBoolSetting("ShowDialogAnimations", showDialogAnimations);
-                    formatMessage = Resources.loginsettings_animateddialogs_now;
+                    formatMessage = SiMon_Languages.Resources.loginsettings_animateddialogs_now;
                     realMessage = string.Format(formatMessage, showDialogAnimations);
                     SendToastMessage(realMessage, debug: true);
                     break;
@@ -310,10 +310,9 @@ namespace PelroVan.WPF.Login.ViewModels
                 TimeoutLoginAttempt = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutLoginAttempt", timeoutInSeconds: 10);
                 TimeoutFetchingInitData = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutFetchingInitData", timeoutInSeconds: 60);
                 ShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", defaultValue: 5);
-                // No default is passed here, so a missing bool falls back to whatever
-                // GetStoredBoolSetting returns by default.
-                ForceRouterConnections = await _LocalStorageService.GetStoredBoolSetting("ForceRouterConnection");
-                ShowDialogAnimations = await _LocalStorageService.GetStoredBoolSetting("ShowDialogAnimations");
+                // A bool that was never stored reads as false.
+                ForceRouterConnections = await _LocalStorageService.GetStoredBoolSetting("ForceRouterConnection", false);
+                ShowDialogAnimations = await _LocalStorageService.GetStoredBoolSetting("ShowDialogAnimations", false);
 
                 // When no language is stored, en_GB's description is used. A string that
                 // MatchLocalisationString does not recognise keeps the default selection made in
@@ -451,7 +450,7 @@ namespace PelroVan.WPF.Login.ViewModels
         {
             // An empty identification is sent with every busy message, so the busy-on and busy-off
             // messages pair through the globalBusy flag.
-            var busyMessage = new SiMon_Common.Messages.BusyMessage(busy, message, identification: "", globalBusy: globalBusy);
+            var busyMessage = new SiMon_Common.Messages.BusyMessage(busy, message, localID: "", globalBusy: globalBusy);
             _DialogMessenger.Send(busyMessage);
         }
 

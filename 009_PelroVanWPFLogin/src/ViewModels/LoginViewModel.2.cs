@@ -1,7 +1,6 @@
 using Docker.DotNet.Models;
 using SiMon_Classes;
 using PelroVan.WPF.Login.Enums;
-using PelroVan.WPF.Login.Helpers;
 using PelroVan.WPF.Login.Interfaces;
 using PelroVan.WPF.Login.Models;
 

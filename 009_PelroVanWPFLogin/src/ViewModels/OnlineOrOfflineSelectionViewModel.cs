@@ -302,7 +302,7 @@ namespace PelroVan.WPF.Login.ViewModels
                 return true;
 
             // Filter on the full string
-            var hostStartupString = project.StartupSettings?.GetPrintableString("", true);
+            var hostStartupString = project.StartupSettings?.GetPrintableString();
             if (!string.IsNullOrWhiteSpace(hostStartupString) && hostStartupString.Contains(StringFilter, StringComparison.InvariantCultureIgnoreCase))
                 return true;
 

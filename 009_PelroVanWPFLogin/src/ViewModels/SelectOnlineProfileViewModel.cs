@@ -29,8 +29,8 @@ public partial class SelectOnlineProfileViewModel : ObservableObject, ICanNaviga
         // inside the login screen.
         LoginOptions _LoginOptions = new(){ HandleLocalisation = true, CanNavigateBack = true };
         LoginControl = new LoginControl(hostWindowService.HostWindow,
-                                         Options: _LoginOptions,
-                                         Configuration: configuration);
+                                         options: _LoginOptions,
+                                         configuration: configuration);
         LoginControl.SuccessfulUserLogin += LoginControl_SuccessfulUserLogin;
         // The control's own back request is routed to the same back message the NavigateBack
         // command sends.

@@ -1,5 +1,6 @@
 using CommunityToolkit.Mvvm.Input;
 using SiMon_Common.Models;
+using PelroVan.WPF.Login.Models;
 using PelroVan.WPF.Login.ViewModels;
 using System.Diagnostics;
 using System.Windows;

@@ -1,5 +1,5 @@
-using Microsoft.Toolkit.Mvvm.Messaging.Messages;
-using PelroVan.WPF.Interfaces;
+using CommunityToolkit.Mvvm.Messaging.Messages;
+using SiMon_Common.Interfaces;
 
 namespace PelroVan.WPF.Login.Messages.Async
 {
