@@ -403,7 +403,7 @@ Public MustInherit Class clsWebsocketHandlerBase
                         check.lastvaluedatetime(True, 1) = dk.lastvaluedatetime(True, 1)
                     Case clsDataKonfig.DataKonfigTyp._nix
                 End Select
-                ' The timestamp is copied for every type, including None, which copies no value.
+                ' The timestamp is copied for every type, including _nix, which copies no value.
                 check.lastvalueupdate(True, 1) = dk.lastvalueupdate(True, 1)
                 ' Runs after the value copy, so the remaining properties are merged onto the
                 ' updated instance.

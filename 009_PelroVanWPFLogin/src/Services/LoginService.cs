@@ -250,7 +250,7 @@ namespace PelroVan.WPF.Login.Services
         }
 
         /// <summary>
-        /// A stored AUTO theme is resolved to DARK, which is also the default.
+        /// A stored Auto theme is resolved to Dark, which is also the default.
         /// </summary>
         private async Task<CurrentAppTheme> EvaluateAppTheme()
         {
