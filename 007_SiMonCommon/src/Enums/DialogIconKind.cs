@@ -9,7 +9,7 @@ namespace SiMon_Common.Enums
         None,
         Information,
         Exclamation,
-        QuestionMark,
+        Question,
         Warning,
         Error,
         Save,
@@ -51,6 +51,5 @@ namespace SiMon_Common.Enums
         Folder2,
         FolderStarred,
         Help,
-        Question = QuestionMark
     }
 }

@@ -5,14 +5,7 @@ namespace SiMon_Common.Enums;
 /// </summary>
 public enum ExportDatakonfigMenuType
 {
-  SelectingProperties = 0,
-  OrderingProperties,
-  ConfigureExport,
-  // The names the export window and its view model use for the same three steps.
-  ExportProperties = SelectingProperties,
-  SelectColumns = SelectingProperties,
-  ExportOrder = OrderingProperties,
-  OrderColumns = OrderingProperties,
-  ExportSettings = ConfigureExport,
-  ExportKonfigs = ConfigureExport
+  SelectColumns = 0,
+  OrderColumns,
+  ExportKonfigs
 }

@@ -6,13 +6,10 @@ namespace SiMon_Common.Enums;
 public enum ExportDatakonfigProperty
 {
     Description,
-    SName,
+    Name,
     LastValue,
-    LastValueUpdate,
+    LastValueDate,
     Unit,
     History,
-    ValueType,
-    // The names the export view model uses.
-    Name = SName,
-    LastValueDate = LastValueUpdate
+    ValueType
 }

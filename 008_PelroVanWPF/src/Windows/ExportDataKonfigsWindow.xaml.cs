@@ -69,8 +69,8 @@ public partial class ExportDataKonfigsWindow : MetroWindow, INotifyPropertyChang
         // Subscribe before showing the first page; later CurrentMenuType changes swap the view.
         vm.PropertyChanged += Vm_PropertyChanged;
 
-        // The first page is always ExportProperties, whatever CurrentMenuType holds.
-        LoadMenuControl(ExportDatakonfigMenuType.ExportProperties);
+        // The first page is always SelectColumns, whatever CurrentMenuType holds.
+        LoadMenuControl(ExportDatakonfigMenuType.SelectColumns);
 
 }
 
@@ -124,9 +124,9 @@ public partial class ExportDataKonfigsWindow : MetroWindow, INotifyPropertyChang
     {
         return type switch
         {
-            ExportDatakonfigMenuType.ExportProperties => new ExportPropertySelectionView(),
-            ExportDatakonfigMenuType.ExportOrder => new ExportOrderView(),
-            ExportDatakonfigMenuType.ExportSettings => new ExportSettings(),
+            ExportDatakonfigMenuType.SelectColumns => new ExportPropertySelectionView(),
+            ExportDatakonfigMenuType.OrderColumns => new ExportOrderView(),
+            ExportDatakonfigMenuType.ExportKonfigs => new ExportSettings(),
             _ => new UserControl()
         };
     }

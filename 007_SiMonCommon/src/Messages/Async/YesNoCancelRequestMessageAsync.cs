@@ -12,7 +12,7 @@ namespace SiMon_Common.Messages.Async
 	{
 		public YesNoCancelRequestMessageAsync(string title, string message, string messageIdentifier,
 											  YesNoCancelDialogButtonFocus buttonFocus = YesNoCancelDialogButtonFocus.Negative,
-											  bool showDontAskMeAgain = false, DialogIconKind iconKind = DialogIconKind.QuestionMark) : base()
+											  bool showDontAskMeAgain = false, DialogIconKind iconKind = DialogIconKind.Question) : base()
 		{
 			Title = title;
 			Message = message;
