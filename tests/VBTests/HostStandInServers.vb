@@ -6,6 +6,9 @@ Imports Simon_MobileAppWebsocketVBHandler
 Imports WebSockets.Common
 Imports WebSockets.Server
 
+' The login timeouts are short; tests running side by side would starve the socket threads.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Starts the host stand-in and, for the router path, the router (the library's WebServer with the
 ''' real ServiceFactory) on free loopback ports; each use takes a network of its own, because the
