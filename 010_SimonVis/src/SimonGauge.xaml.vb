@@ -265,7 +265,7 @@ Public Class SimonGauge
             Dim parsed As Double = 0
 
             ' An unparsable string also clears the flag rather than keeping the previous minimum.
-            If Not s.TryParseDoubleForViewerCulture(parsed) Then
+            If Not TryParseDoubleForViewerCulture(s, parsed) Then
                 gauge._MinValueIsSet = False
                 gauge._MinValue = 0
                 Return
@@ -329,7 +329,7 @@ Public Class SimonGauge
             Dim parsed As Double = 0
 
             ' An unparsable string also clears the flag rather than keeping the previous maximum.
-            If Not s.TryParseDoubleForViewerCulture(parsed) Then
+            If Not TryParseDoubleForViewerCulture(s, parsed) Then
                 gauge._MaxValueIsSet = False
                 gauge._MaxValue = 1
                 Return
@@ -443,8 +443,8 @@ Public Class SimonGauge
             Dim minThreshold As Double = firstSegment.StartValue
             Dim maxThreshold As Double = lastSegment.EndValue
 
-            d.SetValue(MinValueProperty, minThreshold)
-            d.SetValue(MaxValueProperty, maxThreshold)
+            d.SetValue(MinValueProperty, minThreshold.ToString(_ViewerInputCulture))
+            d.SetValue(MaxValueProperty, maxThreshold.ToString(_ViewerInputCulture))
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -697,6 +697,7 @@ Public Class SimonGauge
             ' the exception skips both this collapse and the post below; the overlay stays visible
             ' and nothing is sent.
             Me.EditSliderChangingValueVis = Visibility.Collapsed
+            Me.EditSliderChangingValue = value
             ' The post uses EditSliderChangingValue together with the local time, formatted by
             ' Date.ToString in the current culture.
             CacheInstance.WebsocketSender.PostDKToWebsocket(Me.TargetDataKonfig, Me.EditSliderChangingValue, Date.Now.ToString)

@@ -348,13 +348,13 @@ Partial Public Class simonControl
     Private Function ApplyValueStep(dk As clsDataKonfig) As String
 
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.datentyp_int
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 Return ApplyValueStep(dk.lastvalueint).ToString
-            Case clsDataKonfig.DataKonfigTyp.datentyp_bool
+            Case clsDataKonfig.DataKonfigTyp._Bool
                 Return ApplyValueStep(dk.lastvaluebool).ToString
-            Case clsDataKonfig.DataKonfigTyp.datentyp_numeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Return ApplyValueStep(dk.lastvaluenumeric).ToWebsocketString
-            Case clsDataKonfig.DataKonfigTyp.datentyp_datetime
+            Case clsDataKonfig.DataKonfigTyp._DateTime
                 Return ApplyValueStep(dk.lastvaluedatetime).ToString
             Case Else
                 Return Nothing

@@ -138,6 +138,7 @@ Partial Public Class ViewerControl
         ' DirectCast throws InvalidCastException if Sender is not a clsWebsocketSender.
         Dim senderInstance As clsWebsocketSender = DirectCast(wss.Sender, clsWebsocketSender)
         _WebsocketHandler = wss
+        AddHandler wss.HostVersionReceived, AddressOf WebSocketHandler_HostVersionReceived
         _WebsocketSender = senderInstance
         cache.WebsocketHandler = wss
         cache.WebsocketSender = senderInstance

@@ -52,7 +52,7 @@ Public Class ViewerControl
     Private _WebsocketStatusControl As WebsocketStatusView
     Private _CultureControl As CurrentCultureView
 
-    Private _ParsedXamlPreviewBrush As Windows.Media.VisualBrush
+    Private _ParsedXamlPreviewBrush As System.Windows.Media.VisualBrush
     Private _IsBusy As Boolean
     Private _BusyMessage As String
     Private _AllowBusyCancel As Boolean
@@ -215,11 +215,11 @@ Public Class ViewerControl
         End Set
     End Property
 
-    Public Property ParsedXamlPreviewBrush As Windows.Media.VisualBrush
+    Public Property ParsedXamlPreviewBrush As System.Windows.Media.VisualBrush
         Get
             Return _ParsedXamlPreviewBrush
         End Get
-        Set(value As Windows.Media.VisualBrush)
+        Set(value As System.Windows.Media.VisualBrush)
             _ParsedXamlPreviewBrush = value
             RaisePropertyChanged()
         End Set
@@ -359,6 +359,41 @@ Public Class ViewerControl
     ''' </summary>
     Private Sub BusyControl_Cancelled(sender As Object, e As EventArgs)
         _BusyCancellationTokenSource?.Cancel()
+    End Sub
+
+    ''' <summary>
+    ''' The viewer's functions that have no button: F5 requests the schemas from the host again,
+    ''' Ctrl+F5 reloads the host, F8 lists the cached schemas and Ctrl+F8 clears them, F9 shows or
+    ''' hides the XAML issue bar, F11 shows the data points and F12 the XAML of the shown schema.
+    ''' </summary>
+    Private Async Sub Control_PreviewKeyDown(sender As Object, e As KeyEventArgs)
+        Dim ownerWindow As Window = Window.GetWindow(Me)
+        Dim withCtrl As Boolean = (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control
+        Select Case e.Key
+            Case Key.F5
+                e.Handled = True
+                If withCtrl Then
+                    Await ReloadHost()
+                Else
+                    RefreshXAMLfromHost()
+                End If
+            Case Key.F8
+                e.Handled = True
+                If withCtrl Then
+                    ClearCachedSchemas()
+                Else
+                    ShowCachedSchemas(ownerWindow)
+                End If
+            Case Key.F9
+                e.Handled = True
+                ToggleXamlIssueBar()
+            Case Key.F11
+                e.Handled = True
+                ShowDKs(ownerWindow)
+            Case Key.F12
+                e.Handled = True
+                ShowXamlCode(ownerWindow)
+        End Select
     End Sub
 
     Public Function GetCurrentUserProfile() As clsUserProfile
@@ -509,7 +544,7 @@ Public Class ViewerControl
             Dim _ParsedXamlContent As New XamlDisplay(cache, cache.StartUpSchema, Nothing, True, False, _DialogService,
                                                       Nothing, AppSettings._DebuggerVersion, False, Nothing, False)
             ParsedXamlContent = _ParsedXamlContent
-            ParsedXamlPreviewBrush = New Windows.Media.VisualBrush(_ParsedXamlContent)
+            ParsedXamlPreviewBrush = New System.Windows.Media.VisualBrush(_ParsedXamlContent)
 
             ' This is set only after the content exists, which keeps RefreshXAMLfromHost from
             ' requesting XAML with no display.

@@ -19,11 +19,12 @@ Public Class clsCache
     Inherits clsCacheBase
 
     Public Sub New(dispatcherService As IDispatcherService, Optional noDiagramDataStorageTimers As Boolean = False, Optional hostLogLimit As Integer = 1000)
-        ' _DispatcherService is set before the storage and profile service are built, because both
-        ' receive this instance while the constructor is still running.
+        ' _DispatcherService is set before the profile service is built, because it receives this
+        ' instance while the constructor is still running. The diagram data storage of another
+        ' diagram control is left out of the build (see README), so noDiagramDataStorageTimers has
+        ' nothing to switch off.
         MyBase.New()
         _DispatcherService = dispatcherService
-        DiagramDataStorage = New clsDiagramDataStorage(Me, noDiagramDataStorageTimers)
         ' 1000 by default. A value of 0 or less turns off trimming in AddHostLogMessage.
         Me.HostLogLimit = hostLogLimit
         ProfileInformationService = New SiMon_Common.Services.ProfileInformationService(Me)
@@ -47,8 +48,6 @@ Public Class clsCache
             Return _XamlDebugLogs
         End Get
     End Property
-
-    Public Property DiagramDataStorage As clsDiagramDataStorage
 
     Private _DispatcherService As IDispatcherService
     ''' <summary>
@@ -335,10 +334,10 @@ Public Class clsCache
                     ' The existing key is removed first because ResourceDictionary.Add throws on a
                     ' duplicate key. Entries from the schema therefore replace application
                     ' resources with the same key.
-                    If Windows.Application.Current.Resources.Contains(key) Then
-                        Windows.Application.Current.Resources.Remove(key)
+                    If System.Windows.Application.Current.Resources.Contains(key) Then
+                        System.Windows.Application.Current.Resources.Remove(key)
                     End If
-                    Windows.Application.Current.Resources.Add(key, dictionary(key))
+                    System.Windows.Application.Current.Resources.Add(key, dictionary(key))
                 Next
                 If AppSettings._DebuggerVersion = True Then Logging.LogInfo(dictionary.Keys.Count & SiMon_Languages.Resources.resources_added_successfully)
 
@@ -396,7 +395,7 @@ Public Class clsCache
             ' The returned task is not awaited, so this method returns before synchronization
             ' finishes. The token comes from a source that is not kept anywhere, so this run
             ' cannot be cancelled. Use SynchronizeCachedImages when completion matters.
-            LocalImageHandler.SynchronizeCachedImages(path, Me, WebsocketSender, New Threading.CancellationTokenSource().Token)
+            LocalImageHandler.SynchronizeCachedImages(path, Me, WebsocketSender, New System.Threading.CancellationTokenSource().Token)
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -447,7 +446,7 @@ Public Class clsCache
                 If neuDK.ID > 0 Then
                     DKCacheAdd(neuDK, False)
                 Else ' the new DK created here has no entry in the DB
-                    neuDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp.numeric)
+                    neuDK = AddTempDataKonfig(sName, sName, "0", clsDataKonfig.DataKonfigTyp._Numeric)
                     Return neuDK
                 End If
             End If
@@ -468,7 +467,7 @@ Public Class clsCache
     ''' that cannot be converted, such as "abc" for int, ends in the catch, so Nothing is returned
     ''' and nothing is added.
     ''' </summary>
-    Public Function AddTempDataKonfig(ByVal Bez As String, sName As String, Value As String, Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp.list) As clsDataKonfig
+    Public Function AddTempDataKonfig(ByVal Bez As String, sName As String, Value As String, Optional valtyp As clsDataKonfig.DataKonfigTyp = clsDataKonfig.DataKonfigTyp._String) As clsDataKonfig
         Dim neuDK As New clsDataKonfig
         Try
             neuDK.bez = Bez
@@ -477,29 +476,29 @@ Public Class clsCache
             neuDK.ToRefresh = 0
             neuDK.history = False
             Select Case valtyp
-                Case clsDataKonfig.DataKonfigTyp.bool
+                Case clsDataKonfig.DataKonfigTyp._Bool
                     neuDK.lastvaluebool = CInt(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.bool
-                Case clsDataKonfig.DataKonfigTyp.int
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     neuDK.lastvalueint = CLng(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.int
-                Case clsDataKonfig.DataKonfigTyp.text
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
+                Case clsDataKonfig.DataKonfigTyp._String
                     neuDK.lastvaluetext = CStr(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.text
-                Case clsDataKonfig.DataKonfigTyp.numeric
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     neuDK.lastvaluenumeric = CDbl(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.numeric
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric
                 ' A list value is stored as plain text, so the resulting entry reports valuetyp
                 ' text rather than list.
-                Case clsDataKonfig.DataKonfigTyp.list
+                Case clsDataKonfig.DataKonfigTyp._String
                     neuDK.lastvaluetext = CStr(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.text
-                Case clsDataKonfig.DataKonfigTyp.html
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
+                Case clsDataKonfig.DataKonfigTyp._XAML
                     neuDK.lastvaluetext = CStr(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.html
-                Case clsDataKonfig.DataKonfigTyp.datetime
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML
+                Case clsDataKonfig.DataKonfigTyp._DateTime
                     neuDK.lastvaluedatetime = CDate(Value)
-                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp.datetime
+                    neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._DateTime
             End Select
 
             ' Add the data konfig to the cache
@@ -542,7 +541,7 @@ Public Class clsCache
             If Not NewDKCacheDictionary.TryGetValue("@HostStatus", xNetDKHostStatus) Then
                 xNetDKHostStatus = New clsDataKonfig With {.ID = -999, .ToRefresh = 0, .history = False, .bez = "HostStatus", .sName = "@HostStatus"}
                 xNetDKHostStatus.lastvaluebool = DateTime.Now.Year
-                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp.bool
+                xNetDKHostStatus.valuetyp = clsDataKonfig.DataKonfigTyp._Bool
                 Me.DKCacheAdd(xNetDKHostStatus, False)
             End If
             ' Set to 1 whether the entry was found or just created. This is the same value the
@@ -552,7 +551,7 @@ Public Class clsCache
             If Not NewDKCacheDictionary.TryGetValue("@USERNAME", xNetDKUserName) Then
                 xNetDKUserName = New clsDataKonfig With {.ID = -999, .ToRefresh = 0, .history = False, .bez = "USERNAME", .sName = "@USERNAME"}
                 xNetDKUserName.lastvaluetext = UserName
-                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp.text
+                xNetDKUserName.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 Me.DKCacheAdd(xNetDKUserName, False)
             End If
 
@@ -562,7 +561,7 @@ Public Class clsCache
                 ' Nothing, the exception lands in the catch, the remaining lookups are skipped and
                 ' the connection handler is never attached.
                 xNetDKWSConnectionInformation.lastvaluetext = WebsocketHandler.GetConnectionInformation
-                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp.text
+                xNetDKWSConnectionInformation.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 Me.DKCacheAdd(xNetDKWSConnectionInformation, False)
             End If
 
@@ -580,7 +579,7 @@ Public Class clsCache
             If xNetDKSiMonAlert Is Nothing Then
                 xNetDKSiMonAlert = New clsDataKonfig With {.ID = -999, .ToRefresh = 0, .history = False, .bez = "viewer created variable", .sName = "xNetDKSiMonAlert"}
                 xNetDKSiMonAlert.lastvaluetext = ""
-                xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp.text
+                xNetDKSiMonAlert.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 DKCacheAdd(xNetDKSiMonAlert, False)
             End If
 
@@ -673,7 +672,7 @@ Public Class clsCache
         End Get
     End Property
 
-    Public Overrides Property MacroWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = clsDataKonfig.DataKonfigTyp.numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0, Optional ViewerDK As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional WriteLastValue As Boolean = True, Optional Revisionssicher As Integer = 0, Optional IsConfigDK As Boolean = False) As Object
+    Public Overrides Property MacroWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = clsDataKonfig.DataKonfigTyp._Numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0, Optional ViewerDK As Boolean = False, Optional [ReadOnly] As Boolean = False, Optional WriteLastValue As Boolean = True, Optional Revisionssicher As Integer = 0, Optional IsConfigDK As Boolean = False) As Object
         Get
             Throw New NotImplementedException()
         End Get
@@ -682,7 +681,7 @@ Public Class clsCache
         End Set
     End Property
 
-    Public Overrides Property RegelWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = clsDataKonfig.DataKonfigTyp.numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0) As Object
+    Public Overrides Property RegelWert(_sName As String, Optional CreateDK As Boolean = True, Optional asTemp As Boolean = True, Optional history As Boolean = True, Optional timePeriod As Integer = 0, Optional valuetyp As Integer = clsDataKonfig.DataKonfigTyp._Numeric, Optional einheit As String = "", Optional basicValue As String = "", Optional maxValue As Double = 0, Optional minValue As Double = 0, Optional valueChangeRange As Double = 0, Optional valueChangeTimeRange As Long = 0, Optional onlyOnChange As Boolean = True, Optional MaxHistoryCount As Long = 0, Optional bez As String = "", Optional dezimalen As Integer = 0) As Object
         Get
             Throw New NotImplementedException()
         End Get

@@ -250,7 +250,7 @@ Public Class clsWebsocketSender
     ''' returns an empty list, never Nothing, on timeout, cancellation or an answer of the wrong
     ''' type.
     ''' </summary>
-    Public Function RequestValueListAndWaitForAnswer(ByVal datakonfigSName As String, numberOfRequestValues As Integer, token As Threading.CancellationToken, Optional waitingInterval As Double = 60) As List(Of clsWertMig)
+    Public Function RequestValueListAndWaitForAnswer(ByVal datakonfigSName As String, numberOfRequestValues As Integer, token As Threading.CancellationToken, Optional waitingInterval As Double = 60) As List(Of clsWertMig) Implements IViewerWebsocketSender.RequestValueListAndWaitForAnswer
         Dim timedOut As Boolean = False
         ' Created up front, so every exit path returns a list.
         Dim ReturnValue As New List(Of clsWertMig)

@@ -337,8 +337,8 @@ Partial Public Class simonDiagramm
             End If
 
             'Add highlight
-            Dim dpe As Ellipse = New Ellipse With {.HorizontalAlignment = Windows.HorizontalAlignment.Left,
-                                                   .VerticalAlignment = Windows.VerticalAlignment.Top,
+            Dim dpe As Ellipse = New Ellipse With {.HorizontalAlignment = System.Windows.HorizontalAlignment.Left,
+                                                   .VerticalAlignment = System.Windows.VerticalAlignment.Top,
                                                    .Height = 14,
                                                    .Width = 14,
                                                    .Stroke = Brushes.Black,
@@ -388,8 +388,8 @@ Partial Public Class simonDiagramm
             'Add highlight
             Dim dpe = New Rectangle With {.Fill = ParseToBrush(seriesColorString, 128),
                                           .Tag = myDK,
-                                          .HorizontalAlignment = Windows.HorizontalAlignment.Left,
-                                          .VerticalAlignment = Windows.VerticalAlignment.Top,
+                                          .HorizontalAlignment = System.Windows.HorizontalAlignment.Left,
+                                          .VerticalAlignment = System.Windows.VerticalAlignment.Top,
                                           .Margin = New Thickness(0, MyModel.PlotArea.Top, 0, 0),
                                                               .Height = MyModel.PlotArea.Height,
                                                               .Visibility = Visibility.Collapsed}

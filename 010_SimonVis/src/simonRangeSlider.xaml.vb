@@ -689,9 +689,9 @@ Public Class simonRangeSlider
         ' If the lower configuration is neither integer nor numeric, the method returns here,
         ' so the upper handle is not refreshed either.
         Select Case useDKlower.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.valInteger
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 LastValue = CDbl(useDKlower.lastvalueint)
-            Case clsDataKonfig.DataKonfigTyp.valNumeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 LastValue = useDKlower.lastvaluenumeric
             Case Else
                 Exit Sub
@@ -702,9 +702,9 @@ Public Class simonRangeSlider
         SliderValueLower = LastValueClamped
 
         Select Case useDKupper.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.valInteger
+            Case clsDataKonfig.DataKonfigTyp._Integer
                 LastValue = CDbl(useDKupper.lastvalueint)
-            Case clsDataKonfig.DataKonfigTyp.valNumeric
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 LastValue = useDKupper.lastvaluenumeric
             Case Else
                 Exit Sub
@@ -791,12 +791,12 @@ Public Class simonRangeSlider
     Private Sub PostDK(valueLower As Double, dkStartEnd As List(Of clsDataKonfig))
         For Each item As clsDataKonfig In dkStartEnd
             Select Case item.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.valInteger
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' CInt rounds half to even, so 2.5 sends 2 and 3.5 sends 4. Values outside
                     ' the Integer range raise an OverflowException.
                     Dim intValue As Integer = CInt(valueLower)
                     _WebsocketSender.PostDKToWebsocket(item, intValue.ToString, "")
-                Case clsDataKonfig.DataKonfigTyp.valNumeric
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     ' Numeric targets get the unrounded Double, while integer targets above
                     ' get the rounded value as text.
                     _WebsocketSender.PostDKToWebsocket(item, valueLower, "")

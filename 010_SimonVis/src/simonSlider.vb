@@ -69,10 +69,10 @@ Public Class simonSlider
         With _UpdateDataKonfig
             Dim updatedValue As Double = 0 ' Used to hold incoming value
             Select Case .valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Logik
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Logic, treat as int
                     updatedValue = .lastvalueint(True)
-                Case clsDataKonfig.DataKonfigTyp.Numerisch
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     updatedValue = .lastvaluenumeric(True)
                 Case Else
                     Exit Sub
@@ -233,11 +233,11 @@ Public Class simonSlider
         ' before _DataKonfigs is filled, so it is set whenever this loop has entries.
         For Each dk As clsDataKonfig In _DataKonfigs
             Select Case dk.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.Logik
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     ' Logic, treat as int
                     Dim newValueAsInt As Integer = CInt(newValue)
                     _WebsocketSender.PostDKToWebsocket(dk, newValueAsInt.ToString, "")
-                Case clsDataKonfig.DataKonfigTyp.Numerisch
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     _WebsocketSender.PostDKToWebsocket(dk, newValue, "")
             End Select
         Next

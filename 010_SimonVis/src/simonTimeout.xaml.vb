@@ -14,7 +14,7 @@ Public Class simonTimeout
 
     Dim _IdleResetTimer As System.Timers.Timer
     Dim _PeriodicResetTimer As System.Timers.Timer
-    Dim _DispatchTimer As New Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(1000)}
+    Dim _DispatchTimer As New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(1000)}
     Dim _TimeRemainingString As String = ""
     Dim _DateTimeForIdleElapse As Date = Date.MinValue
 
@@ -57,7 +57,7 @@ Public Class simonTimeout
             ' 43,200,000 ms (12 hours). Values above 35791 overflow the Integer product, and zero
             ' makes Interval throw.
             _PeriodicResetTimer.Interval = durationUntilPeriodicReset * 60 * 1000
-            _DispatchTimer = New Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(1000)}
+            _DispatchTimer = New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(1000)}
 
             Try
                 RemoveHandler _IdleResetTimer.Elapsed, AddressOf ResetTimerElapsed

@@ -105,9 +105,9 @@ Partial Public Class simonValueBar
         If _DataKonfig IsNot Nothing Then
             currentValue = 0
             Select Case _DataKonfig.valuetyp
-                Case clsDataKonfig.DataKonfigTyp.dktyp_int
+                Case clsDataKonfig.DataKonfigTyp._Integer
                     currentValue = _DataKonfig.lastvalueint(True, 1)
-                Case clsDataKonfig.DataKonfigTyp.dktyp_double
+                Case clsDataKonfig.DataKonfigTyp._Numeric
                     currentValue = _DataKonfig.lastvaluenumeric(True, 1)
                 Case Else
                     Exit Sub

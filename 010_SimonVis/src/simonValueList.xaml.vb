@@ -186,7 +186,7 @@ Partial Class simonValueList
                 text = "DataKonfig: " & TargetDataKonfigs
                 ' The mouse position is relative to this control and is converted to screen
                 ' coordinates for the popup.
-                Dim point As Windows.Point = PointToScreen(Input.Mouse.GetPosition(Me))
+                Dim point As System.Windows.Point = PointToScreen(Input.Mouse.GetPosition(Me))
 
                 ShowSimonInfoWithText(text, point)
             End If

@@ -11,7 +11,7 @@ Imports PelroVan.WPF.Helper
 ''' <summary>
 ''' zoomable border for inner content
 ''' </summary>
-<ContentProperty(NameOf(InnerContent))>
+<ContentProperty("InnerContent")>
 Partial Public Class simonZoom
 
 #Region "Fields"
@@ -159,6 +159,19 @@ Partial Public Class simonZoom
 #End Region 'ControlLevel
 
 #Region "DebugLevel"
+
+    ''' <summary>
+    ''' The context menu opens the debug window of the zoom gestures.
+    ''' </summary>
+    Public Overrides ReadOnly Property DefaultContextMenu As ContextMenu
+        Get
+            Dim debugItem As New MenuItem With {.Header = "Zoom debug"}
+            AddHandler debugItem.Click, AddressOf OpenZoomControlDebugMenu
+            Dim menu As New ContextMenu
+            menu.Items.Add(debugItem)
+            Return menu
+        End Get
+    End Property
 
     ''' <summary>
     ''' Adds a debug msg which is displayed in the debug window

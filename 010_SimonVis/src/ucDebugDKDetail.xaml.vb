@@ -86,7 +86,7 @@ Public Class ucDebugDKDetail
     ''' </summary>
     Public Event WantsToClose As EventHandler(Of WantsToCloseEventArgs)
 
-    Private Sub CloseButton_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
+    Private Sub CloseButton_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         RaiseWantsToClose()
     End Sub
 
@@ -101,7 +101,7 @@ Public Class ucDebugDKDetail
     ''' button. Turning JSON off leaves the formatted text until the next ValueChanged writes the
     ''' raw value.
     ''' </summary>
-    Private Sub Button_Click_Json(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub Button_Click_Json(sender As Object, e As System.Windows.RoutedEventArgs)
         If Me.XmlFormatActive = True Then
             Me.JsonButton.IsChecked = False
             Me.JsonFormatActive = False
@@ -116,7 +116,7 @@ Public Class ucDebugDKDetail
         End If
     End Sub
 
-    Private Sub Button_Click_Xml(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub Button_Click_Xml(sender As Object, e As System.Windows.RoutedEventArgs)
         If Me.JsonFormatActive = True Then
             Me.XmlButton.IsChecked = False
             Me.XmlFormatActive = False

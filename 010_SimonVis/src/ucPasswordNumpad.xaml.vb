@@ -27,7 +27,7 @@ Public Class ucPasswordNumpad
     End Sub
 #End Region
 
-    Private MyDispatcherTimer As Windows.Threading.DispatcherTimer = Nothing
+    Private MyDispatcherTimer As System.Windows.Threading.DispatcherTimer = Nothing
 
 #Region "Properties"
     ''' <summary>
@@ -99,12 +99,12 @@ Public Class ucPasswordNumpad
         End Set
     End Property
 
-    Private _displayColor As Windows.Media.Brush = Brushes.Black
-    Public Property displayColor() As Windows.Media.Brush
+    Private _displayColor As System.Windows.Media.Brush = Brushes.Black
+    Public Property displayColor() As System.Windows.Media.Brush
         Get
             Return _displayColor
         End Get
-        Set(value As Windows.Media.Brush)
+        Set(value As System.Windows.Media.Brush)
             _displayColor = value
             Me.NotifyPropertyChanged("displayColor")
         End Set
@@ -173,7 +173,7 @@ Public Class ucPasswordNumpad
     Private Sub StartRestartDispatcherTimer()
         Try
             If IsNothing(MyDispatcherTimer) Then
-                MyDispatcherTimer = New Windows.Threading.DispatcherTimer()
+                MyDispatcherTimer = New System.Windows.Threading.DispatcherTimer()
                 MyDispatcherTimer.Interval = New TimeSpan(0, 0, 2)
                 AddHandler MyDispatcherTimer.Tick, AddressOf MyDispatcherTimer_Tick
             Else

@@ -10,7 +10,7 @@ Public Class winEnterPasswordDialog
         _Cache = cache
     End Sub
 
-    Private Sub OK_Button_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub OK_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         CheckPasswords()
     End Sub
 
@@ -22,7 +22,7 @@ Public Class winEnterPasswordDialog
     ''' <summary>
     ''' DialogResult can only be set when the window was opened with ShowDialog.
     ''' </summary>
-    Private Sub Cancel_Button_Clicked(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub Cancel_Button_Clicked(sender As Object, e As System.Windows.RoutedEventArgs)
         DialogResult = False
         Me.Close()
     End Sub

@@ -23,7 +23,7 @@ Public Partial Class winNewVersionNotification
         Try
             ' UseShellExecute is needed in .NET 8 to open a URL in the default browser. Any
             ' failure to start it is ignored.
-            System.Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri) With {.UseShellExecute = True})
+            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri) With {.UseShellExecute = True})
         Catch ex As Exception
         End Try
         ' Marks the request as handled, so the Hyperlink does not attempt navigation itself.

@@ -105,7 +105,7 @@ Public Class winSimonTextChange
         If (dk Is Nothing) Then Return input
 
         Select Case dk.valuetyp
-            Case clsDataKonfig.DataKonfigTyp.Double
+            Case clsDataKonfig.DataKonfigTyp._Numeric
                 Dim value As Double = 0
                 ' Text that does not parse as a double in the current culture is sent unchanged;
                 ' under de-DE, "3,5" parses to 3.5.
