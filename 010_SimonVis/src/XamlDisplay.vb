@@ -35,10 +35,8 @@ Public Class XamlDisplay
 
     Private ReadOnly _Cache As clsCache
     Private ReadOnly _DialogService As ISimonDialogService
-    Private ReadOnly _IsMainDisplay As Boolean
     Private ReadOnly _OwnerWindow As Window
     Private ReadOnly _ShowDebugInformation As Boolean
-    Private ReadOnly _LoginInformation As clsSiMonLoginData
 
     Private _SchemaName As String
     Private _Replaces As String()
@@ -83,10 +81,8 @@ Public Class XamlDisplay
 
         _Cache = cache
         _DialogService = dialogService
-        _IsMainDisplay = isMainDisplay
         _OwnerWindow = ownerWindow
         _ShowDebugInformation = showDebugInformation
-        _LoginInformation = loginInformation
         _ShowExceptionNotification = showExceptionNotification
         _SchemaName = schemaName
         _Replaces = replaces
@@ -123,36 +119,6 @@ Public Class XamlDisplay
     End Sub
 
 #Region "Properties"
-
-    ''' <summary>
-    ''' The schema the display shows.
-    ''' </summary>
-    Public ReadOnly Property SchemaName As String
-        Get
-            Return _SchemaName
-        End Get
-    End Property
-
-    Public ReadOnly Property IsMainDisplay As Boolean
-        Get
-            Return _IsMainDisplay
-        End Get
-    End Property
-
-    Public ReadOnly Property LoginInformation As clsSiMonLoginData
-        Get
-            Return _LoginInformation
-        End Get
-    End Property
-
-    ''' <summary>
-    ''' The load problems, newest last.
-    ''' </summary>
-    Public ReadOnly Property Issues As ObservableCollection(Of LoggingHelper)
-        Get
-            Return _Issues
-        End Get
-    End Property
 
     Public Property ShowExceptionNotification As Boolean
         Get

@@ -61,7 +61,7 @@ Public Class simonSlider
     End Sub
 
     ''' <summary>
-    ''' Only Logik and Numerisch konfigs move the slider. Any other type leaves SliderValue
+    ''' Only _Integer and _Numeric konfigs move the slider. Any other type leaves SliderValue
     ''' unchanged.
     ''' </summary>
     Private Sub UpdateSliderValue()
@@ -229,7 +229,7 @@ Public Class simonSlider
         LogControl($"Sending value: {_LatestSliderValue}")
 
         ' Every parsed data konfig receives the value, not just the update konfig. Types other
-        ' than Logik and Numerisch are skipped. _WebsocketSender is assigned in Control_Loaded
+        ' than _Integer and _Numeric are skipped. _WebsocketSender is assigned in Control_Loaded
         ' before _DataKonfigs is filled, so it is set whenever this loop has entries.
         For Each dk As clsDataKonfig In _DataKonfigs
             Select Case dk.valuetyp
