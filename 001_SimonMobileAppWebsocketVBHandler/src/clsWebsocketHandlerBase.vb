@@ -85,6 +85,9 @@ Public MustInherit Class clsWebsocketHandlerBase
         ' constructor body, so the override must build its dictionary without relying on derived
         ' instance fields.
         _AvailableHandler = GetRequestHandler()
+        ' The host's answer to a saved password change releases SendSaveRequestAndWaitForAnswer,
+        ' unless the host refused it ("false").
+        _AvailableHandler.TryAdd(clsCacheBase.WebsocketMessageType.SHORTTIMECHANGEPW.GetEnumDescription().ToLower(), Sub(args) If TryReadData(args.DataItem, "d") <> "false" Then _Messenger.Send(New IncreaseImportCountMessage()))
 
 
         AddHandler _Socket.TextReceived, AddressOf Socket_TextReceived

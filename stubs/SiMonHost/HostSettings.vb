@@ -3,8 +3,8 @@ Imports SiMon_Classes
 
 ''' <summary>
 ''' Settings of the host stand-in (hostsettings.json): the port it listens on, the router it
-''' registers at, its demo users and the data points, images and schemas it serves. The data
-''' points are written as the websocket sends them (clsDataKonfig as JSON).
+''' registers at, its version, its demo users and the data points, images and schemas it serves.
+''' The data points are written as the websocket sends them (clsDataKonfig as JSON).
 ''' </summary>
 Public Class HostSettings
 
@@ -15,6 +15,10 @@ Public Class HostSettings
     Public Property RouterUrl As String = ""
     Public Property RouterPort As Integer = 80
     Public Property Network As String = ""
+    ''' <summary>
+    ''' The host version REQUESTVERSION answers; the viewer expects "1.0.0".
+    ''' </summary>
+    Public Property Version As String = ""
     Public Property Users As New List(Of HostUser)
     Public Property DataKonfigs As New List(Of clsDataKonfig)
     Public Property Images As New List(Of clsBilder)

@@ -18,9 +18,11 @@ Imports MessageType = SiMon_Classes.clsCacheBase.WebsocketMessageType
 ''' <summary>
 ''' Listens on 127.0.0.1 for viewers (channel "simon") and can register at a router as the host of
 ''' its network through clsRouterLogin. It answers userlogin against its user list with
-''' "1|schema|tag" or "false", the init request with its data points ("datenpunkte"), images
-''' and schemas ("schemas"), GetDKs with the data points, REQUESTVIEWERXAMLS with the schemas,
-''' GetBinaries with the images ("bilder"), GetDKValue with the values it recorded ("d"), takes
+''' "1|schema|tag" or "false", the init request with its data points ("datenpunkte"), images,
+''' schemas ("schemas"), network ("xnsystem", tdb) and users ("user"), GetDKs with the data points,
+''' REQUESTVIEWERXAMLS with the schemas, GetBinaries with the images ("bilder"), GetDKValue and
+''' GetValue with the values it recorded ("d"), GETLIMITEDVALUELIST with the latest of them ("d"),
+''' REQUESTVERSION with its settings' version ("d"), takes
 ''' PostDK/PostDKBase64 and pushes the new value to every viewer as RealTimeDK(Base64), answers
 ''' readDK with a push of each value, reloads on ReloadHost and then pushes "@OnStartUp" = 1, and
 ''' saves a password change (SHORTTIMECHANGEPW). Answers carry the request's "m", "c_id" and
@@ -113,6 +115,8 @@ Public Class HostStandIn
             answer("datenpunkte") = Compress(_DataKonfigs.Values)
             answer("bilder") = Compress(_Settings.Images.Select(Function(x) New clsBilder With {.ID = x.ID, .Orgname = x.Orgname}))
             answer("schemas") = Compress(_Settings.Schemas)
+            answer("xnsystem") = Compress({New clsXNSystem With {.ID = 1, .BEZ = "tdb", .WERTTEXT = _Settings.Network}})
+            answer("user") = Compress(_Settings.Users.Select(Function(x, i) New clsUser With {.ID = i + 1, .Benutzername = x.Username}))
         ElseIf IsMessage(method, MessageType.REQUESTVIEWERXAMLS) Then
             answer("schemas") = Compress(_Settings.Schemas)
         ElseIf IsMessage(method, MessageType.GetDKs) Then
@@ -120,14 +124,18 @@ Public Class HostStandIn
         ElseIf IsMessage(method, MessageType.GetBinaries) Then
             Dim ids = value.Split("|"c)
             answer("bilder") = Compress(_Settings.Images.Where(Function(x) ids.Contains(x.ID.ToString())))
-        ElseIf IsMessage(method, MessageType.GetDKValue) Then
+        ElseIf IsMessage(method, MessageType.GetDKValue) OrElse IsMessage(method, MessageType.GetValue) Then
             ' "dk|from|to", dates as the websocket writes them
             Dim parts = value.Split("|"c)
-            Dim history As ConcurrentQueue(Of clsValueDate) = Nothing
-            _History.TryGetValue(parts(0), history)
             Dim fromDate = parts(1).FromWebsocketToDateTime(Date.MinValue).Value
             Dim toDate = parts(2).FromWebsocketToDateTime(Date.MaxValue).Value
-            answer("d") = Compress(If(history, New ConcurrentQueue(Of clsValueDate)).Where(Function(x) x.Datum >= fromDate AndAlso x.Datum <= toDate))
+            answer("d") = Compress(Recorded(parts(0)).Where(Function(x) x.Datum >= fromDate AndAlso x.Datum <= toDate))
+        ElseIf IsMessage(method, MessageType.GETLIMITEDVALUELIST) Then
+            ' "dk|count": the latest recorded values, newest first
+            Dim parts = value.Split("|"c)
+            answer("d") = Compress(Recorded(parts(0)).Reverse().Take(CInt(parts(1))).Select(Function(x) New clsWertMig With {.Wert = x.WertAsString, .Datum = x.Datum}))
+        ElseIf IsMessage(method, MessageType.REQUESTVERSION) Then
+            answer("d") = _Settings.Version
         ElseIf IsMessage(method, MessageType.PostDK) Then
             ' "dk|value" or "dk|value|time"
             Dim parts = request.Value(Of String)("d").Split("|"c)
@@ -157,6 +165,12 @@ Public Class HostStandIn
         End If
         reply(answer)
     End Sub
+
+    Private Function Recorded(sName As String) As IEnumerable(Of clsValueDate)
+        Dim history As ConcurrentQueue(Of clsValueDate) = Nothing
+        _History.TryGetValue(sName, history)
+        Return If(history, Enumerable.Empty(Of clsValueDate)())
+    End Function
 
     Private Function FindUser(username As String) As HostUser
         Return _Settings.Users.FirstOrDefault(Function(x) String.Equals(x.Username, username, StringComparison.OrdinalIgnoreCase))

@@ -14,6 +14,9 @@ using WebSockets.Common.Punchthrough;
 using WebSockets.Server;
 using Xunit;
 
+// Router and login timeouts are short; tests running side by side would starve the socket threads.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace CSharpTests
 {
     /// <summary>
@@ -220,7 +223,7 @@ namespace CSharpTests
             public IService CreateInstance(ConnectionDetails connectionDetails)
             {
                 IService service = _factory.CreateInstance(connectionDetails);
-                if (service is SiMonRouterWebSocketService router) { router.IdleTimerTimeout = 300; }
+                if (service is SiMonRouterWebSocketService router) { router.IdleTimerTimeout = 1000; }
                 return service;
             }
         }

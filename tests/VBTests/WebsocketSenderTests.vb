@@ -66,6 +66,8 @@ Public Class WebsocketSenderTests
             Assert.True(Await viewer.Sender.SendInitRequestAndWaitForAnswerAsync(CancellationToken.None, 5))
             Assert.True(viewer.Sender.SendSaveRequestAndWaitForAnswer(MessageType.SHORTTIMECHANGEPW, "alice|simonsplit|pw-new", CancellationToken.None, 5))
             Assert.True(viewer.Sender.CheckLoginDataAndWaitForAnswer("alice", "pw-new", CancellationToken.None, 5))
+            ' A change the host refuses is no save: the wait ends by its time.
+            Assert.False(viewer.Sender.SendSaveRequestAndWaitForAnswer(MessageType.SHORTTIMECHANGEPW, "nobody|simonsplit|pw", CancellationToken.None, 1))
 
             viewer.Cache.xNetDKOnStartUp = viewer.Cache.NewDKCacheDictionary("@OnStartUp")
             Dim watch = Stopwatch.StartNew()
@@ -120,8 +122,7 @@ Public Class WebsocketSenderTests
                 {"realtimedkbase64", AddressOf RealTimeDKBase64},
                 {"getdks", AddressOf HandleRequestDKsComp},
                 {"getbinaries", Sub(args) Answer(args, TryReadDataDecompressAndDeserialize(Of List(Of clsBilder))(args.DataItem, "bilder"))},
-                {"getdkvalue", Sub(args) Answer(args, New ConcurrentQueue(Of clsValueDate)(TryReadDataDecompressAndDeserialize(Of List(Of clsValueDate))(args.DataItem, "d")))},
-                {"shorttimechangepw", Sub(args) _Messenger.Send(New IncreaseImportCountMessage())}}
+                {"getdkvalue", Sub(args) Answer(args, New ConcurrentQueue(Of clsValueDate)(TryReadDataDecompressAndDeserialize(Of List(Of clsValueDate))(args.DataItem, "d")))}}
         End Function
 
         Protected Overrides Sub OnInitRequestDone(sender As Object, e As clsWebsocketRequestArgs)
