@@ -327,6 +327,9 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
         _BackNavigationStack.RemoveAt(_BackNavigationStack.Count - 1);
     }
     
+    private void BusyControl_Cancelled(object? sender, EventArgs e)
+        => (DataContext as OnlineOrOfflineSelectionViewModel)?.CancelBusy();
+
     private void Window_Closed(object sender, EventArgs e)
     {
     }

@@ -139,9 +139,10 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
                 continue;
             }
 
-            // A new token source is made and disposed on each pass, so the cancel callback handed
-            // to the overlay always targets the current delay.
-            using var tokenSource = new CancellationTokenSource();
+            // A new token source is made on each pass, so the cancel callback handed to the overlay
+            // targets the current delay. It is not disposed: the overlay may still call it while
+            // the next health check runs.
+            var tokenSource = new CancellationTokenSource();
             var token = tokenSource.Token;
             await ShowBusy(true, "Waiting for database to get ready", () => tokenSource.Cancel());
 

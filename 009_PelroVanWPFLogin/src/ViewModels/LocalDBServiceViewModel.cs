@@ -98,12 +98,12 @@ public partial class LocalDBServiceViewModel : OfflineHostParameterViewModel
             DBUserH = DBHUser,
         };
 
-        // For MSSQLServer the port is appended to the name with a comma, e.g. name "Db" and port
-        // 1433 give "Db,1433".
+        // For MSSQLServer the port is appended to the server with a comma, e.g. server "localhost"
+        // and port 1433 give "localhost,1433", as the Docker container's settings name it.
         if (DBType == enumDBType.MSSQLServer)
         {
-            iniData.DBNameC = $"{iniData.DBNameC},{DBCPort.ToString()}";
-            iniData.DBNameH = $"{iniData.DBNameH},{DBHPort.ToString()}";
+            iniData.DBServerC = $"{iniData.DBServerC},{DBCPort.ToString()}";
+            iniData.DBServerH = $"{iniData.DBServerH},{DBHPort.ToString()}";
         }
         var result = new clsIniOutput(iniData);
 

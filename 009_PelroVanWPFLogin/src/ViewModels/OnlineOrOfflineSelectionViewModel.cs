@@ -46,6 +46,8 @@ namespace PelroVan.WPF.Login.ViewModels
 
         [ObservableProperty] private bool _IsCurrentlyBusy = false;
         [ObservableProperty] private bool _IsToastVisible = false;
+        [ObservableProperty] private bool _AllowCancel = false;
+        private Action? _BusyCancelAction;
         #endregion
         #region Filter
         [ObservableProperty]
@@ -372,12 +374,23 @@ namespace PelroVan.WPF.Login.ViewModels
         #region Messages
         private void HandleBusyMessage(object recipient, BusyMessage message)
         {
-            void ChangeBusy() => SetBusy(message.IsBusy, message.Message);
+            void ChangeBusy()
+            {
+                SetBusy(message.IsBusy, message.Message);
+                // The overlay offers cancelling only while the busy message carries a cancel action.
+                AllowCancel = message.IsBusy && message.CanBeCancelled;
+                _BusyCancelAction = AllowCancel ? message.CancelAction : null;
+            }
 
             // Messages can arrive from any thread, so the bound properties are only changed on the
             // UI thread.
             _DispatcherService.Invoke(ChangeBusy);
         }
+
+        /// <summary>
+        /// Runs the cancel action of the current busy message, when the user cancels the overlay.
+        /// </summary>
+        public void CancelBusy() => _BusyCancelAction?.Invoke();
 
         private void HandleToastMessage(object recipient, ToastMessage message)
         {
