@@ -223,6 +223,9 @@ namespace PelroVan.WPF.Controls
 
         public BindableAvalonEditor()
         {
+            // Registers the highlighting definitions on the first editor, so that
+            // SetEditorSyntaxHighlighting finds them without a call to Initialiser.Initialise.
+            InitialiseResources();
             SearchPanel.Install(this.TextArea);
 
             this.PreviewMouseWheel += this.BindableAvalonEditor_PreviewMouseWheel;

@@ -66,9 +66,11 @@ namespace PelroVan.WPF.Controls
         #endregion
 
         #region Constructor
-        public TextDifferenceControl()
+        /// <summary>
+        /// Used by XAML; it sets up the sorted difference list like the other constructor.
+        /// </summary>
+        public TextDifferenceControl() : this(null, null)
         {
-            InitializeComponent();
         }
 
 

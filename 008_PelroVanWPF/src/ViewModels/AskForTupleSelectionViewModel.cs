@@ -68,8 +68,8 @@ namespace PelroVan.WPF.ViewModels
 
         public AskForTupleSelectionViewModel()
         {
-            // Both views wrap these exact list instances, so the lists must be changed in place.
-            // Assigning new lists through the setters would leave the views showing the old ones.
+            // Both views wrap these list instances; the lists are changed in place, and a new
+            // SelectedItems list (the view's Add button assigns one) gets a view of its own below.
             SelectableItemsView = CollectionViewSource.GetDefaultView(SelectableItems);
             SelectableItemsView.Filter = SelectableItemsFilter;
             SelectedItemsView = CollectionViewSource.GetDefaultView(SelectedItems);
@@ -83,6 +83,11 @@ namespace PelroVan.WPF.ViewModels
             // after this refresh.
             if (e.PropertyName.Equals("StringFilter")) 
             {
+                SelectableItemsView.Refresh();
+            }
+            else if (e.PropertyName.Equals(nameof(SelectedItems)))
+            {
+                SelectedItemsView = CollectionViewSource.GetDefaultView(SelectedItems);
                 SelectableItemsView.Refresh();
             }
         }

@@ -45,6 +45,8 @@ public partial class DataKonfigDiagramWindow : MetroWindow
         vm.LoadPlot();
 
         DataContext = vm;
+        // Stops the redraw timer and the value handlers of the live chart when the window closes.
+        Closed += (_, _) => vm.CleanUp();
     }
     #endregion
 }

@@ -62,9 +62,13 @@ namespace PelroVan.WPF.Controls.Json
             set => SetValue(JsonItemProperty, value);
         }
 
+        /// <summary>
+        /// A JsonItem set after loading, such as one that arrives through a binding, is shown at
+        /// once; before loading, Loaded shows it.
+        /// </summary>
         private static void JsonItemPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-
+            if (d is JsonViewer { IsLoaded: true } jsonViewer) jsonViewer.Load();
         }
 
         #endregion
