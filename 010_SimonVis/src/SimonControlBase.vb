@@ -40,7 +40,7 @@ Public Class SimonControlBase
 
     Public Shared ReadOnly CacheInstanceProperty As DependencyProperty =
         DependencyProperty.RegisterAttached("CacheInstance", GetType(clsCache), GetType(SimonControlBase),
-            New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.Inherits))
+            New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.Inherits, AddressOf CacheInstanceChanged))
 
     Public Shared ReadOnly DialogServiceProperty As DependencyProperty =
         DependencyProperty.RegisterAttached("DialogService", GetType(ISimonDialogService), GetType(SimonControlBase),
@@ -75,13 +75,21 @@ Public Class SimonControlBase
     End Function
 
     ''' <summary>
-    ''' The cache of the viewer that shows this control.
+    ''' The cache of the viewer that shows this control, kept in a field when it reaches the
+    ''' control: the host's answers (a diagram's values) are handled on the websocket's thread,
+    ''' where the dependency property cannot be read.
     ''' </summary>
     Public ReadOnly Property CacheInstance As clsCache
         Get
-            Return GetCacheInstance(Me)
+            Return _CacheInstance
         End Get
     End Property
+    Private _CacheInstance As clsCache
+
+    Private Shared Sub CacheInstanceChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim control = TryCast(d, SimonControlBase)
+        If control IsNot Nothing Then control._CacheInstance = CType(e.NewValue, clsCache)
+    End Sub
 
     Public ReadOnly Property DialogService As ISimonDialogService
         Get

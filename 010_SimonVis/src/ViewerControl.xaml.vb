@@ -638,10 +638,13 @@ Public Class ViewerControl
             Dim newValue As String = CType(sender, clsDataKonfig).LastValue
             If Not String.IsNullOrWhiteSpace(newValue) Then
                 ' Hiding first makes the visibility change fire again, so a new message shows even
-                ' while a toast is already visible.
-                Status_ToastControl.IsToastVisible = False
-                Status_ToastControl.ToastMessage = newValue
-                Status_ToastControl.IsToastVisible = True
+                ' while a toast is already visible. A value the host pushes arrives on the
+                ' websocket's thread, so the toast is set on the control's own.
+                Dispatcher.InvokeAsync(Sub()
+                                           Status_ToastControl.IsToastVisible = False
+                                           Status_ToastControl.ToastMessage = newValue
+                                           Status_ToastControl.IsToastVisible = True
+                                       End Sub)
             End If
         End If
     End Sub

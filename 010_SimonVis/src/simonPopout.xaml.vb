@@ -200,6 +200,13 @@ Public Class simonPopout
 
     Private Sub Control_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
 
+        ' Ctrl+click shows the control's settings, as on the other simon controls.
+        If Keyboard.IsKeyDown(Key.LeftCtrl) OrElse Keyboard.IsKeyDown(Key.RightCtrl) Then
+            ShowControlInfo()
+            e.Handled = True
+            Return
+        End If
+
         ' Login data is built at input time, so it picks up the current LoginNames and
         ' DisplayInput. No login check is made on this path; the data travels in the event args.
         Dim li As New clsSiMonLoginData(Me.LoginNames, CacheInstance, DialogService, Me.DisplayInput, AddressOf RaiseUnsuccessfulLogin)
