@@ -53,7 +53,7 @@ namespace OxyPlot.Wpf
 
         public void InvalidatePlot(bool updateData = true)
         {
-            if (Model is IPlotModel model) model.Update(updateData);
+            if (_AttachedModel is IPlotModel model) model.Update(updateData);
             Dispatcher.InvokeAsync(InvalidateVisual);
         }
 
