@@ -1,5 +1,6 @@
 using System.Globalization;
 using System.Windows;
+using CommunityToolkit.Mvvm.DependencyInjection;
 using CommunityToolkit.Mvvm.Messaging;
 using MahApps.Metro.Controls;
 using Microsoft.Extensions.Configuration;
@@ -7,6 +8,7 @@ using Microsoft.Extensions.DependencyInjection;
 using PelroVan.WPF.Login;
 using PelroVan.WPF.Login.Enums;
 using PelroVan.WPF.Services;
+using PelroVan.WPF.Windows;
 using SiMon_Classes;
 using SiMon_Common.Interfaces.Services;
 using SiMon_Common.Services;
@@ -18,7 +20,8 @@ namespace ClientExample;
 
 /// <summary>
 /// Opens the online/offline selection; after an online login it shows the viewer with the login's
-/// socket, start schema and user tag, and ends when the viewer's window closes.
+/// socket, start schema and user tag, after an offline selection the local host window; it ends
+/// when that window closes.
 /// </summary>
 public partial class App : Application
 {
@@ -34,22 +37,36 @@ public partial class App : Application
             .AddCommandLine(e.Args)
             .Build();
 
-        // The services the selection window takes from its caller.
+        // The services the selection window takes from its caller; the local host window takes the
+        // messenger from Ioc.Default.
         var localStorage = new DefaultLocalStorageService(new DefaultCredentialService(new WindowsCredentialHandler()));
         var services = new ServiceCollection()
             .AddSingleton<IHostInstanceBuilder, HostInstanceBuilderStandIn>()
             .AddSingleton<IMsSqlDockerDatabaseService>(new MsSqlDockerDatabaseService(new DockerService(), localStorage))
             .AddSingleton<IConfiguration>(configuration)
+            .AddSingleton<IMessenger>(WeakReferenceMessenger.Default)
             .BuildServiceProvider();
+        Ioc.Default.ConfigureServices(services);
 
         var selection = new OnlineOrOfflineSelectionWindow(services, initCulture: culture);
         selection.ShowDialog();
 
+        if (selection.DialogResult == OnlineOrOfflineResult.Offline)
+        {
+            var offline = await selection.OfflineHostStartupParameterTask;
+            var localHost = new LocalHostWindow(offline, initCulture: culture);
+            localHost.Closed += async (_, _) =>
+            {
+                await offline.HostInstance.StopHostAndWaitForFinish();
+                Shutdown();
+            };
+            localHost.Show();
+            return;
+        }
+
         var login = selection.OnlineLoginAttemptResult;
         if (selection.DialogResult != OnlineOrOfflineResult.Online || login is not { WasSuccessful: true })
         {
-            if (selection.DialogResult == OnlineOrOfflineResult.Offline)
-                MessageBox.Show("The offline host is not part of this example.", "SiMon client");
             Shutdown();
             return;
         }

@@ -1,7 +1,7 @@
 // Stand-in for the host instance builder that the program using the login library hands in. The
 // real builder starts a local SiMon host (the monitoring server with its database), which is not
-// part of this repository; this one keeps the settings it is given and refuses to build a host, so
-// the offline choices of the selection window end with a message instead of a local host.
+// part of this repository; this one keeps the settings it is given and builds a HostInstanceStandIn
+// from them.
 
 using SiMon_Classes;
 using SiMon_Host.Instance;
@@ -28,6 +28,5 @@ public class HostInstanceBuilderStandIn : IHostInstanceBuilder
     {
     }
 
-    public IHostInstance BuildHostInstance() =>
-        throw new NotSupportedException("The SiMon host is not part of this example; log in to a running host instead.");
+    public IHostInstance BuildHostInstance() => new HostInstanceStandIn(DatabaseSettings!, StartupSettings!);
 }
