@@ -2,9 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Runtime.CompilerServices
 Imports System.Text
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -20,14 +18,6 @@ Public Module modWebsocket
         Dim token As JToken = Nothing
         If dataItem Is Nothing OrElse Not dataItem.TryGetValue(dataIdentifier, token) OrElse token Is Nothing Then Return Nothing
         Return token.ToString()
-    End Function
-
-    ''' <summary>
-    ''' Decodes a Base64 field, the pair of SiMonWebSocketJObjectHelpers.ToBase64 (same encoding).
-    ''' </summary>
-    <Extension>
-    Public Function FromBase64(value As String) As String
-        Return Encoding.Default.GetString(Convert.FromBase64String(value))
     End Function
 
     Public Function CompressString(text As String) As String
@@ -54,7 +44,7 @@ Public Module modWebsocket
     Public Function TryReadDataDecompressAndDeserialize(Of TOut)(dataItem As JObject, dataIdentifier As String) As TOut
         Dim data = TryReadData(dataItem, dataIdentifier)
         If String.IsNullOrEmpty(data) Then Return Nothing
-        Return JsonConvert.DeserializeObject(Of TOut)(DecompressString(data))
+        Return DeserializeJson(Of TOut)(DecompressString(data))
     End Function
 
     Public Sub UpdateCollectionIfKeyExists(Of T)(targetCollection As ObservableCollection(Of T), dataObject As JObject, dataIdentifier As String, Optional logger As ILogger = Nothing)
@@ -76,16 +66,13 @@ Public Module modWebsocket
     End Sub
 
     Public Sub UpdateCollectionIfKeyExists(targetCollection As ConcurrentDictionary(Of String, clsDataKonfig), dataObject As JObject, dataIdentifier As String, Optional logger As ILogger = Nothing, Optional isSecondDictionary As Boolean = False)
+        UpdateCollectionIfKeyExists(targetCollection, dataObject, dataIdentifier, ToLoggingAction(logger), isSecondDictionary)
+    End Sub
+
+    Public Sub UpdateCollectionIfKeyExists(targetCollection As ConcurrentDictionary(Of String, clsDataKonfig), dataObject As JObject, dataIdentifier As String, loggingAction As Action(Of String), Optional isSecondDictionary As Boolean = False)
         Dim source = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(dataObject, dataIdentifier)
         If source Is Nothing Then Return
         UpdateMyCollection(targetCollection, source, isSecondDictionary)
-        logger?.LogInfo($"{dataIdentifier}: {source.Count} items")
-    End Sub
-
-    Public Sub UpdateCollectionIfKeyExists(targetCollection As ConcurrentDictionary(Of String, clsDataKonfig), dataObject As JObject, dataIdentifier As String, loggingAction As Action(Of String))
-        Dim source = TryReadDataDecompressAndDeserialize(Of ObservableCollection(Of clsDataKonfig))(dataObject, dataIdentifier)
-        If source Is Nothing Then Return
-        UpdateMyCollection(targetCollection, source)
         loggingAction?.Invoke($"{dataIdentifier}: {source.Count} items")
     End Sub
 

@@ -142,7 +142,7 @@ Public Class HostStandIn
             SetValue(parts(0), parts(1), If(parts.Length > 2, parts(2).FromWebsocketToDateTime(), Nothing))
             Return
         ElseIf String.Equals(method, "PostDKBase64", StringComparison.OrdinalIgnoreCase) Then
-            SetValue(request.Value(Of String)("dk"), request.Value(Of String)("d").FromBase64(), request.Value(Of Date?)("dt"))
+            SetValue(request.Value(Of String)("dk"), SiMonWebSocketJObjectHelpers.FromBase64(request.Value(Of String)("d")), request.Value(Of Date?)("dt"))
             Return
         ElseIf IsMessage(method, MessageType.readDK) Then
             For Each dk In _DataKonfigs.Values
@@ -211,13 +211,13 @@ Public Class HostStandIn
     Private Sub LoadDataKonfigs()
         _DataKonfigs.Clear()
         For Each dk In _Settings.DataKonfigs
-            Dim copy = JsonConvert.DeserializeObject(Of clsDataKonfig)(JsonConvert.SerializeObject(dk))
+            Dim copy = DeserializeJson(Of clsDataKonfig)(Serialize(dk))
             _DataKonfigs(copy.sName) = copy
         Next
     End Sub
 
     Private Shared Function Compress(Of T)(items As IEnumerable(Of T)) As String
-        Return modWebsocket.CompressString(JsonConvert.SerializeObject(items.ToList()))
+        Return modWebsocket.CompressString(Serialize(items.ToList()))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

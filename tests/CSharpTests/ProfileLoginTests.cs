@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading.Tasks;
 using Simon_MobileAppWebsocketVBHandler;
 using SiMon_Classes;
@@ -22,10 +20,7 @@ namespace CSharpTests
     {
         public HostStandInFixture()
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            Port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
+            Port = RouterTests.FreePort();
             var settings = new HostSettings { Port = Port };
             settings.Users.Add(new HostUser { Username = "demo", Password = "demo", StartupSchema = "Main", XamlTag = "demo" });
             Host = new HostStandIn(settings);

@@ -27,7 +27,7 @@ namespace CSharpTests
     {
         private static readonly WebSocketLogger Logger = new WebSocketLogger();
 
-        private static int FreePort()
+        internal static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();

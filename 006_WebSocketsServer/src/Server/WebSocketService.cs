@@ -23,7 +23,6 @@ namespace WebSockets.Server
         private readonly string _header;
         private readonly bool _noDelay;
         private Timer _idleTimer;
-        private int _idleTimerTimeout;
 
         public string Network { get; set; }
         public bool IsHost { get; set; }
@@ -48,18 +47,10 @@ namespace WebSockets.Server
         public static event EventHandler<TextEventArgs> MyReceived;
 
         /// <summary>
-        /// Idle time in ms after which <see cref="OnIdleTimer"/> is raised; 0 (the default) for none. A service
+        /// Idle time in ms after which <see cref="OnIdleTimer"/> is raised, set before Respond; 0 (the default) for none. A service
         /// with an idle timer stays until it is raised, one without ends when its connection ends.
         /// </summary>
-        public int IdleTimerTimeout
-        {
-            get => _idleTimerTimeout;
-            set
-            {
-                _idleTimerTimeout = value;
-                if (_idleTimer != null) { _idleTimer.Interval = value; }
-            }
-        }
+        public int IdleTimerTimeout { get; set; }
 
         public WebSocketService(Stream stream, TcpClient tcpClient, string header, bool noDelay, IWebSocketLogger logger)
             : base(logger)
@@ -104,9 +95,9 @@ namespace WebSockets.Server
                 return;
             }
             PerformHandshake(stream, false);
-            if (_idleTimerTimeout > 0)
+            if (IdleTimerTimeout > 0)
             {
-                _idleTimer = new Timer(_idleTimerTimeout) { AutoReset = false };
+                _idleTimer = new Timer(IdleTimerTimeout) { AutoReset = false };
                 _idleTimer.Elapsed += (sender, e) => OnIdleTimer?.Invoke(this, e);
                 _idleTimer.Start();
             }
