@@ -100,7 +100,7 @@ public partial class LocalDBServiceViewModel : OfflineHostParameterViewModel
 
         // For MSSQLServer the port is appended to the server with a comma, e.g. server "localhost"
         // and port 1433 give "localhost,1433", as the Docker container's settings name it.
-        if (DBType == enumDBType.MSSQLServer)
+        if (DBType == enumDBType.sqlserver)
         {
             iniData.DBServerC = $"{iniData.DBServerC},{DBCPort.ToString()}";
             iniData.DBServerH = $"{iniData.DBServerH},{DBHPort.ToString()}";

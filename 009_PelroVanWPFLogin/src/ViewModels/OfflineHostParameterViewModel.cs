@@ -47,7 +47,7 @@ public abstract partial class OfflineHostParameterViewModel : ObservableObject, 
         // Lists every enumDBType value, but the filter below leaves only Firebase and MSSQL
         // selectable in the view.
         SupportedDatabaseTypes = CollectionViewSource.GetDefaultView(Enum.GetValues<enumDBType>());
-        SupportedDatabaseTypes.Filter = x => x is enumDBType d && (d == enumDBType.Firebase || d == enumDBType.MSSQL);
+        SupportedDatabaseTypes.Filter = x => x is enumDBType d && (d == enumDBType.firebird || d == enumDBType.sqlserver);
     }
 
     #region Constants
@@ -327,8 +327,8 @@ public abstract partial class OfflineHostParameterViewModel : ObservableObject, 
     {
         int port = value switch
         {
-            enumDBType.Firebase => 3050,
-            enumDBType.MSSQL => 1433,
+            enumDBType.firebird => 3050,
+            enumDBType.sqlserver => 1433,
             _ => 0
         };
         return port;
