@@ -1,19 +1,23 @@
 using SiMon_Classes;
-using System.Diagnostics.CodeAnalysis;
+using System;
 
-namespace SiMon_Common.Interfaces.Services;
-
-/// <summary>
-/// Service for reading and storing credentials for host profile
-/// </summary>
-public interface ICredentialService
+namespace SiMon_Common.Interfaces.Services
 {
-    void WriteCredentials(clsUserProfile profile, string password);
-    bool TryReadCredentials(clsUserProfile profile, [NotNullWhen(true)] out string? password);
     /// <summary>
-    /// Attempts to return stored credentials, null when none are stored.
+    /// Service for reading and storing credentials for host profile
     /// </summary>
-    string? ReadCredentials(clsUserProfile profile);
-    void RemoveStoredCredentials(clsUserProfile profile);
-    void RemoveStoredCredentials();
+    public interface ICredentialService
+    {
+        void WriteCredentials(clsUserProfile profile, string password);
+        bool TryReadCredentials(clsUserProfile profile, out string? password);
+        /// <summary>
+        /// Attempts to return stored credentials
+        /// </summary>
+        /// <param name="profile"></param>
+        /// <returns></returns>
+        /// <exception cref="ArgumentNullException"></exception>
+        string ReadCredentials(clsUserProfile profile);
+        void RemoveStoredCredentials(clsUserProfile profile);
+        void RemoveStoredCredentials();
+    }
 }
