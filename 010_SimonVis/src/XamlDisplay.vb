@@ -448,7 +448,7 @@ Public Class XamlDisplay
     ''' Loads a schema into the element of the display named targetGrid (a panel, content control
     ''' or decorator), or into the whole display when there is none by that name.
     ''' </summary>
-    Public Sub NavigateTo(schemaName As String, targetGrid As String, replaces As String())
+    Private Sub NavigateTo(schemaName As String, targetGrid As String, replaces As String())
         Dim root = TryCast(_ContentHost.Content, FrameworkElement)
         Dim target As DependencyObject = Nothing
         If root IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(targetGrid) Then

@@ -15,8 +15,6 @@ namespace ICSharpCode.AvalonEdit.Highlighting
         string Name { get; }
 
         IEnumerable<HighlightingColor> NamedHighlightingColors { get; }
-
-        HighlightingColor GetNamedColor(string name);
     }
 
     public interface IHighlightingDefinitionReferenceResolver
@@ -68,8 +66,6 @@ namespace ICSharpCode.AvalonEdit.Highlighting
         public string Name { get; }
 
         public IEnumerable<HighlightingColor> NamedHighlightingColors => _Colors;
-
-        public HighlightingColor GetNamedColor(string name) => _Colors.FirstOrDefault(color => color.Name == name);
 
         public override string ToString() => Name;
     }

@@ -14,9 +14,6 @@ namespace ICSharpCode.AvalonEdit
 {
     public class TextEditorOptions
     {
-        public bool ConvertTabsToSpaces { get; set; }
-
-        public int IndentationSize { get; set; } = 4;
     }
 
     /// <summary>A place in the text as line and column, both counted from 1.</summary>
@@ -39,7 +36,7 @@ namespace ICSharpCode.AvalonEdit
             nameof(Document), typeof(TextDocument), typeof(TextEditor), new PropertyMetadata(null, OnDocumentChanged));
 
         public static readonly DependencyProperty OptionsProperty = DependencyProperty.Register(
-            nameof(Options), typeof(TextEditorOptions), typeof(TextEditor), new PropertyMetadata(null, OnOptionsChanged));
+            nameof(Options), typeof(TextEditorOptions), typeof(TextEditor), new PropertyMetadata(null));
 
         public static readonly DependencyProperty SyntaxHighlightingProperty = DependencyProperty.Register(
             nameof(SyntaxHighlighting), typeof(IHighlightingDefinition), typeof(TextEditor), new PropertyMetadata(null));
@@ -135,8 +132,5 @@ namespace ICSharpCode.AvalonEdit
             if (e.NewValue is TextDocument newDocument) newDocument.TextChanged += editor.OnDocumentTextChanged;
             editor.OnTextChanged(EventArgs.Empty);
         }
-
-        private static void OnOptionsChanged(DependencyObject d, DependencyPropertyChangedEventArgs e) =>
-            ((TextEditor)d).TextArea.Options = (TextEditorOptions)e.NewValue ?? new TextEditorOptions();
     }
 }

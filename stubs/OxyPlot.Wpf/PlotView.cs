@@ -16,9 +16,6 @@ namespace OxyPlot.Wpf
         public static readonly DependencyProperty ModelProperty = DependencyProperty.Register(
             nameof(Model), typeof(PlotModel), typeof(PlotView), new PropertyMetadata(null, OnModelChanged));
 
-        public static readonly DependencyProperty ControllerProperty = DependencyProperty.Register(
-            nameof(Controller), typeof(IPlotController), typeof(PlotView), new PropertyMetadata(null));
-
         private readonly PlotController _DefaultController = new();
         private PlotModel _AttachedModel;
         private OxyRect? _ZoomRectangle;
@@ -37,17 +34,11 @@ namespace OxyPlot.Wpf
             set => SetValue(ModelProperty, value);
         }
 
-        public IPlotController Controller
-        {
-            get => (IPlotController)GetValue(ControllerProperty);
-            set => SetValue(ControllerProperty, value);
-        }
-
         public PlotModel ActualModel => Model;
 
         Model IView.ActualModel => Model;
 
-        public IController ActualController => Controller ?? _DefaultController;
+        public IController ActualController => _DefaultController;
 
         public OxyRect ClientArea => new(0, 0, ActualWidth, ActualHeight);
 

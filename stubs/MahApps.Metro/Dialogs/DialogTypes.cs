@@ -82,8 +82,6 @@ namespace MahApps.Metro.Controls.Dialogs
             set => SetValue(TitleProperty, value);
         }
 
-        public MetroDialogSettings DialogSettings { get; internal set; } = new();
-
         private TaskCompletionSource<object> _Open;
 
         /// <summary>The window that shows the dialog while it is open.</summary>
