@@ -82,6 +82,8 @@ Public Class ViewerControl
         _DialogService = dialogService
         _Messenger = dialogService.GetMessenger()
 
+        ' The keys of Control_PreviewKeyDown reach the viewer once it holds the keyboard focus.
+        AddHandler Loaded, Sub(sender, e) Focus()
     End Sub
 
 

@@ -452,7 +452,9 @@ Public Class XamlDisplay
         Dim root = TryCast(_ContentHost.Content, FrameworkElement)
         Dim target As DependencyObject = Nothing
         If root IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(targetGrid) Then
-            target = If(String.Equals(root.Name, targetGrid), root, LogicalTreeHelper.FindLogicalNode(root, targetGrid))
+            ' The schema's name scope also holds names inside a timeout's content, which is no logical child.
+            target = If(String.Equals(root.Name, targetGrid), root,
+                        If(TryCast(root.FindName(targetGrid), DependencyObject), LogicalTreeHelper.FindLogicalNode(root, targetGrid)))
         End If
 
         Dim element = LoadSchemaElement(schemaName, replaces)

@@ -17,7 +17,8 @@ Imports MessageType = SiMon_Classes.clsCacheBase.WebsocketMessageType
 
 ''' <summary>
 ''' Listens on 127.0.0.1 for viewers (channel "simon") and can register at a router as the host of
-''' its network through clsRouterLogin. It answers userlogin against its user list with
+''' its network through clsRouterLogin, and answer the viewers' LAN search (AnswerHelloRequests).
+''' It answers userlogin against its user list with
 ''' "1|schema|tag" or "false", the init request with its data points ("datenpunkte"), images,
 ''' schemas ("schemas"), network ("xnsystem", tdb) and users ("user"), GetDKs with the data points,
 ''' REQUESTVIEWERXAMLS with the schemas, GetBinaries with the images ("bilder"), GetDKValue and
@@ -42,6 +43,7 @@ Public Class HostStandIn
     Private _Server As WebServer
     Private _Router As IWebsocket
     Private _RouterPing As Timers.Timer
+    Private _HelloListener As Sockets.UdpClient
 
     ''' <summary>
     ''' With a settings file, ReloadHost reads it again.
@@ -72,6 +74,39 @@ Public Class HostStandIn
         _RouterPing = New Timers.Timer(60000)
         AddHandler _RouterPing.Elapsed, Sub() _Router.SendWebSocket(NewMessage("hostrouterpingreq", "", ""))
         _RouterPing.Start()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Answers the viewers' Find connections: a "@requesthello" to UDP port 18977 gets this host's
+    ''' "@hello" on port 18978 of its sender, both encrypted with the viewers' key
+    ''' (clsCacheBase.AES_Pass/AES_Salt). False when the port is taken.
+    ''' </summary>
+    Public Function AnswerHelloRequests() As Boolean
+        Dim crypt As New CryptoLib.CryptWithSalt(clsCacheBase.AES_Pass, clsCacheBase.AES_Salt)
+        Try
+            _HelloListener = New Sockets.UdpClient(New IPEndPoint(IPAddress.Any, 18977))
+        Catch ex As Sockets.SocketException
+            _Logger.Error(ex)
+            Return False
+        End Try
+        Task.Run(Async Function()
+                     While True
+                         Try
+                             Dim received = Await _HelloListener.ReceiveAsync()
+                             ' "name|type|@requesthello|SiMon"
+                             Dim parts = crypt.Decrypt(Text.Encoding.ASCII.GetString(received.Buffer)).Split("|"c)
+                             If parts.Length > 2 AndAlso parts(2) = "@requesthello" Then
+                                 modNetwork.SendUDP(Environment.MachineName, clsSiMonInstanz.InstanzTyp._Host, received.RemoteEndPoint.Address, 18978,
+                                                    New List(Of String) From {"@hello"}, crypt)
+                             End If
+                         Catch ex As ObjectDisposedException
+                             Return
+                         Catch ex As Exception
+                             _Logger.Error(ex)
+                         End Try
+                     End While
+                 End Function)
         Return True
     End Function
 
@@ -227,6 +262,7 @@ Public Class HostStandIn
             viewer.Dispose()
         Next
         _RouterPing?.Dispose()
+        _HelloListener?.Dispose()
         _Router?.ManuallyClose()
     End Sub
 

@@ -21,6 +21,7 @@ Module Program
         Using host As New HostStandIn(settings, settingsFile)
             host.Start()
             Console.WriteLine($"SiMon host stand-in: ws://127.0.0.1:{settings.Port}/simon")
+            If Not host.AnswerHelloRequests() Then Console.WriteLine("UDP port 18977 is taken: Find connections gets no answer")
             If Not String.IsNullOrEmpty(settings.RouterUrl) Then
                 Dim registered = host.RegisterAtRouterAsync().GetAwaiter().GetResult()
                 Console.WriteLine(If(registered,

@@ -135,6 +135,35 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void EndedConnectionsLeaveTheNetworkAtOnce()
+        {
+            using WebServer server = StartRouter(out int port);
+            var host = new Peer(port, "endA", true);
+            host.Auth();
+            using var viewer = new Peer(port, "endA", false);
+            viewer.Auth();
+            var leaving = new Peer(port, "endA", false);
+            leaving.Auth();
+            var closed = new ManualResetEventSlim();
+            leaving.Client.ConnectionClose += (sender, e) => closed.Set();
+            leaving.Dispose();
+            Assert.True(closed.Wait(5000));
+
+            viewer.Send(new { m = "getnetworkinformation", d = "endA" });
+            Assert.Equal(2, ((string)viewer.Next()["d"]).Split(Environment.NewLine, StringSplitOptions.RemoveEmptyEntries).Length);
+
+            // The host's socket drops without a close frame; the router sees that a moment later.
+            host.Client.Dispose();
+            Peer nextHost = null;
+            for (int attempt = 0; nextHost == null; attempt++)
+            {
+                try { nextHost = new Peer(port, "endA", true); }
+                catch (IOException) when (attempt < 20) { Thread.Sleep(100); }
+            }
+            using (nextHost) { nextHost.Auth(); }
+        }
+
+        [Fact]
         public void HostPingIsAnsweredAndReportedEncryptedToXNet()
         {
             var crypt = new CryptWithSalt("router test pass", "router test salt");

@@ -9,13 +9,14 @@ using CryptoLib;
 using SiMon_Classes;
 using SiMon_Common.Services;
 using SiMon_Common.Web;
+using SiMonHost;
 using Xunit;
 
 namespace CSharpTests
 {
     /// <summary>
     /// LAN discovery on loopback only: 003's modNetwork sends a host hello to 127.0.0.1, 007's UdpListener takes
-    /// it and DefaultCryptoService decrypts it, as the find-connections screen does.
+    /// it and DefaultCryptoService decrypts it, as the find-connections screen does; the host stand-in answers a request.
     /// </summary>
     public class UdpDiscoveryTests
     {
@@ -44,6 +45,27 @@ namespace CSharpTests
             Assert.Equal("HOST-A|_Host|@hello|SiMon", await received.Task.WaitAsync(TimeSpan.FromSeconds(10)));
             cancel.Cancel();
             await Assert.ThrowsAnyAsync<OperationCanceledException>(() => listening);
+        }
+
+        [Fact]
+        public async Task HostStandInAnswersHelloRequestOnLoopback()
+        {
+            clsCacheBase.AES_Pass = "discovery test pass";
+            clsCacheBase.AES_Salt = "discovery test salt";
+            var crypt = new CryptWithSalt(clsCacheBase.AES_Pass, clsCacheBase.AES_Salt);
+            var cryptoService = new DefaultCryptoService(crypt);
+            using var host = new HostStandIn(new HostSettings());
+            Assert.True(host.AnswerHelloRequests());
+            var received = new TaskCompletionSource<string>(TaskCreationOptions.RunContinuationsAsynchronously);
+            using var cancel = new CancellationTokenSource();
+            _ = new UdpListener(IPAddress.Loopback).StartListening((_, datagram) => received.TrySetResult(cryptoService.Decrypt(datagram.Buffer)), cancel.Token);
+
+            using var viewer = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+            byte[] request = Encoding.ASCII.GetBytes(crypt.Encrypt("viewer-1|_Viewer|@requesthello|SiMon"));
+            await viewer.SendAsync(request, request.Length, new IPEndPoint(IPAddress.Loopback, 18977));
+
+            Assert.Equal(Environment.MachineName + "|_Host|@hello|SiMon", await received.Task.WaitAsync(TimeSpan.FromSeconds(10)));
+            cancel.Cancel();
         }
 
         [Fact]

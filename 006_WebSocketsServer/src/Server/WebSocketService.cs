@@ -37,7 +37,7 @@ namespace WebSockets.Server
         public bool _partnerpunchthroughenabled;
 
         /// <summary>
-        /// Raised once when nothing was received for <see cref="IdleTimerTimeout"/> ms.
+        /// Raised when nothing was received for <see cref="IdleTimerTimeout"/> ms, or when the connection ends.
         /// </summary>
         public event ElapsedEventHandler OnIdleTimer;
 
@@ -47,8 +47,8 @@ namespace WebSockets.Server
         public static event EventHandler<TextEventArgs> MyReceived;
 
         /// <summary>
-        /// Idle time in ms after which <see cref="OnIdleTimer"/> is raised, set before Respond; 0 (the default) for none. A service
-        /// with an idle timer stays until it is raised, one without ends when its connection ends.
+        /// Idle time in ms after which <see cref="OnIdleTimer"/> is raised, set before Respond; 0 (the default) for none. With an
+        /// idle timer, it is also raised at once when the connection ends.
         /// </summary>
         public int IdleTimerTimeout { get; set; }
 
@@ -102,7 +102,13 @@ namespace WebSockets.Server
                 _idleTimer.Start();
             }
             base.OpenBlocking(stream, socket, isClient);
-            if (_idleTimer == null) { Dispose(); }
+            if (_idleTimer != null)
+            {
+                // The connection ended: it goes at once, the way an idle one goes.
+                _idleTimer.Stop();
+                OnIdleTimer?.Invoke(this, null);
+            }
+            Dispose();
         }
 
         protected override void OnFrameReceived()

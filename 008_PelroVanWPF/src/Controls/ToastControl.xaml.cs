@@ -7,12 +7,13 @@ namespace PelroVan.WPF.Controls
 {
     /// <summary>
     /// Shows ToastMessage while IsToastVisible is true. Each time it is made visible it hides
-    /// itself again after DisplayDuration, or when clicked.
+    /// itself again after DisplayDuration, or when clicked; a binding takes the hiding back to its source.
     /// </summary>
     public partial class ToastControl : UserControl
     {
         public static readonly DependencyProperty IsToastVisibleProperty = DependencyProperty.Register(
-            nameof(IsToastVisible), typeof(bool), typeof(ToastControl), new PropertyMetadata(false, IsToastVisiblePropertyChanged));
+            nameof(IsToastVisible), typeof(bool), typeof(ToastControl),
+            new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, IsToastVisiblePropertyChanged));
 
         public static readonly DependencyProperty ToastMessageProperty = DependencyProperty.Register(
             nameof(ToastMessage), typeof(string), typeof(ToastControl), new PropertyMetadata(""));

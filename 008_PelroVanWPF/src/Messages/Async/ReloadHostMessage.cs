@@ -1,4 +1,4 @@
-using PelroVan.WPF.Interfaces;
+using SiMon_Common.Interfaces;
 
 namespace PelroVan.WPF.Messages.Async;
 

@@ -1,5 +1,5 @@
 using CommunityToolkit.Mvvm.Messaging.Messages;
-using PelroVan.WPF.Interfaces;
+using SiMon_Common.Interfaces;
 using SiMon_Classes;
 
 namespace PelroVan.WPF.Messages.Async;
