@@ -64,9 +64,9 @@ namespace SiMon_Common.DataStructures
 
       protected virtual void OnCollectionChanged( NotifyCollectionChangedAction action, T item )
       {
-         // The event reports index 0 for a non-null item and -1 for a null one. Count is announced
-         // after every change.
-         CollectionChanged?.Invoke( this, new NotifyCollectionChangedEventArgs( action, item, item == null ? -1 : 0 ) );
+         // The event reports the last index for an added non-null item, index 0 for a removed one,
+         // and -1 for a null one. Count is announced after every change.
+         CollectionChanged?.Invoke( this, new NotifyCollectionChangedEventArgs( action, item, item == null ? -1 : ( action == NotifyCollectionChangedAction.Add ? Count - 1 : 0 ) ) );
          OnPropertyChanged( "Count" );
       }
 
