@@ -172,8 +172,8 @@ public sealed partial class SerializableType : IEquatable<SerializableType>
       // Names that do not resolve are dropped from the list.
       var genericTypes = GenericTypes.Select( Type.GetType ).Where( x => x is not null ).ToArray()!;
 
-      // This case is reached only when none of the argument names resolve.
-      if (genericTypes.Length == 0)
+      // This case is reached when some argument names do not resolve or the count does not match.
+      if (genericTypes.Length != result.GetGenericArguments().Length)
       {
         var list = string.Join( ", ", GenericTypes );
         Trace.TraceWarning( $"Failed to create type for base type '{BaseType}' and generic types '{list}'" );
