@@ -35,12 +35,18 @@ public class SerializableTypeInformation
   public static Type GetType( SerializableTypeInformation typeInformation )
   {
     // Throws InvalidOperationException when BaseType cannot be resolved.
-    var result = Type.GetType( typeInformation.BaseType ) ?? throw new InvalidOperationException( $"Failed to build type from {typeInformation.BaseType}" );
+    var baseTypeName = typeInformation.BaseType;
+    var genericStart = baseTypeName.IndexOf( '<' );
+    if (typeInformation.HasGenericType && genericStart >= 0)
+    {
+      baseTypeName = baseTypeName[..genericStart] + "`" + (baseTypeName[genericStart..].Count( c => c == ',' ) + 1);
+    }
+    var result = Type.GetType( baseTypeName ) ?? throw new InvalidOperationException( $"Failed to build type from {typeInformation.BaseType}" );
 
     if (typeInformation.HasGenericType)
     {
       var genericTypes = typeInformation.GenericTypes.Select( Type.GetType ).Where( x => x is not null ).ToArray()!;
-      result.MakeGenericType( genericTypes );
+      result = result.MakeGenericType( genericTypes );
     }
 
     return result;
