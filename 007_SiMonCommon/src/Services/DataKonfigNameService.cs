@@ -70,7 +70,7 @@ namespace SiMon_Common.Services
             return _Cache.NewDKCacheDictionary
                 .Select(x => x.Value)
                 .ToList()
-                .Where(x => IsPageConfigDK(x.sName))
+                .Where(x => x?.sName is not null && IsPageConfigDK(x.sName))
                 .ToList();
         }
 
