@@ -14,7 +14,7 @@ public interface IDockerDatabaseContainerBuilder<TConcrete>
     TConcrete SetPortBinding(int containerPort, int hostPort, string hostIP = "localhost");
     TConcrete SetVolume(string containerPath, string hostPath, bool removeWhenContainerIsRemoved = false);
     TConcrete AttachOutputs(bool attach = true);
-    TConcrete RemoveContainerAtShutdown(bool remove = false);
+    TConcrete RemoveContainerAtShutdown(bool remove = true);
 }
 
 /// <summary>

@@ -96,7 +96,7 @@ public abstract class DockerDatabaseContainerBuilder<TConcrete> : IDockerDatabas
         return (TConcrete)this;
     }
 
-    public TConcrete RemoveContainerAtShutdown(bool remove = false)
+    public TConcrete RemoveContainerAtShutdown(bool remove = true)
     {
         _RemoveContainerAtShutdown = remove;
         return (TConcrete)this;
