@@ -96,7 +96,7 @@ public class DockerService : IDockerService
                 var imageName = digest[..digest.IndexOf("@")];
                 // A version label is appended as a tag, e.g. "repo/app" with version 1.2 gives
                 // "repo/app:1.2".
-                if (image.Labels.TryGetValue("org.opencontainers.image.version", out var version))
+                if (image.Labels != null && image.Labels.TryGetValue("org.opencontainers.image.version", out var version))
                     imageName += ":" + version;
 
                 info.ImageName = imageName;
@@ -257,7 +257,7 @@ public class DockerService : IDockerService
         {
         
             var createCommandResult = await _Client.Exec.ExecCreateContainerAsync(containerID,cmdParameters, token);
-            var attachCommandResult =
+            using var attachCommandResult =
                 await _Client.Exec.StartAndAttachContainerExecAsync(createCommandResult.ID, false, token);
 
             var (stdOut, stdErr ) = await attachCommandResult.ReadOutputToEndAsync(token);
