@@ -166,13 +166,17 @@ public class MsSqlDockerDatabaseService : IMsSqlDockerDatabaseService
 
 	public async Task<StartContainerResult> CreateAndStartContainer(DockerDatabaseContainerData data, CancellationToken token = default)
 	{
-		// Stays true on every early return or exception, so the finally block resets state and
-		// tries to stop and remove the container; only the full success path clears it.
+		// Stays true on every early return or exception, so the finally block tries to stop and
+		// remove the container and resets state; only the full success path and the check for an
+		// already started container clear it.
 		bool reset = true;
 		try
 		{
 			if (ContainerHasBeenStarted)
+			{
+				reset = false;
 				return ErrorDataExtensions.AsError(new ErrorData("Container has already been started. Stop it first or reset the service."));
+			}
 
 			//first we pull the sql-server 2022 => if we already have it, it will get skipped
 			DockerResult pullResult = await PullImage(token: token);
@@ -207,15 +211,12 @@ public class MsSqlDockerDatabaseService : IMsSqlDockerDatabaseService
 
 			string containerID = response.Value.ID;
 
-			// The fields are set only when the start succeeds, so the cleanup in finally can
-			// target this container; if the start fails, the created container is not tracked and
-			// StopAndRemoveContainer returns early.
+			// The container is tracked as soon as it is created, so the cleanup in finally can
+			// target it even if the start fails.
+			CurrentActiveContainerID = containerID;
+			ContainerHasBeenStarted = true;
 			if ((await _DockerService.StartContainer(containerID, token)).IsT0)
 			{
-				// mark that should something go wrong from now on, the container was still started successfully and we need to mark 
-				// it as such for cleanup
-				CurrentActiveContainerID = containerID;
-				ContainerHasBeenStarted = true;
 
 				//set the option for removal on not 
 				RemoveContainerAtShutdown = data.RemoveAtShutdown;
@@ -247,10 +248,9 @@ public class MsSqlDockerDatabaseService : IMsSqlDockerDatabaseService
 		{
 			if (reset)
 			{
-				Reset();
-				// Reset runs first, so ContainerHasBeenStarted is false here and
-				// StopAndRemoveContainer returns its "not started" error without touching Docker.
+				// StopAndRemoveContainer runs first, while the container is still tracked.
 				await StopAndRemoveContainer(token);
+				Reset();
 			}
 		}
 	}
