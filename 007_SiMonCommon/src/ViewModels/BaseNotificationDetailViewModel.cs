@@ -80,12 +80,17 @@ public abstract partial class BaseNotificationDetailViewModel
 
         NotificationDetailMessage = details.DetailMessage;
 
-        // HasExceptionDetails is only ever set to true here, never reset, so it keeps its value
+        // HasExceptionDetails is set here on each navigation, so it does not keep its value
         // from an earlier navigation.
         if(details is ExceptionNotificationDetails exceptionDetails)
         {
             HasExceptionDetails = true;
             ExceptionDetails = exceptionDetails.Exception.ToString();
+        }
+        else
+        {
+            HasExceptionDetails = false;
+            ExceptionDetails = string.Empty;
         }
     }
 
