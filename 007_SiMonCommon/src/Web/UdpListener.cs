@@ -28,15 +28,22 @@ public class UdpListener(IPAddress ip, int port = 18978)
 			else
 				_CurrentlyActive = true;
 
-		using var client = GetClient();
-
-		while(!token.IsCancellationRequested)
+		try
 		{
-			// Cancelling during the wait ends the task with an OperationCanceledException rather
-			// than by leaving the loop.
-			var data = await client.ReceiveAsync(token);
-			// With a null callback, datagrams are still read but discarded.
-			callback?.Invoke(this, data);
+			using var client = GetClient();
+
+			while(!token.IsCancellationRequested)
+			{
+				// Cancelling during the wait ends the task with an OperationCanceledException rather
+				// than by leaving the loop.
+				var data = await client.ReceiveAsync(token);
+				// With a null callback, datagrams are still read but discarded.
+				callback?.Invoke(this, data);
+			}
+		}
+		finally
+		{
+			_CurrentlyActive = false;
 		}
 	}
 
@@ -48,17 +55,22 @@ public class UdpListener(IPAddress ip, int port = 18978)
 			else
 				_CurrentlyActive = true;
 
-		using var client = GetClient();
-
-		while(!token.IsCancellationRequested)
+		try
 		{
-			var data = await client.ReceiveAsync(token);
-			// The next datagram is read only after this callback completes; until then datagrams
-			// queue in the socket receive buffer.
-			await asyncCallback(this, data);
-		}
+			using var client = GetClient();
 
-		_CurrentlyActive = false;
+			while(!token.IsCancellationRequested)
+			{
+				var data = await client.ReceiveAsync(token);
+				// The next datagram is read only after this callback completes; until then datagrams
+				// queue in the socket receive buffer.
+				await asyncCallback(this, data);
+			}
+		}
+		finally
+		{
+			_CurrentlyActive = false;
+		}
 	}
 
 	private UdpClient GetClient()
