@@ -1,6 +1,7 @@
 #nullable disable
 using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Data;
 using System.Windows.Markup;
 
 namespace PelroVan.WPF.Controls
@@ -29,10 +30,10 @@ namespace PelroVan.WPF.Controls
 		/// </summary>
 		private void Control_Loaded(object sender, RoutedEventArgs e)
 		{
-			// Runs on every Loaded, which can fire again when the control re-enters a tree. Set as
-			// a local value, it replaces a one-way binding on this property, while a two-way
-			// binding sends false to its source.
-			IsAppBarVisible = false;
+			// Runs on every Loaded, which can fire again when the control re-enters a tree. A
+			// binding on this property is left to supply the value itself.
+			if (!BindingOperations.IsDataBound(this, IsAppBarVisibleProperty))
+				SetCurrentValue(IsAppBarVisibleProperty, false);
 		}
 
 		#region Dependency properties
