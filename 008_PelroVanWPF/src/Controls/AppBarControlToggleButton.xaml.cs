@@ -41,8 +41,8 @@ namespace PelroVan.WPF.Controls
 		/// </summary>
 		private HorizontalAlignment _HorizontalButtonAlignment = HorizontalAlignment.Right;
 		private VerticalAlignment _VerticalButtonAlignment = VerticalAlignment.Bottom;
-		private Thickness _InnerBorderThickness = new Thickness(1, 1, 1, 0);
-		private Thickness _ButtonPositionMargin = new Thickness(30, 0, 30, 0);
+		private Thickness _InnerBorderThickness = new Thickness(1, 1, 0, 1);
+		private Thickness _ButtonPositionMargin = new Thickness(0, 40, 0, 40);
 		private Brush _BackgroundBrush = Brushes.Transparent;
 
 		public AppBarControlToggleButton()
@@ -152,7 +152,7 @@ namespace PelroVan.WPF.Controls
 					appBarControlToggleButton.HorizontalButtonAlignment = HorizontalAlignment.Right;
 					appBarControlToggleButton.VerticalButtonAlignment = VerticalAlignment.Top;
 					appBarControlToggleButton.InnerBorderThickness = new Thickness(1, 0, 1, 1);
-					appBarControlToggleButton.ButtonPositionMargin = new Thickness(0, 40, 0, 40);
+					appBarControlToggleButton.ButtonPositionMargin = new Thickness(30, 0, 30, 0);
 					break;
 				case AppBarControlToggleButtonAlignment.LeftTop:
 					appBarControlToggleButton.HorizontalButtonAlignment = HorizontalAlignment.Left;
