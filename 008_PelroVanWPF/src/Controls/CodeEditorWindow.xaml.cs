@@ -64,7 +64,7 @@ namespace PelroVan.WPF.Controls
 
         public static readonly DependencyProperty ButtonBarContentProperty = DependencyProperty.Register(
             "ButtonBarContent", typeof(List<FrameworkElement>), typeof(CodeEditorWindow),
-            new PropertyMetadata(new List<FrameworkElement>(), ButtonBarContentPropertyChanged));
+            new PropertyMetadata(null, ButtonBarContentPropertyChanged));
 
         public List<FrameworkElement> ButtonBarContent
         {
@@ -110,6 +110,7 @@ namespace PelroVan.WPF.Controls
         /// </summary>
         public CodeEditorWindow(string windowTitle, string editorText)
         {
+            SetCurrentValue(ButtonBarContentProperty, new List<FrameworkElement>());
             InitializeComponent();
 
             WindowTitle = windowTitle;
