@@ -157,6 +157,7 @@ namespace PelroVan.WPF.ViewModels
             // AddOrUpdateSelection applies.
             SelectedItems.AddRange(items);
             SelectedItemsView?.Refresh();
+            SelectableItemsView?.Refresh();
             // HasSelectedItems is not derived from the list, so it must be set again after every
             // change.
             HasSelectedItems = SelectedItems.Count > 0;
