@@ -97,7 +97,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 			fileName = "Export";
 
 		if (PrependTimestamp)
-			fileName = DateTime.Now.ToString("yyyyMMdd-hhmmss") + "_" + ExportFileName;
+			fileName = DateTime.Now.ToString("yyyyMMdd-HHmmss") + "_" + ExportFileName;
 
 		var path = Path.Combine(ExportLocationPath, fileName);
 		// ChangeExtension replaces whatever follows the last dot in the name, so "report.v2"
