@@ -99,15 +99,15 @@ namespace PelroVan.WPF.ViewModels {
                         break;
                     }
 
-                // All attempt states show as connected and trying, with every route flag cleared;
-                // for example TryingRouterConnection gives IsConnected true, IsTryingToConnect
+                // All attempt states show as not connected and trying, with every route flag cleared;
+                // for example TryingRouterConnection gives IsConnected false, IsTryingToConnect
                 // true, IsRouterConnected false.
                 case (enumConnectionInformation.TryingToConnect):
                 case (enumConnectionInformation.TryingPunchThroughConnection):
                 case (enumConnectionInformation.TryingLocallyConnect):
                 case (enumConnectionInformation.TryingRouterConnection):
                      {
-                        IsConnected = true;
+                        IsConnected = false;
                         IsTryingToConnect = true;
                         IsPunchThroughConnected = false;
                         IsLocallyConnected = false;
