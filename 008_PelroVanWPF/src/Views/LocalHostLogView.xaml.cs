@@ -59,12 +59,21 @@ namespace PelroVan.WPF.Views
 
         private void LocalHostLogView_DataContextChanged(object sender, DependencyPropertyChangedEventArgs e)
         {
+            if (e.OldValue is LocalHostViewModel oldViewModel)
+            {
+                oldViewModel.PropertyChanged -= this.ViewModel_PropertyChanged;
+                if (oldViewModel.HostMessageView != null)
+                {
+                    oldViewModel.HostMessageView.CollectionChanged -= this.HostMessages_CollectionChanged;
+                }
+            }
+
             if (this.DataContext is not LocalHostViewModel viewModel)
             {
                 return;
             }
 
-            // Handlers are added on every data context change and never removed from a previous
+            // Handlers are added on every data context change and removed from the previous
             // view model.
             viewModel.PropertyChanged += this.ViewModel_PropertyChanged;
 
