@@ -32,18 +32,30 @@ namespace PelroVan.WPF.Web {
 				_CurrentlyActive = true;
 			}
 
-			using UdpClient client = GetClient();
-
-			while (!token.IsCancellationRequested)
+			try
 			{
-				// ReceiveAsync takes no token, so cancellation is only seen after the next
-				// datagram arrives; with no traffic the loop waits indefinitely.
-				UdpReceiveResult recResult = await client.ReceiveAsync();
-				callback?.Invoke(this, recResult);
+				using UdpClient client = GetClient();
+
+				while (!token.IsCancellationRequested)
+				{
+					// Cancellation also ends a pending receive, so the loop stops without traffic.
+					UdpReceiveResult recResult;
+					try
+					{
+						recResult = await client.ReceiveAsync(token);
+					}
+					catch (OperationCanceledException) when (token.IsCancellationRequested)
+					{
+						break;
+					}
+					callback?.Invoke(this, recResult);
+				}
 			}
-			// Reached only on cancellation; if ReceiveAsync or the callback throws, the flag stays
-			// true and later calls return immediately.
-			_CurrentlyActive = false;
+			finally
+			{
+				// Reset on every exit, including when the bind, ReceiveAsync or the callback throws.
+				_CurrentlyActive = false;
+			}
 		}
 
 		public async Task StartListening(Func<UdpListener, UdpReceiveResult, Task> asyncCallback, CancellationToken token)
@@ -53,16 +65,30 @@ namespace PelroVan.WPF.Web {
 				if (_CurrentlyActive == true) return;
 				_CurrentlyActive = true;
 			}
-			using UdpClient client = GetClient();
-			 
-			while (!token.IsCancellationRequested)
+			try
 			{
-				UdpReceiveResult recResult = await client.ReceiveAsync();
-				// Awaiting the callback means the next datagram is not read until it completes.
-				if (asyncCallback is not null)
-					await asyncCallback(this, recResult);
+				using UdpClient client = GetClient();
+
+				while (!token.IsCancellationRequested)
+				{
+					UdpReceiveResult recResult;
+					try
+					{
+						recResult = await client.ReceiveAsync(token);
+					}
+					catch (OperationCanceledException) when (token.IsCancellationRequested)
+					{
+						break;
+					}
+					// Awaiting the callback means the next datagram is not read until it completes.
+					if (asyncCallback is not null)
+						await asyncCallback(this, recResult);
+				}
 			}
-			_CurrentlyActive = false;
+			finally
+			{
+				_CurrentlyActive = false;
+			}
 		}
 
 		private UdpClient GetClient()
