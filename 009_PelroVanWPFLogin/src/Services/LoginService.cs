@@ -369,7 +369,7 @@ namespace PelroVan.WPF.Login.Services
                 // The format receives the profile's short string as its only argument.
                 string enterPWMessage = string.Format(_EnterPWMessageFormat, profile.ToShortString());
                 RequestPasswordMessageAsync requestPassword = new(_EnterPWTitle, enterPWMessage);
-                await _Messenger.Send(requestPassword);
+                _Messenger.Send(requestPassword);
                 if (requestPassword.HasReceivedResponse)
                 {
                     var response = await requestPassword.Response;
