@@ -161,6 +161,11 @@ namespace PelroVan.WPF.Login.ViewModels
             return new clsUserProfile
             {
                 ID = oldProfile.ID,
+                ProfileGroup = oldProfile.ProfileGroup,
+                UseQuickSave = oldProfile.UseQuickSave,
+                IsFavorited = oldProfile.IsFavorited,
+                IsStartupProfile = oldProfile.IsStartupProfile,
+                LastProfileLogin = oldProfile.LastProfileLogin,
 
                 HostIdentifier = HostIdentifier,
                 LoginName = LoginName,
