@@ -403,9 +403,9 @@ namespace PelroVan.WPF.Login.ViewModels {
 			// An empty group is removed without asking.
 			if (bag.ProfileCount > 0) {
 				var result = await _DialogService.SendYesNoCancelRequest(_DeleteContainedItemsTitle, _DeleteContainedItemsMessage, "delete_contained_items");
-				if (result == null) return;
-				// Only Yes deletes the contained profiles. A null response aborts the whole
-				// removal.
+				if (result == null || result.Result == YesNoCancelDialogResult.Cancel) return;
+				// Only Yes deletes the contained profiles. A null response or Cancel aborts the
+				// whole removal.
 				if (result.Result == YesNoCancelDialogResult.Yes) deleteContainingProfiles = true;
 
 				if (deleteContainingProfiles) {
