@@ -55,6 +55,9 @@ namespace PelroVan.WPF.Login.Views
                 await ViewModel.LoadProfilesCommand.ExecuteAsync(null);
             }
 
+            // The control may have been unloaded, or loaded again and registered, while awaiting.
+            if (!_IsCurrentlyLoaded || _InternalMessenger.IsRegistered<OpenProfileSettingsWindowMessage>(this)) return;
+
             // Handlers are registered only after loading finishes, so open-settings messages sent
             // during the load are not handled by this view.
             _InternalMessenger.Register<OpenProfileSettingsWindowMessage>(this, HandleOpenProfileSettingsWindowMessage);
