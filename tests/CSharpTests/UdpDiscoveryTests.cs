@@ -45,6 +45,14 @@ namespace CSharpTests
             Assert.Equal("HOST-A|_Host|@hello|SiMon", await received.Task.WaitAsync(TimeSpan.FromSeconds(10)));
             cancel.Cancel();
             await Assert.ThrowsAnyAsync<OperationCanceledException>(() => listening);
+
+            // A cancelled listener listens again when started anew.
+            var again = new TaskCompletionSource<string>(TaskCreationOptions.RunContinuationsAsynchronously);
+            using var cancelAgain = new CancellationTokenSource();
+            _ = listener.StartListening((_, datagram) => again.TrySetResult(cryptoService.Decrypt(datagram.Buffer)), cancelAgain.Token);
+            modNetwork.SendUDP("HOST-B", clsSiMonInstanz.InstanzTyp._Host, IPAddress.Loopback, port, new List<string> { "@hello", "8080" }, crypt);
+            Assert.Equal("HOST-B|_Host|@hello|SiMon", await again.Task.WaitAsync(TimeSpan.FromSeconds(10)));
+            cancelAgain.Cancel();
         }
 
         [Fact]
