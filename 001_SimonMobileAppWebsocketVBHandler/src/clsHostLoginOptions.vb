@@ -1,5 +1,8 @@
 Imports SiMon_Classes
 
+''' <summary>
+''' The token is used only when IsCancellationAllowed is true.
+''' </summary>
 Partial Public Class clsHostLoginOptions
     ''' <summary>
     ''' Defaults to 30.
