@@ -1,5 +1,5 @@
 // Stand-in for CryptoLib, the maker's encryption library, which is not in this repository and not served.
-// Written from its callers (003 modNetwork, IniParsers, modHostCrypt, 001 clsLogin, 007/009 crypto services):
+// Written from its callers (SiMon_Classes' modNetwork, IniParsers and modHostCrypt, Simon_MobileAppWebsocketVBHandler's clsLogin, the crypto services of SiMon_Common and PelroVan.WPF.Login):
 // AES-256-CBC with a PBKDF2 key; the cipher text is Base64 of IV followed by the encrypted bytes.
 using System;
 using System.IO;

@@ -1,7 +1,7 @@
 // Stand-in for the OneOf.SourceGenerator package, which no registry here serves.
 // For each partial class marked [GenerateOneOf] that derives from OneOfBase<T0, ..., Tn> it writes what that
 // class's callers use: a constructor taking OneOf<T0, ..., Tn> and an implicit conversion from each Ti.
-// It also declares the GenerateOneOfAttribute itself (internal), as 002's OneOf.Generator.cs does for its own part.
+// It also declares the GenerateOneOfAttribute itself (internal), as SiMon_Classes.CSharp's OneOf.Generator.cs does for its own part.
 using System.Linq;
 using System.Text;
 using Microsoft.CodeAnalysis;

@@ -1,6 +1,6 @@
 ' Stand-in for the SiMon host, the monitoring server that viewers log in to. The real host (field
 ' devices, databases, macros) is not part of this repository and is not rebuilt here: this plain
-' program answers what the client handler (001) sends, so that logging in and the viewer's
+' program answers what the client handler (Simon_MobileAppWebsocketVBHandler) sends, so that logging in and the viewer's
 ' requests run against a host on this machine, directly and through the router.
 
 Imports System.Collections.Concurrent

@@ -11,7 +11,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// 007's DockerService and MsSqlDockerDatabaseService where no Docker engine runs, as on these machines: what
+    /// SiMon_Common's DockerService and MsSqlDockerDatabaseService where no Docker engine runs, as on these machines: what
     /// they do without one, and their logic that needs none.
     /// </summary>
     public class DockerServiceTests

@@ -11,7 +11,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// 007's SQLite local store (SQLiteLocalStorageHandler) on a database file of its own per test.
+    /// SiMon_Common's SQLite local store (SQLiteLocalStorageHandler) on a database file of its own per test.
     /// </summary>
     public class LocalStorageTests : IAsyncLifetime
     {
@@ -60,8 +60,7 @@ namespace CSharpTests
         [Fact]
         public async Task SettingsAreUpdatedUnderTheirKey()
         {
-            var timeout = new clsStringIntegerKeyVal { Key = "TimeoutLoginAttempt", Value = 10 };
-            await _Store.UpdateOrInsertStringIntValueAsync(timeout);
+            await _Store.UpdateOrInsertStringIntValueAsync(new clsStringIntegerKeyVal { Key = "TimeoutLoginAttempt", Value = 10 });
             await _Store.UpdateOrInsertStringStringValueAsync(new clsStringStringKeyVal { Key = "Localisation", Value = "de-DE" });
             await _Store.UpdateOrInsertStringBoolValueAsync(new clsStringBoolKeyVal { Key = "AnimatedDialogs", Value = true });
 

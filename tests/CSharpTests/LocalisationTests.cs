@@ -17,7 +17,7 @@ namespace CSharpTests
     }
 
     /// <summary>
-    /// 007's LocalisationService reads the stored language and switches the culture that the SiMon_Languages
+    /// SiMon_Common's LocalisationService reads the stored language and switches the culture that the SiMon_Languages
     /// strings follow.
     /// </summary>
     [Collection(nameof(CultureChangingTests))]

@@ -9,7 +9,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// 007's NotificationManagerService, driven by the request messages the program sends on its messenger.
+    /// SiMon_Common's NotificationManagerService, driven by the request messages the program sends on its messenger.
     /// </summary>
     public class NotificationTests
     {

@@ -34,7 +34,7 @@ namespace CSharpTests
     }
 
     /// <summary>
-    /// 007's ProfileLoginService with ProfileStringService: a startup string names a stored profile, the password
+    /// SiMon_Common's ProfileLoginService with ProfileStringService: a startup string names a stored profile, the password
     /// comes from the credential store or the dialog, and the login goes to the host through DefaultHostLoginService.
     /// </summary>
     public class ProfileLoginTests : IClassFixture<HostStandInFixture>

@@ -20,7 +20,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// The router (006 and its start) on 127.0.0.1, driven through the websocket client. Every test uses networks
+    /// The router (WebSockets and its start, SiMonRouter) on 127.0.0.1, driven through the websocket client. Every test uses networks
     /// of its own, as the router keeps its connections in one list per process.
     /// </summary>
     public class RouterTests

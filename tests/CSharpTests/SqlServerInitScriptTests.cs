@@ -5,7 +5,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// 007's SqlServerInitScriptBuilder: the script that makes the SiMon login and its three databases in a new
+    /// SiMon_Common's SqlServerInitScriptBuilder: the script that makes the SiMon login and its three databases in a new
     /// SQL Server container.
     /// </summary>
     public class SqlServerInitScriptTests

@@ -15,7 +15,7 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// LAN discovery on loopback only: 003's modNetwork sends a host hello to 127.0.0.1, 007's UdpListener takes
+    /// LAN discovery on loopback only: SiMon_Classes' modNetwork sends a host hello to 127.0.0.1, SiMon_Common's UdpListener takes
     /// it and DefaultCryptoService decrypts it, as the find-connections screen does; the host stand-in answers a request.
     /// </summary>
     public class UdpDiscoveryTests

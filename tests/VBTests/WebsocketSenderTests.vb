@@ -6,7 +6,7 @@ Imports Simon_MobileAppWebsocketVBHandler
 Imports MessageType = SiMon_Classes.clsCacheBase.WebsocketMessageType
 
 ''' <summary>
-''' A viewer's requests after login, against the host stand-in, through 001's sender and handler.
+''' A viewer's requests after login, against the host stand-in, through Simon_MobileAppWebsocketVBHandler's sender and handler.
 ''' </summary>
 Public Class WebsocketSenderTests
 
