@@ -263,16 +263,16 @@ namespace WebSockets.Server
                 }
                 else
                 {
-                    SiMonRouterWebSocketService tmpWovice = tmpList.FirstOrDefault(item => item.IsHost);
-                    if (tmpWovice != null)
+                    SiMonRouterWebSocketService tmpHost = tmpList.FirstOrDefault(item => item.IsHost);
+                    if (tmpHost != null)
                     {
-                        if (tmpWovice.WantsDecryptedMessages)
+                        if (tmpHost.WantsDecryptedMessages)
                         {
-                            tmpWovice.Send(input.MyTextEventArgs.Text, true);
+                            tmpHost.Send(input.MyTextEventArgs.Text, true);
                         }
                         else
                         {
-                            tmpWovice.Send(input.MyTextEventArgs.Text, !input.MyTextEventArgs.WasEncrypted);
+                            tmpHost.Send(input.MyTextEventArgs.Text, !input.MyTextEventArgs.WasEncrypted);
                         }
                     }
                 }
@@ -304,14 +304,12 @@ namespace WebSockets.Server
             if (String.IsNullOrEmpty(SingleNetwork))
             {
                 orderedEnum = SimonRouterOpenConnections.OpenConnections
-                    .Cast<SiMonRouterWebSocketService>()
                     .OrderBy(x => x.Network)
                     .ThenByDescending(y => y.IsHost);
             }
             else
             {
                 orderedEnum = SimonRouterOpenConnections.OpenConnections
-                    .Cast<SiMonRouterWebSocketService>()
                     .Where(x => x.Network == SingleNetwork)
                     .OrderBy(x => x.Network)
                     .ThenByDescending(y => y.IsHost);
@@ -332,18 +330,18 @@ namespace WebSockets.Server
         {
             input.MyWebSocketService.Network = input.TargetNetwork;
             input.MyWebSocketService.Subscriptions.Add("*");
-            JObject tmpRealTimeDK = new JObject();
-            tmpRealTimeDK.Add("m", "netAuth");
-            tmpRealTimeDK.Add("clientID", input.MyWebSocketService._UID);
-            input.MyWebSocketService.Send(tmpRealTimeDK.ToString(), !input.MyTextEventArgs.WasEncrypted);
+            JObject tmpAnswer = new JObject();
+            tmpAnswer.Add("m", "netAuth");
+            tmpAnswer.Add("clientID", input.MyWebSocketService._UID);
+            input.MyWebSocketService.Send(tmpAnswer.ToString(), !input.MyTextEventArgs.WasEncrypted);
             return false;
         }
 
         static Boolean Handle_HostRouterPingReq(SiMonRouterWebsocketServiceMessageHandlerData input)
         {
-            JObject tmpRealTimeDK = new JObject();
-            tmpRealTimeDK.Add("m", "routerhostpingansw");
-            input.MyWebSocketService.Send(tmpRealTimeDK.ToString(), !input.MyTextEventArgs.WasEncrypted);
+            JObject tmpAnswer = new JObject();
+            tmpAnswer.Add("m", "routerhostpingansw");
+            input.MyWebSocketService.Send(tmpAnswer.ToString(), !input.MyTextEventArgs.WasEncrypted);
 
             if (input.MyWebSocketService.Network != "xNet")
             {
@@ -430,12 +428,12 @@ namespace WebSockets.Server
                             }
                             break;
                         case 3:
-                            SiMonRouterWebSocketService tmpVicew = SimonRouterOpenConnections.OpenConnections
+                            SiMonRouterWebSocketService tmpViewer = SimonRouterOpenConnections.OpenConnections
                                 .Where(item => item.Network == input.MyWebSocketService.Network && item != input.MyWebSocketService && item.Subscriptions.Count > 0)
                                 .ToList()
                             .FirstOrDefault(x => x._UID == tmpStep.ClientID);
 
-                            if (tmpVicew != null)
+                            if (tmpViewer != null)
                             {
                                 tmpStep.SetStep4();
                                 tmpStep.HostExternalIP = (input.MyWebSocketService._tcpClient.Client.RemoteEndPoint as System.Net.IPEndPoint).Address.ToString();
@@ -451,13 +449,13 @@ namespace WebSockets.Server
                                     input.MyWebSocketService.Send(OrgObj.ToString(), !input.MyTextEventArgs.WasEncrypted);
                                 }
 
-                                if (tmpVicew.WantsDecryptedMessages)
+                                if (tmpViewer.WantsDecryptedMessages)
                                 {
-                                    tmpVicew.Send(OrgObj.ToString(), true);
+                                    tmpViewer.Send(OrgObj.ToString(), true);
                                 }
                                 else
                                 {
-                                    tmpVicew.Send(OrgObj.ToString(), !input.MyTextEventArgs.WasEncrypted);
+                                    tmpViewer.Send(OrgObj.ToString(), !input.MyTextEventArgs.WasEncrypted);
                                 }
                             }
 
