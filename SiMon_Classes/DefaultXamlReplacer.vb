@@ -28,26 +28,26 @@ Public Class DefaultXamlReplacer
                 replaceTagArray = Nothing
                 Dim searchString = GetReplaceString(returnS, startPos)
 
-                Dim ss As String = ""
+                Dim replacement As String = ""
                 replaceTagArray = GetArrayOfReplaceTags(searchString)
                 'common search string
                 startPos = searchString.IndexOf("IncludeSchema=""")
                 If startPos > 0 Then
-                    Dim sampleSchema = GetSchemaName(searchString, startPos)
+                    Dim schemaName = GetSchemaName(searchString, startPos)
                     Dim replaceResult As ReplaceResult
-                    If sampleSchema.Contains("DK:") Then
-                        replaceResult = HandleDKAsNewSchema(sampleSchema, replaceTagArray)
+                    If schemaName.Contains("DK:") Then
+                        replaceResult = HandleDKAsNewSchema(schemaName, replaceTagArray)
                     Else
-                        replaceResult = ReplaceCachedSchema(sampleSchema, maybeStatic, replaceTagArray)
+                        replaceResult = ReplaceCachedSchema(schemaName, maybeStatic, replaceTagArray)
                     End If
-                    ss = replaceResult.Replacement
+                    replacement = replaceResult.Replacement
                     ' Overwritten by the latest include's result rather than combined with earlier
                     ' ones.
                     maybeStatic = replaceResult.MayBeStatic
                 End If
                 ' Replaces every identical copy of this tag at once. A tag without IncludeSchema
                 ' is removed.
-                returnS = returnS.Replace(searchString, ss)
+                returnS = returnS.Replace(searchString, replacement)
                 startPos = returnS.IndexOf("<SimonVis:simonInclude")
             End While
         Catch ex As Exception

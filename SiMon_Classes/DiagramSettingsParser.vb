@@ -24,7 +24,6 @@ Public Module DiagramSettingsParser
             End If
             Return Date.MaxValue
         End Function
-        Dim resultDate As Date
         If String.IsNullOrWhiteSpace(dateString) Then
             Return defaultDate.Invoke()
         End If
@@ -39,9 +38,9 @@ Public Module DiagramSettingsParser
         ' lowercased descriptions.
         Dim temp As String = dateString.ToLower()
         Dim convertFromString As Func(Of String, Date) = Function(startDateString As String)
-            Dim fromDate As String = startDateString.ToLower()
+            Dim lowerDateString As String = startDateString.ToLower()
             Dim parsedDate As Date = Date.MinValue
-            If fromDate.Equals(RelativeStartingTime.Today.GetEnumDescription().ToLower()) Then
+            If lowerDateString.Equals(RelativeStartingTime.Today.GetEnumDescription().ToLower()) Then
                 ' For a to-date, "today" means the end of today, which is midnight of the next
                 ' day. With "today|-3|days" as a to-date the result is midnight two days before
                 ' today. As a from-date it is midnight three days before today.
@@ -50,9 +49,9 @@ Public Module DiagramSettingsParser
                 Else
                     Return today
                 End If
-            ElseIf fromDate.Equals(RelativeStartingTime.Now.GetEnumDescription().ToLower()) Then
+            ElseIf lowerDateString.Equals(RelativeStartingTime.Now.GetEnumDescription().ToLower()) Then
                 Return now
-            ElseIf Date.TryParse(fromDate, _ViewerInputCulture, Globalization.DateTimeStyles.None, parsedDate) Then
+            ElseIf Date.TryParse(lowerDateString, _ViewerInputCulture, Globalization.DateTimeStyles.None, parsedDate) Then
                 Return parsedDate
             Else
                 Return defaultDate.Invoke()
@@ -92,12 +91,9 @@ Public Module DiagramSettingsParser
                 If Not startDate.HasValue Then
                     Exit Try
                 End If
-                resultDate = If(offsetFunction Is Nothing, startDate.Value, offsetFunction.Invoke(startDate.Value, offsetValue))
-                Return resultDate
+                Return If(offsetFunction Is Nothing, startDate.Value, offsetFunction.Invoke(startDate.Value, offsetValue))
             Else
-                Dim absoluteEndDate As Date = Date.MinValue
-                absoluteEndDate = convertFromString(temp)
-                Return absoluteEndDate
+                Return convertFromString(temp)
             End If
         Catch ex As Exception
             ' Any exception, such as an out-of-range AddYears, is logged and the default bound is

@@ -546,7 +546,7 @@ Public Class clsIniOutput
             Not String.IsNullOrWhiteSpace([GLOBAL].DBNameH) AndAlso
             Not String.IsNullOrWhiteSpace([GLOBAL].DBUserH) AndAlso
             Not String.IsNullOrWhiteSpace([GLOBAL].DBPassH) AndAlso
-            Not [GLOBAL].DBType = 0 Then res = True
+            Not [GLOBAL].DBType = enumDBType.unknown Then res = True
         Catch ex As Exception
             ' Any exception, such as GLOBAL having been set to Nothing, is logged and reported as
             ' invalid rather than thrown.

@@ -39,25 +39,25 @@ Public Module PortingFromFramework
                             ByVal Count As Integer,
                             ByVal StartDate As Date) As Date
         ' Any Interval not matched returns StartDate unchanged.
-        Dim oPdcDate As Date = StartDate
+        Dim resultDate As Date = StartDate
 
         Select Case Interval
-            Case DateInterval.Second : oPdcDate =
+            Case DateInterval.Second : resultDate =
                      StartDate.AddSeconds(Count)
-            Case DateInterval.Minute : oPdcDate =
+            Case DateInterval.Minute : resultDate =
                      StartDate.AddMinutes(Count)
-            Case DateInterval.Hour : oPdcDate =
+            Case DateInterval.Hour : resultDate =
                      StartDate.AddHours(Count)
-            Case DateInterval.Day : oPdcDate =
+            Case DateInterval.Day : resultDate =
                      StartDate.AddDays(Count)
             ' AddMonths clamps to the end of the month, so Jan 31 plus one month gives Feb 28 or
             ' 29.
-            Case DateInterval.Month : oPdcDate =
+            Case DateInterval.Month : resultDate =
                      StartDate.AddMonths(Count)
-            Case DateInterval.Year : oPdcDate =
+            Case DateInterval.Year : resultDate =
                      StartDate.AddYears(Count)
         End Select
-        Return oPdcDate
+        Return resultDate
     End Function
 
     Public Function IsNothing(sender As Object) As Boolean

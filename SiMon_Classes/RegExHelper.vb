@@ -50,8 +50,7 @@ Public Module RegExHelper
         Dim matches As MatchCollection = Regex.Matches(xaml, pattern, RegexOptions.Singleline)
 
         If matches.Count > 0 Then
-            Dim commentContent As String = matches(0).Groups(1).Value.Trim()
-            Return commentContent
+            Return matches(0).Groups(1).Value.Trim()
         End If
 
         Return String.Empty

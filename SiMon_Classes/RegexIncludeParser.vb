@@ -36,8 +36,7 @@ Public Class RegexIncludeParser
         If matches.Count = 0 Then Return includes
         For Each match As Match In matches.OfType(Of Match)()
             If match.Success Then
-                Dim m = GetMatchResults(match)
-                includes.Add(m)
+                includes.Add(GetMatchResults(match))
             End If
         Next
 
@@ -54,17 +53,17 @@ Public Class RegexIncludeParser
     ''' </summary>
     Public Shared Function GetMatchResultSimple(match As Match) As IncludeResult
         If Not match.Success Then Return Nothing
-        Dim s = match.Groups(1).ToString()
-        Dim sMatch = _IncludeSchemaRegex.Match(s)
-        Dim tMatch = _ReplaceTagRegex.Match(s)
-        Dim sMatchVal As String = ""
-        Dim tMatchVal As String = ""
-        If Not sMatch.Success Then Return Nothing
-        sMatchVal = sMatch.Groups(1).ToString()
-        If tMatch.Success Then
-            tMatchVal = tMatch.Groups(1).ToString()
+        Dim tagAttributes = match.Groups(1).ToString()
+        Dim schemaMatch = _IncludeSchemaRegex.Match(tagAttributes)
+        Dim replaceTagMatch = _ReplaceTagRegex.Match(tagAttributes)
+        Dim schemaName As String = ""
+        Dim replaceTags As String = ""
+        If Not schemaMatch.Success Then Return Nothing
+        schemaName = schemaMatch.Groups(1).ToString()
+        If replaceTagMatch.Success Then
+            replaceTags = replaceTagMatch.Groups(1).ToString()
         End If
-        Return New IncludeResult(sMatchVal, tMatchVal)
+        Return New IncludeResult(schemaName, replaceTags)
     End Function
     Public Shared Function Replace(input As String, evaluator As MatchEvaluator) As String
         Return SiMonIncludeRegex.Replace(input, evaluator)
@@ -84,21 +83,21 @@ Public Class RegexIncludeParser
         Dim anyBsHasValue As Boolean = Not String.IsNullOrWhiteSpace(includeB)
         Dim anyA_ReplacesHasValue As Boolean = Not String.IsNullOrWhiteSpace(replacesA)
         Dim anyB_ReplacesHasValue As Boolean = Not String.IsNullOrWhiteSpace(replacesB)
-        Dim sampleSchema As String = ""
+        Dim schemaName As String = ""
         If anyAsHasValue Then
-            sampleSchema = includeA
+            schemaName = includeA
         End If
         If anyBsHasValue Then
-            sampleSchema = includeB
+            schemaName = includeB
         End If
-        Dim replaceResult As String = ""
+        Dim replaces As String = ""
         If anyA_ReplacesHasValue Then
-            replaceResult = replacesA
+            replaces = replacesA
         End If
         If anyB_ReplacesHasValue Then
-            replaceResult = replacesB
+            replaces = replacesB
         End If
-        Return New IncludeResult(sampleSchema, replaceResult)
+        Return New IncludeResult(schemaName, replaces)
     End Function
 
     ''' <summary>

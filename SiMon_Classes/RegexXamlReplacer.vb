@@ -18,22 +18,22 @@ Public Class RegexXamlReplacer
             ' The evaluator runs synchronously inside Replace, so its changes to maybeStatic and
             ' myIncludes are visible once Replace returns.
             Dim myReplacer As New MatchEvaluator(Function(match As Match) As String
-                                                     Dim i = RegexIncludeParser.GetMatchResultSimple(match)
-                                                     If i Is Nothing Then Return "<!-- missing include -->"
-                                                     Dim sampleSchema = i.Schema
+                                                     Dim parsedInclude = RegexIncludeParser.GetMatchResultSimple(match)
+                                                     If parsedInclude Is Nothing Then Return "<!-- missing include -->"
+                                                     Dim schemaName = parsedInclude.Schema
                                                      ' An absent ReplaceTag splits to {""}, not Nothing.
                                                      ' Values are not trimmed.
-                                                     Dim replacesA = i.Replaces.Split("|"c)
+                                                     Dim replaceTags = parsedInclude.Replaces.Split("|"c)
                                                      Dim replaceResult As ReplaceResult
-                                                     If sampleSchema.Contains("DK:") Then
-                                                         replaceResult = HandleDKAsNewSchema(sampleSchema, replacesA)
+                                                     If schemaName.Contains("DK:") Then
+                                                         replaceResult = HandleDKAsNewSchema(schemaName, replaceTags)
                                                          ' Any "DK:" include resets maybeStatic to 0. Later
                                                          ' non-"DK:" includes then continue from 0.
                                                          maybeStatic = 0
                                                      Else
-                                                         replaceResult = ReplaceCachedSchema(sampleSchema, maybeStatic, replacesA)
+                                                         replaceResult = ReplaceCachedSchema(schemaName, maybeStatic, replaceTags)
                                                          maybeStatic = SetStaticVariable(maybeStatic, replaceResult.MayBeStatic)
-                                                         myIncludes.Add(sampleSchema)
+                                                         myIncludes.Add(schemaName)
                                                          For Each s As String In replaceResult.Includes
                                                              myIncludes.Add(s)
                                                          Next

@@ -31,10 +31,10 @@ Public Class ShallowCompareHelper
             ' Both items must not be Nothing, because GetValue on an instance property needs a
             ' target.
             Dim value1 As Object = [property].GetValue(item1)
-            Dim value1b As Object = [property].GetValue(item2)
+            Dim value2 As Object = [property].GetValue(item2)
 
 
-            If AreEqual(value1, value1b, shallowAttribute) = False Then
+            If AreEqual(value1, value2, shallowAttribute) = False Then
                 unequalProperties.Add([property])
             End If
 
@@ -95,10 +95,10 @@ Public Class ShallowCompareHelper
         ' Byte arrays compare by content. Other arrays fall through to Object.Equals, which
         ' compares references.
         If itemType Is GetType(Byte()) Then
-            Dim str1 As Byte() = DirectCast(item1, Byte())
-            Dim str2 As Byte() = DirectCast(item2, Byte())
+            Dim bytes1 As Byte() = DirectCast(item1, Byte())
+            Dim bytes2 As Byte() = DirectCast(item2, Byte())
 
-            Return AreEqual(str1, str2)
+            Return AreEqual(bytes1, bytes2)
         End If
 
         Return Object.Equals(item1, item2)

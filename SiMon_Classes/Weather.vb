@@ -309,9 +309,7 @@ Public Class Weather
         Dim WeatherMomentTime = el.Element("symbol").Attribute("var").Value
         Dim WeatherCode As String = el.Element("symbol").Attribute("number").Value
         Dim WeatherMomentChar As String = WeatherMomentTime(2).ToString()
-        Dim WeatherDetails As String
-        WeatherDetails = String.Format("WeatherIcons/{0}{1}.png", WeatherCode, WeatherMomentChar)
-        Return WeatherDetails
+        Return String.Format("WeatherIcons/{0}{1}.png", WeatherCode, WeatherMomentChar)
     End Function
 
 End Class

@@ -243,16 +243,16 @@ Partial Public MustInherit Class XamlReplacer
                     Dim groupContentTag = matchGroups(6)
                     Dim groupContentElse = matchGroups(7)
                     ' Group 8 is the fallback text without the ELSE marker, trimmed.
-                    Dim groupContent = matchGroups(8).Value?.Trim()
+                    Dim elseContent = matchGroups(8).Value?.Trim()
 
                     ' True only when the marker has a third part, e.g. "1.2.3". Then three parts
                     ' are compared, otherwise two, so "=1.2" matches a current 1.2.9.0.
-                    Dim isCompareOperatorValid = Not String.IsNullOrWhiteSpace(groupOptParts.Value)
+                    Dim hasThirdVersionPart = Not String.IsNullOrWhiteSpace(groupOptParts.Value)
                     Dim useWarning As Boolean = Not String.IsNullOrWhiteSpace(groupWarning.Value) AndAlso groupWarning.Value.Equals("!")
 
                     ' Tested on group 7, which includes the ELSE marker, but group 8 is what gets
                     ' emitted.
-                    Dim hasContent As Boolean = Not String.IsNullOrWhiteSpace(groupContentElse.Value)
+                    Dim hasElseContent As Boolean = Not String.IsNullOrWhiteSpace(groupContentElse.Value)
 
                     Dim markerVersion As System.Version = Nothing
                     ' The pattern admits only digits, but a part beyond Int32 range still fails
@@ -262,12 +262,12 @@ Partial Public MustInherit Class XamlReplacer
                     End If
 
                     Dim numberOfSignificantVersionParts As Integer = 2
-                    If isCompareOperatorValid Then numberOfSignificantVersionParts = 3
+                    If hasThirdVersionPart Then numberOfSignificantVersionParts = 3
 
                     ' Without a recognised operator the block means "at least this version".
                     Dim compareOperator = VersionCompareOperator.GreaterOrEqual
-                    Dim opAcqired = groupVersionOperator.Value.GetVersionCompareOperator()
-                    If opAcqired.HasValue Then compareOperator = opAcqired.Value
+                    Dim parsedOperator = groupVersionOperator.Value.GetVersionCompareOperator()
+                    If parsedOperator.HasValue Then compareOperator = parsedOperator.Value
 
                     ' Either branch replaces the whole match. The fallback text is dropped when
                     ' the condition holds, and the block content is dropped when it fails.
@@ -281,7 +281,7 @@ Partial Public MustInherit Class XamlReplacer
                             Return CreateWrongVersionContainer(currentVersion, markerVersion, compareOperator)
                         Else
                             ' no warning: show the else content if there is one
-                            Return If(hasContent, groupContent, "")
+                            Return If(hasElseContent, elseContent, "")
                         End If
                     End If
                 End Function)

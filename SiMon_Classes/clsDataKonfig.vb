@@ -1550,7 +1550,7 @@ Imports SiMon_Logging
     ''' These names are raised as PropertyChanged names, so they must match the property names
     ''' exactly.
     ''' </summary>
-    Private Shared LastValueWrapperProperies As List(Of String) = New List(Of String) From {"SerialisationLastValue", NameOf(LastValue), NameOf(LastValueNoCulture), NameOf(LastValue2Double)}
+    Private Shared LastValueWrapperProperties As List(Of String) = New List(Of String) From {"SerialisationLastValue", NameOf(LastValue), NameOf(LastValueNoCulture), NameOf(LastValue2Double)}
 
     ''' <summary>
     ''' is caleld by Lastvalue() AFTER successfull setting
@@ -1560,8 +1560,7 @@ Imports SiMon_Logging
         ' suppressed. The fallback timer reset and the PropertyChanged for the typed property have
         ' already run in NotifyLastValueXChange, so they still happen.
         If LastValueTriggerEnabled Then
-            Dim VChE As New PropertyChangedEventArgs(info)
-            RaiseEvent ValueChanged(Me, VChE)
+            RaiseEvent ValueChanged(Me, New PropertyChangedEventArgs(info))
 
             'when there was a change (only incoming, but this is also the only way to trigger such a method) we do a wrapper prop change notification
             'this will as example update all property notifications for lastvalue (regardless which type we use)
@@ -1571,7 +1570,7 @@ Imports SiMon_Logging
 
     Private Sub NotifyWrapperProperties(Optional propertiesToNotify As List(Of String) = Nothing)
         If propertiesToNotify Is Nothing Then
-            propertiesToNotify = LastValueWrapperProperies
+            propertiesToNotify = LastValueWrapperProperties
         End If
         If Not propertiesToNotify Is Nothing Then
             If propertiesToNotify.Count > 0 Then

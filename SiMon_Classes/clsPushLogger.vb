@@ -27,7 +27,7 @@ Public Class clsPushLogger
                  Optional logFile As Boolean = True,
                  Optional WriteStartMessage As Boolean = False)
 
-    _Logger = New clsMainLogger(logConsole, logFile, loggingSystem, 0, WriteStartMessage, Nothing)
+    _Logger = New clsMainLogger(logConsole, logFile, loggingSystem, clsMainLogger.LoggerPlatform.desktop, WriteStartMessage, Nothing)
     ' If either delegate is missing, both fall back to the defaults. CanPush then always returns
     ' False, and even a forced push goes to an empty action, so nothing reaches clients.
     If pushAction Is Nothing OrElse canPushFunc Is Nothing Then

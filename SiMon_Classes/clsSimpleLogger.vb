@@ -17,7 +17,7 @@ Public Class clsSimpleLogger
 #Region "constructor"
 
     Public Sub New(loggingSystem As String, Optional logConsole As Boolean = True, Optional logFile As Boolean = True,
-                   Optional platform As clsMainLogger.LoggerPlatform = 0)
+                   Optional platform As clsMainLogger.LoggerPlatform = clsMainLogger.LoggerPlatform.desktop)
 
         _Logger = New clsMainLogger(logConsole, logFile, loggingSystem, platform, True, Nothing)
 

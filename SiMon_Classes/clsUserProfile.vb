@@ -313,7 +313,7 @@ Public Class clsUserProfile
             displayname = String.Format("{0} (Username: {1}, Remote: {2})", hostname, username, isRemote)
         End If
 
-        Dim u = New clsUserProfile With {
+        Return New clsUserProfile With {
             .DisplayName = displayname,
             .HostIdentifier = hostname,
             .ProfileGroup = groupname,
@@ -322,8 +322,6 @@ Public Class clsUserProfile
             .ForceRouterConnection = forceRouter,
             .Port = hostPort
         }
-
-        Return u
 
     End Function
 

@@ -5,8 +5,7 @@ Public Module clsUserProfileExtensions
         Dim lst As New List(Of clsUserProfile)
 
         For Each p In profiles
-            Dim c = p.ShallowCopy
-            lst.Add(c)
+            lst.Add(p.ShallowCopy)
         Next
 
         Return lst

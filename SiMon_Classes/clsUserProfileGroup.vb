@@ -269,8 +269,7 @@ Public Module clsUserProfileBagExtensions
         Dim lst As New List(Of clsUserProfileBag)
 
         For Each g In groups
-            Dim c = g.DeepClone
-            lst.Add(c)
+            lst.Add(g.DeepClone)
         Next
 
         Return lst

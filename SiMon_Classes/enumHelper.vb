@@ -13,9 +13,7 @@ Public Module modEnumHelper
 
         ' The query is lazy, so descriptions are read again on every enumeration. EnumValue holds
         ' the boxed enum value.
-        Dim result = [Enum].GetValues(type).OfType(Of [Enum]).Select(Function(e) New EnumValueDescription() With {.EnumValue = e, .EnumDescription = e.GetEnumDescription()})
-
-        Return result
+        Return [Enum].GetValues(type).OfType(Of [Enum]).Select(Function(e) New EnumValueDescription() With {.EnumValue = e, .EnumDescription = e.GetEnumDescription()})
     End Function
 
 End Module

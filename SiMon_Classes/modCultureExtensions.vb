@@ -71,8 +71,7 @@ Public Module modCultureExtensions
         If Date.TryParse(value, _WebsocketCulture, Globalization.DateTimeStyles.None, d) Then
             Return d
         Else
-            Dim c As Date? = defaultIfNotParsable
-            Return c
+            Return defaultIfNotParsable
         End If
     End Function
 

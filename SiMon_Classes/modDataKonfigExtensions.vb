@@ -141,7 +141,7 @@ Public Module modDataKonfigExtensions
         End If
 
         ' IDs -1337 and -999 are system DKs whatever their name.
-        If id = -1337 Then
+        If id = clsDataKonfig.SystemDKID Then
             Return True
         End If
 

@@ -51,7 +51,7 @@ Public Module modNetwork
                        ByVal data As List(Of String), encryption As CryptoLib.ICrypt)
 
         ' ASCII encoding sends any non-ASCII character in the encrypted text as '?'.
-        Dim bytes As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
+        Dim asciiEncoding As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
 
         Dim delimiter As String = "|"
 
@@ -100,7 +100,7 @@ Public Module modNetwork
                         ' delimiters can only be seen after decryption.
                         Dim dataToSendEncrypted As String = encryption.Encrypt(dataToSend)
 
-                        Dim sendBytes As [Byte]() = bytes.GetBytes(dataToSendEncrypted)
+                        Dim sendBytes As [Byte]() = asciiEncoding.GetBytes(dataToSendEncrypted)
 
                         client.Send(sendBytes, sendBytes.Length, New IPEndPoint(ip, port))
 
@@ -124,11 +124,9 @@ Public Module modNetwork
         Dim result As New List(Of IPAddressInfo)
 
         If modOSPlatform.IsLinux Then
-            Dim tmpResult As List(Of IPAddressInfo) = GetLocalIPv4AddressInfoForLinux()
-            result.AddRange(tmpResult)
+            result.AddRange(GetLocalIPv4AddressInfoForLinux())
         Else
-            Dim tmpResult As List(Of IPAddressInfo) = GetLocalIPv4AddressInfoForWindows()
-            result.AddRange(tmpResult)
+            result.AddRange(GetLocalIPv4AddressInfoForWindows())
         End If
 
         Return result
@@ -155,11 +153,9 @@ Public Module modNetwork
             Dim localIPs As New List(Of IPAddress)
 
             If modOSPlatform.IsLinux Then
-                Dim tmpResult As List(Of System.Net.IPAddress) = GetLocalIPv4AddressesForLinux()
-                localIPs.AddRange(tmpResult)
+                localIPs.AddRange(GetLocalIPv4AddressesForLinux())
             Else
-                Dim tmpResult As List(Of System.Net.IPAddress) = GetLocalIPv4AddressesForWindows()
-                localIPs.AddRange(tmpResult)
+                localIPs.AddRange(GetLocalIPv4AddressesForWindows())
             End If
 
             Dim resultToAdd As IEnumerable(Of System.Net.IPAddress) = If(ipFilter Is Nothing,
@@ -239,9 +235,7 @@ Public Module modNetwork
 
             Dim addressInfo = Cli.ExecuteIfConfig()
             ' Loopback addresses are dropped, as on the Windows path.
-            Dim filteredAddressInfo = addressInfo.Where(Function(x) Not System.Net.IPAddress.IsLoopback(x.IP)).ToList
-
-            Return filteredAddressInfo
+            Return addressInfo.Where(Function(x) Not System.Net.IPAddress.IsLoopback(x.IP)).ToList
         Catch ex As Exception
             LogError(ex)
         End Try

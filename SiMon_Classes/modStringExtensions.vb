@@ -114,10 +114,10 @@ Public Module modStringExtensions
 
     <Runtime.CompilerServices.Extension()>
     Public Function SQLStringToBool(valueString As String) As Boolean
-        Dim limitDK As Boolean = False
+        Dim parsedValue As Boolean = False
         ' Only "True" or "False" in any case parse. "1" and anything else give False.
-        If Boolean.TryParse(valueString, limitDK) Then
-            Return limitDK
+        If Boolean.TryParse(valueString, parsedValue) Then
+            Return parsedValue
         End If
 
         Return False

@@ -19,12 +19,12 @@ namespace SiMon_Classes
         {
             // Returns an empty list rather than null when the command fails, so callers can always
             // enumerate.
-            var terminalcmd = ExecuteTerminalCommand("ifconfig");
-            if(terminalcmd == null)
+            var ifconfigOutput = ExecuteTerminalCommand("ifconfig");
+            if(ifconfigOutput == null)
             {
                 return new List<IPAddressInfo>();
             }
-            return ParseIfConfig(terminalcmd);
+            return ParseIfConfig(ifconfigOutput);
         }
 
         internal static List<IPAddressInfo> ParseIfConfig(string output)
@@ -135,11 +135,11 @@ namespace SiMon_Classes
             for (int i = 0; i < 4; i++)
             {
                 string substr = hexstring.Substring(i * 2, 2);
-                string hexhex = "0x" + substr;
+                string prefixedHex = "0x" + substr;
                 int octet;
                 try
                 {
-                    octet = Convert.ToInt32(hexhex, 16);
+                    octet = Convert.ToInt32(prefixedHex, 16);
                 }
                 catch(Exception ex)
                 {
