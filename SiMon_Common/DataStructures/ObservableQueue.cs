@@ -70,9 +70,9 @@ namespace SiMon_Common.DataStructures
          OnPropertyChanged( "Count" );
       }
 
-      protected virtual void OnPropertyChanged( string proertyName )
+      protected virtual void OnPropertyChanged( string propertyName )
       {
-         PropertyChanged?.Invoke( this, new PropertyChangedEventArgs( proertyName ) );
+         PropertyChanged?.Invoke( this, new PropertyChangedEventArgs( propertyName ) );
       }
    }
 }

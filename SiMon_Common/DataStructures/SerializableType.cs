@@ -127,13 +127,13 @@ public sealed partial class SerializableType : IEquatable<SerializableType>
 
   private void SetPropertiesFromType( Type type )
   {
-    var s = type.FullName;
+    var fullName = type.FullName;
 
     // Non-generic types store their full name and leave GenericTypes empty.
     if (!type.IsGenericType)
     {
       HasGenericType = false;
-      BaseType = s!;
+      BaseType = fullName!;
       return;
     }
 
@@ -143,12 +143,12 @@ public sealed partial class SerializableType : IEquatable<SerializableType>
 
     // Example: "System.Collections.Generic.List`1[[System.Int32, ...]]" gives group 1
     // "System.Collections.Generic.List".
-    var match = GenericTypeNameRegex().Match( s! );
+    var match = GenericTypeNameRegex().Match( fullName! );
     // Names containing characters other than word characters and dots, such as '+' for nested
     // types, do not match. The properties then keep their defaults.
     if (!match.Success)
     {
-      Trace.TraceWarning( $"Failed to read generic type {s}" );
+      Trace.TraceWarning( $"Failed to read generic type {fullName}" );
       return;
     }
 
@@ -175,8 +175,8 @@ public sealed partial class SerializableType : IEquatable<SerializableType>
       // This case is reached when some argument names do not resolve or the count does not match.
       if (genericTypes.Length != result.GetGenericArguments().Length)
       {
-        var list = string.Join( ", ", GenericTypes );
-        Trace.TraceWarning( $"Failed to create type for base type '{BaseType}' and generic types '{list}'" );
+        var genericTypeNames = string.Join( ", ", GenericTypes );
+        Trace.TraceWarning( $"Failed to create type for base type '{BaseType}' and generic types '{genericTypeNames}'" );
         return null;
       }
 
@@ -230,7 +230,7 @@ public static class SerializableTypeExtensions
     // For a constructed type, Name keeps the arity, e.g. "List`1<System.Int32>".
     var typeName = type.Type.Name;
 
-    var pargs = string.Join( ", ", type.GenericTypes );
-    return $"{typeName}<{pargs}>";
+    var genericTypeNames = string.Join( ", ", type.GenericTypes );
+    return $"{typeName}<{genericTypeNames}>";
   }
 }

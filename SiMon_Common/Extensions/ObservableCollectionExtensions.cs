@@ -11,8 +11,7 @@ namespace SiMon_Common.Extensions
         /// </summary>
         public static void Add(this ObservableCollection<clsDateString> collection, string message, MessagePriority priority = MessagePriority.Information, DateTime? timestamp = null)
         {
-            var item = new clsDateString(message, timestamp, priority);
-            collection.Add(item);
+            collection.Add(new clsDateString(message, timestamp, priority));
         }
 
         /// <summary>

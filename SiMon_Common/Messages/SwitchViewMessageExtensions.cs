@@ -14,8 +14,7 @@ namespace SiMon_Common.Messages
         /// </summary>
         public static void SendSwitchContentMessage<T>(this IMessenger messenger, object payload = null, bool canNavigateBack = false)
         {
-            var type = typeof(T);
-            SendSwitchContentMessage(messenger, type, payload, canNavigateBack);
+            SendSwitchContentMessage(messenger, typeof(T), payload, canNavigateBack);
         }
 
         public static void SendSwitchContentMessage(this IMessenger messenger, Type type, object payload = null, bool canNavigateBack = false)

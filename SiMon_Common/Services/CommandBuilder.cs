@@ -40,8 +40,8 @@ namespace SiMon_Common.Services
 
             // A value with a space or a double quote is wrapped in quotes; e.g. my "a" becomes "my
             // \"a\"", while abc stays abc.
-            bool containsSpaces = value.Contains(' ') || value.Contains('"');
-            if (containsSpaces)
+            bool needsQuotes = value.Contains(' ') || value.Contains('"');
+            if (needsQuotes)
             {
                 Builder.Append('"');
             }
@@ -50,7 +50,7 @@ namespace SiMon_Common.Services
             // at its own quote.
             Builder.Append(value.Replace("\"", "\\\""));
 
-            if (containsSpaces)
+            if (needsQuotes)
             {
                 Builder.Append('"');
             }

@@ -108,7 +108,7 @@ namespace SiMon_Common.Services
                 return true;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return true;
             }
@@ -153,7 +153,7 @@ namespace SiMon_Common.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -198,7 +198,7 @@ namespace SiMon_Common.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -269,7 +269,7 @@ namespace SiMon_Common.Services
 
         private const string _MacroOutputDKPrefix = "xEDT_";
 
-        static bool IsMacroOuputDK(string dksname)
+        static bool IsMacroOutputDK(string dksname)
         {
             return dksname.StartsWith(_MacroOutputDKPrefix);
         }
@@ -382,8 +382,7 @@ namespace SiMon_Common.Services
 
             // Unlike the group checks, this match ignores case, so "@SystemMessage" is held back
             // as well.
-            bool push = !(list.Contains(dksname, StringComparer.OrdinalIgnoreCase));
-            return push;
+            return !list.Contains(dksname, StringComparer.OrdinalIgnoreCase);
         }
 
         /// <summary>

@@ -52,7 +52,7 @@ namespace SiMon_Common.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -97,7 +97,7 @@ namespace SiMon_Common.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -129,7 +129,7 @@ namespace SiMon_Common.Services
 
         private const string _MacroOutputDKPrefix = "xEDT_";
 
-        static bool IsMacroOuputDK(string dksname)
+        static bool IsMacroOutputDK(string dksname)
         {
             return dksname.StartsWith(_MacroOutputDKPrefix);
         }

@@ -73,9 +73,7 @@ public class DefaultVersionNumberService : IVersionNumberService
 
         // The result holds both versions even when no update is available; callers compare them
         // again if needed.
-        var update = new VersionUpdate(localVersion, onlineVersion);
-
-        return update;
+        return new VersionUpdate(localVersion, onlineVersion);
     }
 
 
@@ -119,9 +117,9 @@ public class DefaultVersionNumberService : IVersionNumberService
         if (attributes is { Length: > 0 })
         {
             // Only the first attribute is used; a blank company value is treated the same as none.
-            var copyrightTitle = ((System.Reflection.AssemblyCompanyAttribute) attributes[0]).Company;
-            if (!string.IsNullOrWhiteSpace(copyrightTitle))
-                return copyrightTitle;
+            var companyName = ((System.Reflection.AssemblyCompanyAttribute) attributes[0]).Company;
+            if (!string.IsNullOrWhiteSpace(companyName))
+                return companyName;
         }
 
         return null;

@@ -73,9 +73,9 @@ public class ProfileStringService
 		if (matchGroups.TryGetValue("port", out var portGroup))
 		{
 			// TryParse keeps the default of 80 if the digit run overflows int.
-			if (portGroup?.Value is { } portString && int.TryParse(portString, out var castPort))
+			if (portGroup?.Value is { } portString && int.TryParse(portString, out var parsedPort))
 			{
-				port = castPort;
+				port = parsedPort;
 			}
 		}
 

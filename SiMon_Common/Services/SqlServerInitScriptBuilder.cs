@@ -7,10 +7,10 @@ namespace SiMon_Common.Services;
 
 public class SqlServerInitScriptBuilder
 {
-	private const string _MasterTable = "master";
-	private const string _ConfigTable = "simonc";
-	private const string _HistoryTable = "simonh";
-	private const string _DataTable = "simond";
+	private const string _MasterDatabase = "master";
+	private const string _ConfigDatabase = "simonc";
+	private const string _HistoryDatabase = "simonh";
+	private const string _DataDatabase = "simond";
 
 	private readonly StringBuilder _Builder = new StringBuilder();
 
@@ -51,28 +51,28 @@ public class SqlServerInitScriptBuilder
 
 		// Switching back to master after each database keeps the existence checks and CREATE
 		// DATABASE statements running from master rather than from the database just created.
-		builder.UseDB(_MasterTable);
+		builder.UseDB(_MasterDatabase);
 
 		// The login is created first so it exists before any database is set up.
 		builder.CreateSystemUser(adminUsername, adminPassword);
 
 
-		// Configuration table
-		builder.CreateDatabase(_ConfigTable);
+		// Configuration database
+		builder.CreateDatabase(_ConfigDatabase);
 
-		builder.UseDB(_MasterTable);
-
-
-		// History table
-		builder.CreateDatabase(_HistoryTable);
-
-		builder.UseDB(_MasterTable);
+		builder.UseDB(_MasterDatabase);
 
 
-		// Data table
-		builder.CreateDatabase(_DataTable);
+		// History database
+		builder.CreateDatabase(_HistoryDatabase);
 
-		builder.UseDB(_MasterTable);
+		builder.UseDB(_MasterDatabase);
+
+
+		// Data database
+		builder.CreateDatabase(_DataDatabase);
+
+		builder.UseDB(_MasterDatabase);
 
 
 		return builder.ToString().AsSuccess();

@@ -16,7 +16,7 @@ internal static class StringBuilderExtensions
 		builder.Append($"CREATE LOGIN [{EscapeIdentifier(username)}] WITH PASSWORD = '{EscapeLiteral(password)}', CHECK_POLICY = OFF;").AppendLine();
 		builder.Append($"ALTER SERVER ROLE [sysadmin] ADD MEMBER [{EscapeIdentifier(username)}];").AppendLine();
 		builder.AppendLine("END");
-		builder.Commit();
+		builder.EndBatch();
 		return builder;
 	}
 
@@ -26,7 +26,7 @@ internal static class StringBuilderExtensions
 		builder.AppendLine("BEGIN");
 		builder.Append($"CREATE DATABASE [{EscapeIdentifier(database)}];").AppendLine();
 		builder.AppendLine("END");
-		builder.Commit();
+		builder.EndBatch();
 
 		// CreateDatabase leaves the batch in the new database; callers switch back to master
 		// themselves.
@@ -37,7 +37,7 @@ internal static class StringBuilderExtensions
 	internal static StringBuilder UseDB(this StringBuilder builder, string db)
 	{
 		builder.Append($"USE [{EscapeIdentifier(db)}];").AppendLine();
-		builder.Commit();
+		builder.EndBatch();
 		return builder;
 	}
 
@@ -45,7 +45,7 @@ internal static class StringBuilderExtensions
 	/// "GO" ends a batch for sqlcmd-style tools and is not T-SQL, so the script needs such a
 	/// runner.
 	/// </summary>
-	internal static StringBuilder Commit(this StringBuilder builder)
+	internal static StringBuilder EndBatch(this StringBuilder builder)
 	{
 		builder.AppendLine("GO");
 		builder.AppendLine();

@@ -143,12 +143,10 @@ public static class AssemblyResourceDataProvider
             return null;
         }
 
-        byte[] data = null;
         // The whole resource is buffered in memory. ToArray then returns a separate copy of it.
-        using var mmstr = new MemoryStream();
-        stream.CopyTo(mmstr);
-        data = mmstr.ToArray();
-        return data;
+        using var memoryStream = new MemoryStream();
+        stream.CopyTo(memoryStream);
+        return memoryStream.ToArray();
     }
 
     /// <summary>
@@ -184,11 +182,9 @@ public static class AssemblyResourceDataProvider
             return null;
         }
 
-        byte[] data = null;
-        using var mmstr = new MemoryStream();
-        stream.CopyTo(mmstr);
-        data = mmstr.ToArray();
-        return data;
+        using var memoryStream = new MemoryStream();
+        stream.CopyTo(memoryStream);
+        return memoryStream.ToArray();
     }
 
     /// <summary>
@@ -262,8 +258,7 @@ public static class AssemblyResourceDataProvider
         // "Name.Data.Sub.a.json". An empty path leaves a trailing dot, "Name.", which matches no
         // file resource.
         var filePath = string.Join('.', path);
-        var resourcePath = assemblyName + "." + filePath;
-        return resourcePath;
+        return assemblyName + "." + filePath;
     }
 
     /// <summary>
@@ -282,8 +277,7 @@ public static class AssemblyResourceDataProvider
         if (splitBySeparator.Length == 0) return null;
         var assemblyName = splitBySeparator[0];
         var filePath = string.Join('.', pathSegments);
-        var resourcePath = assemblyName + "." + filePath;
-        return resourcePath;
+        return assemblyName + "." + filePath;
     }
 
     /// <summary>
@@ -362,8 +356,7 @@ public static class AssemblyResourceDataProvider
         var currentDllDirectory = GetAssemblyDirectory<TAssembly>();
         if (currentDllDirectory == null) return null;
         // A null directoryName makes Path.Combine throw.
-        var specificTestDataDirectory = Path.Combine(currentDllDirectory, "TestData", "External", directoryName);
-        return specificTestDataDirectory;
+        return Path.Combine(currentDllDirectory, "TestData", "External", directoryName);
     }
 
     /// <summary>

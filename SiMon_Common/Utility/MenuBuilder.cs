@@ -30,8 +30,7 @@ public static class MenuBuilder
     {
         args ??= GroupArgs.Default;
 
-        var menuItem = new TopLevelMenuItemGroup { DisplayValue = header, Icon = args.Icon };
-        return menuItem;
+        return new TopLevelMenuItemGroup { DisplayValue = header, Icon = args.Icon };
     }
 
     public static MenuItemGroup AddCommand(this MenuItemGroup dataItem, string header, IRelayCommand command,
@@ -69,8 +68,7 @@ public static class MenuBuilder
 
     public static MenuItemGroup AddDivider(this MenuItemGroup dataItem)
     {
-        var subItem = new MenuDivider();
-        dataItem.SubMenuItems.Add(subItem);
+        dataItem.SubMenuItems.Add(new MenuDivider());
         return dataItem;
     }
 }

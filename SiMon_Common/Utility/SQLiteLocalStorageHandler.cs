@@ -116,8 +116,7 @@ namespace SiMon_Common.Utility
         /// </summary>
         public static readonly AsyncLazy<SQLiteLocalStorageHandler> Instance = new AsyncLazy<SQLiteLocalStorageHandler>(async () =>
         {
-            var instance = await InitialiseDatabaseAsync();
-            return instance;
+            return await InitialiseDatabaseAsync();
         });
 
         private static async Task CreateDatabaseTables(SQLiteAsyncConnection database)
@@ -163,8 +162,7 @@ namespace SiMon_Common.Utility
             // always get the stored row. The null-forgiving operator assumes the insert stored a
             // row; UpdateOrInsertProfileBagAsync only logs a failure, so a failed insert would
             // return null here.
-            var returnProfileBag = await GetDefaultProfileBagFromDB();
-            return returnProfileBag!;
+            return (await GetDefaultProfileBagFromDB())!;
         }
 
         private async Task<clsUserProfileBag?> GetDefaultProfileBagFromDB()
@@ -206,8 +204,7 @@ namespace SiMon_Common.Utility
         public async Task<List<clsUserProfileBag>> GetStoredProfileBagsAsync()
         {
             await AssureAllProfilesAreContainedInBag();
-            var profileBags = await GetProfileBagsAndResolveMappedProfiles();
-            return profileBags;
+            return await GetProfileBagsAndResolveMappedProfiles();
         }
 
         public async Task<clsUserProfileContainer> GetStoredProfileContainerAsync()
@@ -233,7 +230,6 @@ namespace SiMon_Common.Utility
                 }
             }
 
-            IEnumerable<clsUserProfileBag> dedupedProfileBags = profileBags;
             IEnumerable<clsUserProfile> dedupedProfiles = uniqueProfiles.Select(x => x.Value);
             List<clsUserProfile> unmappedProfiles = new();
 
@@ -248,9 +244,7 @@ namespace SiMon_Common.Utility
                 }
             }
 
-            clsUserProfileContainer profileContainer = new(dedupedProfileBags, dedupedProfiles, unmappedProfiles);
-
-            return profileContainer;
+            return new clsUserProfileContainer(profileBags, dedupedProfiles, unmappedProfiles);
         }
 
         private async Task<List<clsUserProfileBag>> GetProfileBagsAndResolveMappedProfiles()

@@ -195,7 +195,7 @@ public class BaseCommunicationViewModel : BaseViewModel
 		var details = error.Value;
 
 		// An exception, when present, goes into the details; otherwise only the message text does.
-		NotificationDetails notdet = details.Exception switch
+		NotificationDetails notificationDetails = details.Exception switch
 		{
 			Exception exc => new ExceptionNotificationDetails(details.Message, exc),
 			_ => new TextNotificationDetails(details.Message),
@@ -204,7 +204,7 @@ public class BaseCommunicationViewModel : BaseViewModel
 		// Error details always stay visible until dismissed.
 		TextNotificationArgs args = new()
 		{
-			Details = notdet,
+			Details = notificationDetails,
 			HideAutomatically = false,
 			ShowHeader = showHeader
 		};
@@ -240,8 +240,7 @@ public class BaseCommunicationViewModel : BaseViewModel
 
 	protected async Task<QuestionNotificationResult> ShowConfirmCancelAsync(string message)
 	{
-		var args = NotificationArgs.Headerless;
-		return await Task.Run(Notifications.ShowConfirmCancel("Confirm?", message, args).WaitForSelection);
+		return await Task.Run(Notifications.ShowConfirmCancel("Confirm?", message, NotificationArgs.Headerless).WaitForSelection);
 	}
 
 	protected async Task<QuestionNotificationResult> ShowYesNoCancelAsync(string header, string message,
@@ -257,8 +256,7 @@ public class BaseCommunicationViewModel : BaseViewModel
 
 	protected async Task<QuestionNotificationResult> ShowYesNoCancelAsync(string message)
 	{
-		var args = NotificationArgs.Headerless;
-		return await Task.Run(Notifications.ShowYesNoCancel("Yes, no?", message, args).WaitForSelection);
+		return await Task.Run(Notifications.ShowYesNoCancel("Yes, no?", message, NotificationArgs.Headerless).WaitForSelection);
 	}
 
 

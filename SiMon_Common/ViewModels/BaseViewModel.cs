@@ -108,8 +108,7 @@ public abstract partial class BaseViewModel : ObservableRecipient, IViewModel
     {
         // The constraint limits the target to BaseViewModel types at compile time. The Type
         // overloads accept any type.
-        var targetType = typeof(TTarget);
-        SwitchView(targetType, payload, canNavigateBack);
+        SwitchView(typeof(TTarget), payload, canNavigateBack);
     }
 
         /// <summary>
@@ -130,8 +129,7 @@ public abstract partial class BaseViewModel : ObservableRecipient, IViewModel
     protected async Task SwitchViewAsync<TTarget>(object payload = null, bool canNavigateBack = false)
         where TTarget : BaseViewModel
     {
-        var targetType = typeof(TTarget);
-        await SwitchViewAsync(targetType, payload, canNavigateBack);
+        await SwitchViewAsync(typeof(TTarget), payload, canNavigateBack);
     }
 
     /// <summary>

@@ -15,8 +15,7 @@ namespace SiMon_Common.Messages.Async
 		/// </summary>
 		public static void SendSwitchContentMessage<T>(this IMessenger messenger, object? payload = null, bool canNavigateBack = false)//Shortcut method to avoid having to use typeof().
 		{
-			Type type = typeof(T);
-			SwitchViewMessageExtensions.SendSwitchContentMessage(messenger, type, payload, canNavigateBack);
+			SwitchViewMessageExtensions.SendSwitchContentMessage(messenger, typeof(T), payload, canNavigateBack);
 		}
 
 		public static void SendSwitchContentAsyncMessage(this IMessenger messenger, Type type, object? payload = null, bool canNavigateBack = false)

@@ -292,12 +292,12 @@ public class DockerService : IDockerService
             var status = await ContainerIsRunning(containerID);
             if (status.TryPickT1(out var error, out var containerState))
                 return error;
-            if (status.TryPickT2(out var damonOffline, out var running))
-                return damonOffline;
+            if (status.TryPickT2(out var daemonOffline, out var running))
+                return daemonOffline;
 
             // After the error and offline cases are handled, only the bool case remains.
-            if (status.TryPickT0(out var containerStarted, out _))
-                if (containerStarted)
+            if (status.TryPickT0(out var isRunning, out _))
+                if (isRunning)
                     return new Success();
 
             hasStarted = await _Client.Containers.StartContainerAsync(containerID, startParameters, token);
@@ -344,12 +344,12 @@ public class DockerService : IDockerService
             WaitBeforeKillSeconds = 30
         };
 
-        var hasStoped = false;
+        var hasStopped = false;
 
         try
         {
             // Returns false when the daemon reports that this call did not stop the container.
-            hasStoped = await _Client.Containers.StopContainerAsync(containerID, stopParameters, token);
+            hasStopped = await _Client.Containers.StopContainerAsync(containerID, stopParameters, token);
         }
         catch (Exception e)
         {
@@ -357,7 +357,7 @@ public class DockerService : IDockerService
         }
 
 
-        if (hasStoped)
+        if (hasStopped)
             return new Success();
 
         return new ErrorData("Timeout while trying to stop container", null).AsError();

@@ -60,8 +60,7 @@ public class NotificationController
     /// </summary>
     public void UpdateTimeStamp(DateTime? timestamp = null)
     {
-        var currentTime = timestamp ?? DateTime.Now;
-        Notification.Timestamp = currentTime;
+        Notification.Timestamp = timestamp ?? DateTime.Now;
     }
 
     public void SetHeaderVisibility(bool isVisible)
