@@ -12,7 +12,7 @@ Public Interface IWebsocketSender
 
     Sub SendWebsocketRequest(request As clsCacheBase.WebsocketMessageType, Optional value As String = "", Optional callBackID As String = "", Optional nameForValue As String = "value", Optional paramKeyValues As Dictionary(Of String, String) = Nothing)
     Function SendWebsocketRequest(method As String, Optional value As String = "", Optional callbackid As String = "", Optional nameforvalue As String = "value", Optional paramKeyValues As Dictionary(Of String, String) = Nothing) As String
-    Function SendSaveRequestAndWaitForAnswer(messageType As clsCacheBase.WebsocketMessageType, data As String, token As CancellationToken, Optional waitingInerval As Integer = 10, Optional progress As IProgress(Of String) = Nothing, Optional valueIdentifier As String = "value") As Boolean
+    Function SendSaveRequestAndWaitForAnswer(messageType As clsCacheBase.WebsocketMessageType, data As String, token As CancellationToken, Optional waitingInterval As Integer = 10, Optional progress As IProgress(Of String) = Nothing, Optional valueIdentifier As String = "value") As Boolean
     Function CheckLoginDataAndWaitForAnswer(username As String, password As String, token As CancellationToken, Optional waitingInterval As Integer = 10) As Boolean
     Function RequestImageBinariesAndWaitForAnswer(images As List(Of clsBilder), token As CancellationToken, Optional waitingInterval As Integer = 120, Optional progress As IProgress(Of String) = Nothing) As Boolean
     Function RequestDKsAndWaitForAnswer(token As CancellationToken, Optional waitingInterval As Integer = 120, Optional progress As IProgress(Of String) = Nothing) As Boolean

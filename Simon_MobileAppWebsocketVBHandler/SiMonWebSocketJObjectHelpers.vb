@@ -127,7 +127,7 @@ Public Class SiMonWebSocketJObjectHelpers
     ''' </summary>
     Private Overloads Shared Function CheckAndUseSwapper(input As JObject) As JObject
 
-        Dim retNewJSwapper = input
+        Dim result = input
 
         If input.ContainsKey("m") Then
             Dim tMessage As String = input("m").ToString
@@ -139,11 +139,11 @@ Public Class SiMonWebSocketJObjectHelpers
 
             ' Find returns a default tuple when nothing matches, whose changeAction is Nothing.
             If retSwap.changeAction IsNot Nothing Then
-                retNewJSwapper = retSwap.changeAction(retNewJSwapper)
+                result = retSwap.changeAction(result)
             End If
         End If
 
-        Return retNewJSwapper
+        Return result
     End Function
 
 #Region "RealTimeDK"
@@ -284,15 +284,13 @@ Public Class SiMonWebSocketJObjectHelpers
     ''' </summary>
     Public Shared Function ToBase64(ByVal sText As String) As String
         Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(sText)
-        Dim encodedText As String = Convert.ToBase64String(bytes)
-        Return encodedText
+        Return Convert.ToBase64String(bytes)
     End Function
 
     Public Shared Function FromBase64(ByVal sText As String) As String
         ' Throws FormatException when sText is not valid Base64.
         Dim bytes As Byte() = Convert.FromBase64String(sText)
-        Dim decodedText As String = System.Text.Encoding.Default.GetString(bytes)
-        Return decodedText
+        Return System.Text.Encoding.Default.GetString(bytes)
     End Function
 
 #End Region

@@ -188,7 +188,7 @@ Public Class clsHostLogin
             forceRouter = options.ForceRouter
         End If
 
-        Dim routerEndpointInfo As clsWSInitInfo
+        Dim endpointInfo As clsWSInitInfo
         ' For example, a local host "host1" on port 8080 logs "Init connection: [remote:
         ' False], [hostname: host1], [port: 8080]". The router part is empty when not remote.
         Dim msg = String.Format("Init connection: [remote: {0}]{1}, [hostname: {2}], [port: {3}]",
@@ -206,7 +206,7 @@ Public Class clsHostLogin
         ' For remote connections the router is the target and the hostname is sent as the
         ' network name. The host port is not used in this case.
         If isRemote Then
-            routerEndpointInfo = New clsWSInitInfo With {
+            endpointInfo = New clsWSInitInfo With {
                 .isHost = False,
                 .isRemoteConnection = True,
                 .targetIP = _RouterURL,
@@ -218,7 +218,7 @@ Public Class clsHostLogin
         Else
             ' Local connections go straight to the host. Router URL, router port and
             ' ForceRouter are ignored here.
-            routerEndpointInfo = New clsWSInitInfo With {
+            endpointInfo = New clsWSInitInfo With {
                 .isHost = False,
                 .isRemoteConnection = False,
                 .targetIP = hostname,
@@ -226,7 +226,7 @@ Public Class clsHostLogin
             }
         End If
 
-        Return New clsWSClient(routerEndpointInfo)
+        Return New clsWSClient(endpointInfo)
     End Function
 
     Private Function TryConnect(socket As IWebSocket) As Boolean

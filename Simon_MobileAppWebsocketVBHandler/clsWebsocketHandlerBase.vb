@@ -204,7 +204,6 @@ Public MustInherit Class clsWebsocketHandlerBase
             ' Commands with no registered handler are dropped without any log entry.
             If _AvailableHandler.TryGetValue(requestName, requestHandler) Then
                 requestHandler(requestArgs)
-                Dim answer = requestArgs.AnswerItem
             End If
         Catch ex As Exception
             ' Every failure is only logged, never rethrown, so one bad message cannot stop later
@@ -378,39 +377,39 @@ Public MustInherit Class clsWebsocketHandlerBase
         If dkList Is Nothing OrElse dkList.Count = 0 Then Return returnList
 
         For Each dk In dkList
-            Dim check As clsDataKonfig = Nothing
+            Dim cachedDK As clsDataKonfig = Nothing
             ' Unknown names are added and returned. Known names keep their existing instance,
             ' which is updated in place so references held elsewhere still see the new values. A
             ' name repeated in one message is added once and then merged into that first entry.
-            If Not cache.NewDKCacheDictionary.TryGetValue(dk.sName, check) Then
+            If Not cache.NewDKCacheDictionary.TryGetValue(dk.sName, cachedDK) Then
                 cache.NewDKCacheDictionary.TryAdd(dk.sName, dk)
                 returnList.Add(dk)
             Else
                 ' The type is copied first so the Select below picks the setter for the server's
                 ' type.
-                check.valuetyp = dk.valuetyp
-                Select Case check.valuetyp
+                cachedDK.valuetyp = dk.valuetyp
+                Select Case cachedDK.valuetyp
                     Case clsDataKonfig.DataKonfigTyp._Bool
-                        check.lastvaluebool(True, 1) = dk.lastvaluebool(True, 1)
+                        cachedDK.lastvaluebool(True, 1) = dk.lastvaluebool(True, 1)
                     Case clsDataKonfig.DataKonfigTyp._Integer
-                        check.lastvalueint(True, 1) = dk.lastvalueint(True, 1)
+                        cachedDK.lastvalueint(True, 1) = dk.lastvalueint(True, 1)
                     Case clsDataKonfig.DataKonfigTyp._Numeric
-                        check.lastvaluenumeric(True, 1) = dk.lastvaluenumeric(True, 1)
+                        cachedDK.lastvaluenumeric(True, 1) = dk.lastvaluenumeric(True, 1)
                     Case clsDataKonfig.DataKonfigTyp._String
                         ' Text and picture values are taken from LastValue rather than
                         ' lastvaluetext.
-                        check.lastvaluetext(True, 1) = dk.LastValue
+                        cachedDK.lastvaluetext(True, 1) = dk.LastValue
                     Case clsDataKonfig.DataKonfigTyp._XAML
-                        check.lastvaluetext(True, 1) = dk.LastValue
+                        cachedDK.lastvaluetext(True, 1) = dk.LastValue
                     Case clsDataKonfig.DataKonfigTyp._DateTime
-                        check.lastvaluedatetime(True, 1) = dk.lastvaluedatetime(True, 1)
+                        cachedDK.lastvaluedatetime(True, 1) = dk.lastvaluedatetime(True, 1)
                     Case clsDataKonfig.DataKonfigTyp._nix
                 End Select
                 ' The timestamp is copied for every type, including _nix, which copies no value.
-                check.lastvalueupdate(True, 1) = dk.lastvalueupdate(True, 1)
+                cachedDK.lastvalueupdate(True, 1) = dk.lastvalueupdate(True, 1)
                 ' Runs after the value copy, so the remaining properties are merged onto the
                 ' updated instance.
-                cache.OverrideDKProperties(check, dk)
+                cache.OverrideDKProperties(cachedDK, dk)
             End If
         Next
 

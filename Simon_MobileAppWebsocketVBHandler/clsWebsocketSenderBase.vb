@@ -71,8 +71,8 @@ Public MustInherit Class clsWebsocketSenderBase
     ''' casing, e.g. "PostDK".
     ''' </summary>
     Public Function SendWebsocketRequest(ByVal method As String, Optional ByVal value As String = "", Optional callbackid As String = "", Optional nameforvalue As String = "value", Optional ByVal paramKeyValues As Dictionary(Of String, String) = Nothing) As String Implements IWebsocketSender.SendWebsocketRequest
-        Dim JSonString = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, method, value, callbackid, nameforvalue, paramKeyValues, _Socket.GetWSBase, False, method.ToLower = "postdk" OrElse method.ToLower = "realtimedk")
-        _Socket.SendWebSocket(JSonString)
+        Dim message = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, method, value, callbackid, nameforvalue, paramKeyValues, _Socket.GetWSBase, False, method.ToLower = "postdk" OrElse method.ToLower = "realtimedk")
+        _Socket.SendWebSocket(message)
         Return callbackid
     End Function
 
@@ -80,7 +80,7 @@ Public MustInherit Class clsWebsocketSenderBase
     ''' Returns True only if an IncreaseImportCountMessage arrives on _Messenger before the deadline
     ''' or cancellation. Any such message counts; it is not matched to this request by ID.
     ''' </summary>
-    Public Function SendSaveRequestAndWaitForAnswer(ByVal messageType As clsCacheBase.WebsocketMessageType, ByVal data As String, ByVal token As CancellationToken, Optional ByVal waitingInerval As Integer = 10, Optional ByVal progress As IProgress(Of String) = Nothing, Optional ByVal valueIdentifier As String = "value") As Boolean Implements IWebsocketSender.SendSaveRequestAndWaitForAnswer
+    Public Function SendSaveRequestAndWaitForAnswer(ByVal messageType As clsCacheBase.WebsocketMessageType, ByVal data As String, ByVal token As CancellationToken, Optional ByVal waitingInterval As Integer = 10, Optional ByVal progress As IProgress(Of String) = Nothing, Optional ByVal valueIdentifier As String = "value") As Boolean Implements IWebsocketSender.SendSaveRequestAndWaitForAnswer
 
         Dim addedCB As New clsCallBackHandler
         Dim cbID As String = addedCB.CallBackID
@@ -92,10 +92,10 @@ Public MustInherit Class clsWebsocketSenderBase
         Dim timedOut As Boolean = False
 
         ' The deadline is only checked on ticks, so a timeout is noticed up to about one second
-        ' late. For example, waitingInerval 10 ends after roughly 10 to 11 seconds.
+        ' late. For example, waitingInterval 10 ends after roughly 10 to 11 seconds.
         Dim cancellationTimer As New Timer(1000)
         ' A value of zero or less means no deadline, so only an answer or the token ends the wait.
-        Dim timeOut As Date = If(waitingInerval > 0, Date.Now.AddSeconds(waitingInerval), Date.MaxValue)
+        Dim timeOut As Date = If(waitingInterval > 0, Date.Now.AddSeconds(waitingInterval), Date.MaxValue)
 
         Dim msgReceiver As New Object
 
@@ -142,8 +142,8 @@ Public MustInherit Class clsWebsocketSenderBase
             ' Registering before sending means an answer that comes back fast cannot be missed.
             Me._Messenger.Register(Of IncreaseImportCountMessage)(msgReceiver, _messageHandler)
 
-            Dim JSonString = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, messageType.GetEnumDescription, data, "", valueIdentifier, Nothing, _Socket.GetWSBase, False, False)
-            _Socket.SendWebSocket(JSonString)
+            Dim message = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, messageType.GetEnumDescription, data, "", valueIdentifier, Nothing, _Socket.GetWSBase, False, False)
+            _Socket.SendWebSocket(message)
 
             ' The deadline was fixed before sending, so time spent up to here already counts
             ' toward it.
@@ -201,16 +201,14 @@ Public MustInherit Class clsWebsocketSenderBase
         'https://learn.microsoft.com/en-us/dotnet/api/system.threading.manualresetevent?view=net-8.0
         Dim ResetEvent As New ManualResetEventSlim
         Dim success As Boolean = False
-        Dim wasCancelled As Boolean = False
+        Dim timedOut As Boolean = False
 
         Dim cancellationTimer As New Timer(1000)
         Dim timeOut As Date = Date.Now.AddSeconds(waitingInterval)
 
-        Dim objectReceiver As New Object
-
         Dim resultReceivedAction As New PropertyChangedEventHandler(
             Sub(sender, args)
-                If wasCancelled Then Return
+                If timedOut Then Return
                 ' If PropertyName is Nothing, the comparison yields Nothing, so there is no return
                 ' and the change is handled like a ReturnValue change.
                 If args.PropertyName?.Equals("ReturnValue") = False Then Return
@@ -251,7 +249,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
                 If e.SignalTime >= timeOut Then
                     ' Set on timeout, so an answer that arrives later is ignored.
-                    wasCancelled = True
+                    timedOut = True
                     progress?.Report("Operation timed out")
                     ResetEvent.Set()
                 End If
@@ -270,7 +268,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
             cancellationTimer.Start()
             ResetEvent.Wait(token)
-            If Not wasCancelled AndAlso Not success Then
+            If Not timedOut AndAlso Not success Then
                 progress?.Report("Operation has been cancelled")
             End If
         Finally
@@ -298,16 +296,14 @@ Public MustInherit Class clsWebsocketSenderBase
         'https://learn.microsoft.com/en-us/dotnet/api/system.threading.manualresetevent?view=net-8.0
         Dim ResetEvent As New ManualResetEventSlim
         Dim success As Boolean = False
-        Dim wasCancelled As Boolean = False
+        Dim timedOut As Boolean = False
 
         Dim cancellationTimer As New Timer(1000)
         Dim timeOut As Date = Date.Now.AddSeconds(waitingInterval)
 
-        Dim objectReceiver As New Object
-
         Dim resultReceivedAction As New PropertyChangedEventHandler(
             Sub(sender, args)
-                If wasCancelled Then Return
+                If timedOut Then Return
                 If args.PropertyName?.Equals("ReturnValue") = False Then Return
                 If (token.IsCancellationRequested) Then
                     ResetEvent.Set()
@@ -329,7 +325,7 @@ Public MustInherit Class clsWebsocketSenderBase
                 End If
 
                 If e.SignalTime >= timeOut Then
-                    wasCancelled = True
+                    timedOut = True
                     ResetEvent.Set()
                 End If
             End Sub)
@@ -359,9 +355,9 @@ Public MustInherit Class clsWebsocketSenderBase
     ''' </summary>
     Public Function SendReloadHostRequestAndWaitUntilFinished(ByVal token As CancellationToken, Optional waitingInterval As Integer = 30, Optional ByVal progress As IProgress(Of String) = Nothing) As Boolean Implements IWebsocketSender.SendReloadHostRequestAndWaitUntilFinished
 
-        Dim okann = _Cache.xNetDKOnStartUp
+        Dim onStartUpDK = _Cache.xNetDKOnStartUp
 
-        If okann Is Nothing Then
+        If onStartUpDK Is Nothing Then
             progress?.Report("Reload: OnStartUp-dk was null")
             Return False
         End If
@@ -373,8 +369,6 @@ Public MustInherit Class clsWebsocketSenderBase
 
         Dim cancellationTimer As New Timer(1000)
         Dim timeOut As Date = If(waitingInterval > 0, Date.Now.AddSeconds(waitingInterval), Date.MaxValue)
-
-        Dim objectReceiver As New Object
 
         Dim resultReceivedAction As New PropertyChangedEventHandler(
             Sub(sender, args)
@@ -392,7 +386,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
                 ' In a single-line If, both statements after Then are conditional, so success is
                 ' set only when the value is 1.
-                If okann.lastvalueint = 1 Then progress?.Report("Reload: Received answer") : success = True
+                If onStartUpDK.lastvalueint = 1 Then progress?.Report("Reload: Received answer") : success = True
 
                 Try
                 Finally
@@ -421,11 +415,11 @@ Public MustInherit Class clsWebsocketSenderBase
             ' The value is reset to "0" before the handler is attached and the request is sent.
             ' This keeps a leftover 1 from counting as the answer, and the reset itself does not
             ' trigger the handler.
-            okann.LastValue = 0.ToString
+            onStartUpDK.LastValue = 0.ToString
             AddHandler cancellationTimer.Elapsed, cancellationAction
-            AddHandler okann.ValueChanged, resultReceivedAction
-            Dim JSonString = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, clsCacheBase.WebsocketMessageType.ReloadHost.GetEnumDescription, "", "", "value", Nothing, _Socket.GetWSBase, False, False)
-            _Socket.SendWebSocket(JSonString)
+            AddHandler onStartUpDK.ValueChanged, resultReceivedAction
+            Dim message = SiMonWebSocketJObjectHelpers.GenerateJObjectForSiMonWebsocket(_Socket.GetActiveClient.WebSocketServiceID, clsCacheBase.WebsocketMessageType.ReloadHost.GetEnumDescription, "", "", "value", Nothing, _Socket.GetWSBase, False, False)
+            _Socket.SendWebSocket(message)
 
             cancellationTimer.Start()
             ' The timer does not release the wait on cancellation. The token does it by making
@@ -443,7 +437,7 @@ Public MustInherit Class clsWebsocketSenderBase
             cancellationTimer.Stop()
             RemoveHandler cancellationTimer.Elapsed, cancellationAction
 
-            RemoveHandler okann.ValueChanged, resultReceivedAction
+            RemoveHandler onStartUpDK.ValueChanged, resultReceivedAction
         End Try
 
 
@@ -497,15 +491,15 @@ Public MustInherit Class clsWebsocketSenderBase
     ''' under the name "d" with an empty callback ID.
     ''' </summary>
     Private Sub HandleDKSendWebsocket(ByVal dksname As String, ByVal value As String, Optional ByVal timestamp As String = "")
-        Dim jSonString = $"{dksname}|{value}"
+        Dim payload = $"{dksname}|{value}"
         Dim realTime As Date = Nothing
         If Not String.IsNullOrWhiteSpace(timestamp) AndAlso Date.TryParse(timestamp, realTime) Then
             Dim timePart As String = realTime.ToWebsocketString
-            jSonString = $"{jSonString}|{timePart}"
+            payload = $"{payload}|{timePart}"
         End If
 
-        SendWebsocketRequest(clsCacheBase.WebsocketMessageType.PostDK, jSonString, , "d")
-        Trace.TraceInformation($"Sending {clsCacheBase.WebsocketMessageType.PostDK}: {jSonString}")
+        SendWebsocketRequest(clsCacheBase.WebsocketMessageType.PostDK, payload, , "d")
+        Trace.TraceInformation($"Sending {clsCacheBase.WebsocketMessageType.PostDK}: {payload}")
     End Sub
     Private Sub HandleDKViewerVariable(ByVal dk As clsDataKonfig, ByVal value As String, Optional ByVal timestamp As String = "")
         Dim realTime As Date = Nothing
@@ -555,7 +549,7 @@ Public MustInherit Class clsWebsocketSenderBase
 
                         Dim s = String.Format(SiMon_Languages.Resources.received_answer_for_request, seriesDK, cbh.CallBackID)
                         If _Debug Then _Logger.LogInfo(s)
-                        Dim returnvalues = CType(cbh.ReturnValue, Object)
+                        Dim returnvalues = cbh.ReturnValue
                         If returnvalues Is Nothing Then Return
                         If Not TypeOf returnvalues Is ConcurrentQueue(Of clsValueDate) Then
                             Return
@@ -654,13 +648,13 @@ Public MustInherit Class clsWebsocketSenderBase
     ''' </summary>
     Public Async Function SendInitRequestAndWaitForAnswerAsync(ByVal token As CancellationToken, Optional ByVal waitingTimeInSeconds As Integer = 100, Optional ByVal progress As IProgress(Of ProgressArgs) = Nothing) As Task(Of Boolean) Implements IWebsocketSender.SendInitRequestAndWaitForAnswerAsync
         Dim reqtype = Me.GetInitRequest
-        Dim o As New clsInitRequest(_Socket, reqtype, token, progress, waitingTimeInSeconds * 1000)
+        Dim initRequest As New clsInitRequest(_Socket, reqtype, token, progress, waitingTimeInSeconds * 1000)
 
         Trace.TraceInformation("Sending init-request and waiting {0}s for answer", waitingTimeInSeconds)
 
         ' There is no ConfigureAwait, so the code after this resumes on the captured context, and
         ' InitRequestDone is raised there.
-        Dim result = Await o.SendAndWaitForInitRequestAsync
+        Dim result = Await initRequest.SendAndWaitForInitRequestAsync
 
         If result Is Nothing Then
             Trace.TraceInformation("Did not receive an answer")
@@ -669,9 +663,9 @@ Public MustInherit Class clsWebsocketSenderBase
 
         If result.WasSuccessful Then
             Trace.TraceInformation("Received successful response")
-            Dim latestJarray = result.AnswerItem
+            Dim answerItem = result.AnswerItem
             Dim latestText = result.AnswerText
-            Dim wsArgs = clsWebsocketRequestArgs.GenerateRequestArgs(Me._Cache, Me._Socket, latestJarray, latestText, Nothing)
+            Dim wsArgs = clsWebsocketRequestArgs.GenerateRequestArgs(Me._Cache, Me._Socket, answerItem, latestText, Nothing)
             ' Handlers run before True is returned, so callers see the init data already applied.
             OnInitRequestDone(wsArgs)
             Return True
