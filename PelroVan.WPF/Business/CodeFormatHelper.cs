@@ -184,18 +184,14 @@ namespace PelroVan.WPF.Business
             var normalisedWhitespace = root.NormalizeWhitespace();
             // The normalised root belongs to a new tree, so this is a different tree from the
             // input.
-            var resultingTree = normalisedWhitespace.SyntaxTree;
-
-            return resultingTree;
+            return normalisedWhitespace.SyntaxTree;
         }
 
         private static SyntaxTree NormaliseWhitespace(SyntaxTree syntaxTree)
         {
             var root = syntaxTree.GetRoot();
             var normalisedWhitespace = root.NormalizeWhitespace();
-            var resultingTree = normalisedWhitespace.SyntaxTree;
-
-            return resultingTree;
+            return normalisedWhitespace.SyntaxTree;
         }
 
         #endregion Helper

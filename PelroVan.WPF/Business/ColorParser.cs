@@ -28,7 +28,6 @@ namespace PelroVan.WPF.Business
 
         public static Color? ParseStringColorToColor(string value)
         {
-            var converter = new ColorConverter();
             try
             {
                 // Accepts colour names and hex forms such as "#RGB" and "#AARRGGBB". A failure is

@@ -76,8 +76,7 @@ public static class LocalImageHandler
 
   public static string GetDefaultImageStorageLocation()
   {
-    var result = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString(), "prinomex", "simonimages");
-    return result;
+    return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "prinomex", "simonimages");
   }
 
   public static Dictionary<clsBilder, LocalImageInformation> CollectLocalImageInformation(
@@ -119,8 +118,7 @@ public static class LocalImageHandler
     // For network "Plant1", ID 42 and Orgname "logo.png" this gives "Plant1_42.png". Without an
     // extension the result is "Plant1_42", which the cleanup pattern does not match.
     string expectedFileNameOnly = $"{networkname}_{image.ID}{imageEnding}";
-    string expectedFileName = Path.Combine(location, expectedFileNameOnly);
-    return expectedFileName;
+    return Path.Combine(location, expectedFileNameOnly);
   }
 
   public static async Task LoadLocalImageBinaries(List<LocalImageInformation> existingImages)

@@ -77,7 +77,7 @@ public partial class ActivityLog : UserControl
         {
             // This walks the grid's template, expecting a Decorator whose child is a ScrollViewer.
             // With any other template, the scroll is silently skipped.
-            if (VisualTreeHelper.GetChild((DependencyObject)DataGrid, 0) is Decorator border)
+            if (VisualTreeHelper.GetChild(DataGrid, 0) is Decorator border)
             {
                 if (border.Child is ScrollViewer scrollViewer)
                 {

@@ -138,23 +138,23 @@ namespace PelroVan.WPF.Controls
             var syntaxHighlightingPathXAML = "PelroVan.WPF.Assets.syntax_highlighting.SiMon-XAML.xshd";
             var syntaxHighlightingPathJSON = "PelroVan.WPF.Assets.syntax_highlighting.SiMon-JSON.xshd";
 
-            var formattingResultVB = EvaluateHighlightingResource(syntaxHighlightingPathVB);
-            SyntaxHighlightingEnhancer.UpdateVBHighlight(formattingResultVB, resources);
+            var highlightingDefinitionVB = EvaluateHighlightingResource(syntaxHighlightingPathVB);
+            SyntaxHighlightingEnhancer.UpdateVBHighlight(highlightingDefinitionVB, resources);
 
-            var formattingResultCSharp = EvaluateHighlightingResource(syntaxHighlightingPathCSharp);
-            SyntaxHighlightingEnhancer.UpdateCSharpHighlight(formattingResultCSharp, resources);
+            var highlightingDefinitionCSharp = EvaluateHighlightingResource(syntaxHighlightingPathCSharp);
+            SyntaxHighlightingEnhancer.UpdateCSharpHighlight(highlightingDefinitionCSharp, resources);
 
-            var formattingResultXAML = EvaluateHighlightingResource(syntaxHighlightingPathXAML);
-            SyntaxHighlightingEnhancer.UpdateXAMLHighlight(formattingResultXAML, resources);
+            var highlightingDefinitionXAML = EvaluateHighlightingResource(syntaxHighlightingPathXAML);
+            SyntaxHighlightingEnhancer.UpdateXAMLHighlight(highlightingDefinitionXAML, resources);
 
-            var formattingResultJSON = EvaluateHighlightingResource(syntaxHighlightingPathJSON);
-            SyntaxHighlightingEnhancer.UpdateJSONHighlight(formattingResultJSON, resources);
+            var highlightingDefinitionJSON = EvaluateHighlightingResource(syntaxHighlightingPathJSON);
+            SyntaxHighlightingEnhancer.UpdateJSONHighlight(highlightingDefinitionJSON, resources);
 
             // These names must match the ones SetEditorSyntaxHighlighting maps to.
-            HighlightingManager.Instance.RegisterHighlighting("SiMonVB", [".SiMonVB"], formattingResultVB);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonCSharp", [".SiMonCSharp"], formattingResultCSharp);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonXAML", [".SiMonXAML"], formattingResultXAML);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonJSON", [".SiMonJSON"], formattingResultJSON);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonVB", [".SiMonVB"], highlightingDefinitionVB);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonCSharp", [".SiMonCSharp"], highlightingDefinitionCSharp);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonXAML", [".SiMonXAML"], highlightingDefinitionXAML);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonJSON", [".SiMonJSON"], highlightingDefinitionJSON);
         }
 
         /// <summary>
@@ -167,22 +167,22 @@ namespace PelroVan.WPF.Controls
             var syntaxHighlightingPathXAML = "PelroVan.WPF.Assets.syntax_highlighting.SiMon-XAML.xshd";
             var syntaxHighlightingPathJSON = "PelroVan.WPF.Assets.syntax_highlighting.SiMon-JSON.xshd";
 
-            var formattingResultVB = EvaluateHighlightingResource(syntaxHighlightingPathVB);
-            SyntaxHighlightingEnhancer.UpdateVBHighlight(formattingResultVB, themeManager);
+            var highlightingDefinitionVB = EvaluateHighlightingResource(syntaxHighlightingPathVB);
+            SyntaxHighlightingEnhancer.UpdateVBHighlight(highlightingDefinitionVB, themeManager);
 
-            var formattingResultCSharp = EvaluateHighlightingResource(syntaxHighlightingPathCSharp);
-            SyntaxHighlightingEnhancer.UpdateCSharpHighlight(formattingResultCSharp, themeManager);
+            var highlightingDefinitionCSharp = EvaluateHighlightingResource(syntaxHighlightingPathCSharp);
+            SyntaxHighlightingEnhancer.UpdateCSharpHighlight(highlightingDefinitionCSharp, themeManager);
 
-            var formattingResultXAML = EvaluateHighlightingResource(syntaxHighlightingPathXAML);
-            SyntaxHighlightingEnhancer.UpdateXAMLHighlight(formattingResultXAML, themeManager);
+            var highlightingDefinitionXAML = EvaluateHighlightingResource(syntaxHighlightingPathXAML);
+            SyntaxHighlightingEnhancer.UpdateXAMLHighlight(highlightingDefinitionXAML, themeManager);
 
-            var formattingResultJSON = EvaluateHighlightingResource(syntaxHighlightingPathJSON);
-            SyntaxHighlightingEnhancer.UpdateJSONHighlight(formattingResultJSON, themeManager);
+            var highlightingDefinitionJSON = EvaluateHighlightingResource(syntaxHighlightingPathJSON);
+            SyntaxHighlightingEnhancer.UpdateJSONHighlight(highlightingDefinitionJSON, themeManager);
 
-            HighlightingManager.Instance.RegisterHighlighting("SiMonVB", [".SiMonVB"], formattingResultVB);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonCSharp", [".SiMonCSharp"], formattingResultCSharp);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonXAML", [".SiMonXAML"], formattingResultXAML);
-            HighlightingManager.Instance.RegisterHighlighting("SiMonJSON", [".SiMonJSON"], formattingResultJSON);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonVB", [".SiMonVB"], highlightingDefinitionVB);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonCSharp", [".SiMonCSharp"], highlightingDefinitionCSharp);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonXAML", [".SiMonXAML"], highlightingDefinitionXAML);
+            HighlightingManager.Instance.RegisterHighlighting("SiMonJSON", [".SiMonJSON"], highlightingDefinitionJSON);
         }
 
         /// <summary>
@@ -215,8 +215,8 @@ namespace PelroVan.WPF.Controls
             using var stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resourcePath)
                 ?? throw new ArgumentException("Could not find embedded resource for path " + resourcePath);
 
-            using var readerVB = new XmlTextReader(stream);
-            return HighlightingLoader.Load(readerVB, HighlightingManager.Instance);
+            using var reader = new XmlTextReader(stream);
+            return HighlightingLoader.Load(reader, HighlightingManager.Instance);
         }
 
         private bool _LastKeyPressWasDeletionKey = false;
@@ -262,7 +262,7 @@ namespace PelroVan.WPF.Controls
         private void BindableAvalonEditor_Loaded(object sender, RoutedEventArgs e)
         {
             this.Loaded -= this.BindableAvalonEditor_Loaded;
-            this.SetSyntaxHighlighting();
+            this.EvaluateCodeLanguage();
         }
 
         /// <summary>
@@ -295,11 +295,11 @@ namespace PelroVan.WPF.Controls
             var resources = GetResources();
 
             // we force the link highlights to be the same color as the foreground, because the default accent color is often a bit to vibrant
-            var themeColor = (Color)resources["MahApps.Colors.IdealForeground"];
-            var accentBrush = new SolidColorBrush(themeColor);
+            var foregroundColor = (Color)resources["MahApps.Colors.IdealForeground"];
+            var foregroundBrush = new SolidColorBrush(foregroundColor);
 
             TextArea.TextView.LinkTextBackgroundBrush = Brushes.Transparent;
-            TextArea.TextView.LinkTextForegroundBrush = accentBrush;
+            TextArea.TextView.LinkTextForegroundBrush = foregroundBrush;
         }
 
         /// <summary>
@@ -341,7 +341,7 @@ namespace PelroVan.WPF.Controls
         /// Maps the highlighting name to the language used for formatting; unrecognised names give
         /// Unset, which disables formatting.
         /// </summary>
-        private void SetSyntaxHighlighting()
+        private void EvaluateCodeLanguage()
         {
             var identifier = this.SyntaxHighlighting?.Name ?? "";
 

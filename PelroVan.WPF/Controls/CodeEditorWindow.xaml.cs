@@ -37,7 +37,7 @@ namespace PelroVan.WPF.Controls
         /// </summary>
         public static readonly DependencyProperty SyntaxHighlightingProperty = DependencyProperty.Register(
                 "SyntaxHighlighting", typeof(string), typeof(CodeEditorWindow),
-                new PropertyMetadata("", CodeHighlightingPropertyChanged)
+                new PropertyMetadata("", SyntaxHighlightingPropertyChanged)
             );
 
         #endregion
@@ -161,7 +161,7 @@ namespace PelroVan.WPF.Controls
             set => SetValue(SyntaxHighlightingProperty, value);
         }
 
-        private static void CodeHighlightingPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        private static void SyntaxHighlightingPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             // If the Editor part does not exist yet, the new name is dropped, not stored for
             // later.

@@ -149,8 +149,8 @@ namespace PelroVan.WPF.Controls
             if (_ParentRows is null)
                 return;
 
-            var _RowStuff = _ParentRows.Select((x, i) => (x, i));
-            foreach(var _Row in _RowStuff) 
+            var _IndexedRows = _ParentRows.Select((x, i) => (x, i));
+            foreach(var _Row in _IndexedRows) 
             {
                 var _OriginalRow = _Row.x;
                 var _RowIndex = _Row.i;
@@ -186,8 +186,8 @@ namespace PelroVan.WPF.Controls
             if (_ParentColumns is null)
                 return;
 
-            var _ColumnStuff = _ParentColumns.Select((x, i) => (x, i));
-            foreach (var _Column in _ColumnStuff)
+            var _IndexedColumns = _ParentColumns.Select((x, i) => (x, i));
+            foreach (var _Column in _IndexedColumns)
             {
                 var _OriginalColumn = _Column.x;
                 var _ColumnIndex = _Column.i;

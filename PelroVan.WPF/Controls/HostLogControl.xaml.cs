@@ -45,8 +45,7 @@ public partial class HostLogControl : UserControl, System.ComponentModel.INotify
     {
         InitializeComponent();
         HostLogControlViewModel viewModel = new(cache, dataKonfigPushService);
-        HostLogView view = new(viewModel);
-        HostLogView = view;
+        HostLogView = new HostLogView(viewModel);
         // The view already exists, so Loaded must not rebuild it.
         _ViewNeedsToBeEvaluatedDuringLoading = false;
     }
@@ -92,8 +91,7 @@ public partial class HostLogControl : UserControl, System.ComponentModel.INotify
         else
         {
             HostLogControlViewModel viewModel = new(cache, dataKonfigPushService);
-            HostLogView view = new(viewModel);
-            HostLogView = view;
+            HostLogView = new HostLogView(viewModel);
             _ViewNeedsToBeEvaluatedDuringLoading = false;
         }
     }

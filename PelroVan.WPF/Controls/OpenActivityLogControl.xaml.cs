@@ -24,11 +24,9 @@ public partial class OpenActivityLogControl : UserControl
 
         // Needs a running Application. Each brush is looked up once here and stored. A missing key
         // or a non-Brush resource leaves that field null.
-        var _foregroundBrush = Application.Current.TryFindResource("MahApps.Brushes.AccentBase") as Brush;
-        var _primaryAccentBrush = Application.Current.TryFindResource("MahApps.Brushes.Accent3") as Brush;
         // AccentBase marks new entries; Accent3 is the normal state.
-        _HasIssueIconForegroundBrush = _foregroundBrush;
-        _NoIssueIconForegroundBrush = _primaryAccentBrush;
+        _HasIssueIconForegroundBrush = Application.Current.TryFindResource("MahApps.Brushes.AccentBase") as Brush;
+        _NoIssueIconForegroundBrush = Application.Current.TryFindResource("MahApps.Brushes.Accent3") as Brush;
 
         // The property defaults to false, and WPF does not call the change callback for a default
         // value, so the initial look must be set explicitly.

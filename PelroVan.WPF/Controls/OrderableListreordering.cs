@@ -81,8 +81,8 @@ public static class OrderableElementMerger
         // The new group takes the target's position. For example, a target at order 3 gives a
         // group at 3, with its items sorted by DisplayValue.
         int _orderValue = target.OrderValue;
-        List<OrderableListItem> _grouppedItems = [target, .. sourceItems];
-        var _orderedItems = _grouppedItems.OrderBy(x => x.DisplayValue);
+        List<OrderableListItem> _groupedItems = [target, .. sourceItems];
+        var _orderedItems = _groupedItems.OrderBy(x => x.DisplayValue);
 
         var _newGroup = OrderableListItemGroup.CreateGroup(_orderValue, _orderedItems);
         _newGroup.SetOrderValue(_orderValue);

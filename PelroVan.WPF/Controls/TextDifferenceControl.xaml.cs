@@ -31,8 +31,8 @@ namespace PelroVan.WPF.Controls
         /// </summary>
         private static readonly IWhitespaceNormaliseService _WhitespaceNormaliseService = new WhitespaceNormaliseService();
         #region Dependency property
-        public static readonly DependencyProperty TextBeforeProperty = DependencyProperty.Register(nameof(TextBefore), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata("", TextBeforePropertyChangedChanged));
-        public static readonly DependencyProperty TextAfterProperty = DependencyProperty.Register(nameof(TextAfter), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata("", TextAfterPropertyChangedChanged));
+        public static readonly DependencyProperty TextBeforeProperty = DependencyProperty.Register(nameof(TextBefore), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata("", TextBeforePropertyChanged));
+        public static readonly DependencyProperty TextAfterProperty = DependencyProperty.Register(nameof(TextAfter), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata("", TextAfterPropertyChanged));
         public static readonly DependencyProperty HighlightingIdentifierProperty = DependencyProperty.Register(nameof(HighlightingIdentifier), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata(""));
         public static readonly DependencyProperty ExpanderHeaderTextProperty = DependencyProperty.Register(nameof(ExpanderHeaderText), typeof(string), typeof(TextDifferenceControl), new PropertyMetadata("", ExpanderHeaderTextPropertyChanged));
 
@@ -284,13 +284,13 @@ namespace PelroVan.WPF.Controls
             AbsoluteTextAreaHighlighter transformerTextLeft = new(Brushes.IndianRed, Brushes.Black);
             // Deletions only exist in the before text and insertions only in the after text, so
             // each side is mapped with its own text and operation.
-            List<TextAreaIdentifier> linesTextLeft = ApplyOperationToText(text1, diffs, DiffMatchPatch.Operation.DELETE);
+            List<TextAreaIdentifier> linesTextLeft = FindTextAreasForOperation(text1, diffs, DiffMatchPatch.Operation.DELETE);
             transformerTextLeft.TextAreas.AddRange(linesTextLeft);
             LeftEditor.TextArea.TextView.LineTransformers.Add(transformerTextLeft);
 
 
             AbsoluteTextAreaHighlighter transformerTextRight = new(Brushes.LightGreen, Brushes.Black);
-            List<TextAreaIdentifier> linesTextRight = ApplyOperationToText(text2, diffs, DiffMatchPatch.Operation.INSERT);
+            List<TextAreaIdentifier> linesTextRight = FindTextAreasForOperation(text2, diffs, DiffMatchPatch.Operation.INSERT);
             transformerTextRight.TextAreas.AddRange(linesTextRight);
             RightEditor.TextArea.TextView.LineTransformers.Add(transformerTextRight);
 
@@ -338,7 +338,7 @@ namespace PelroVan.WPF.Controls
         /// <param name="operation">Which part of the diff to evaluate</param>
         /// <param name="diffs">The diffs</param>
         /// <returns>A list of lines containing the diffs</returns>
-        private static List<TextAreaIdentifier> ApplyOperationToText(string text, List<DiffMatchPatch.Diff> diffs, DiffMatchPatch.Operation operation)
+        private static List<TextAreaIdentifier> FindTextAreasForOperation(string text, List<DiffMatchPatch.Diff> diffs, DiffMatchPatch.Operation operation)
         {
             List<LineInfo> textlines = MatchLinesToCharacterOffsets(text);
             List<OffsetInfo> applicableDiffOffsets = FindDiffOffsetsForOperation(diffs, operation);
@@ -521,10 +521,10 @@ namespace PelroVan.WPF.Controls
         private static List<LineInfo> MatchLinesToCharacterOffsets(string text)
         {
             List<LineInfo> stringLinesAll = [];
-            char characterToOffsets = '\n';
+            char lineSeparator = '\n';
             int absoluteOffset = 0; // Start at 0
 
-            string[] lines = text.Split(characterToOffsets);
+            string[] lines = text.Split(lineSeparator);
             for (int i = 0; i < lines.Length; i++)
             {
                 string line = lines[i];
@@ -640,7 +640,7 @@ namespace PelroVan.WPF.Controls
             }
         }
 
-        private static void TextBeforePropertyChangedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        private static void TextBeforePropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             if (d is TextDifferenceControl updater)
             {
@@ -660,7 +660,7 @@ namespace PelroVan.WPF.Controls
             }
         }
 
-        private static void TextAfterPropertyChangedChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        private static void TextAfterPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             if (d is TextDifferenceControl updater)
             {

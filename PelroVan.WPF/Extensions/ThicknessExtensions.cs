@@ -10,5 +10,5 @@ public static class ThicknessExtensions
     /// <summary>
     /// Only Left and Top are kept. Example: margin (10, 20, 5, 5) gives point (10, 20).
     /// </summary>
-    public static Point2D ToPoint2D(this Margin thickness) => new Point2D(thickness.Left, thickness.Top);
+    public static Point2D ToPoint2D(this Margin margin) => new Point2D(margin.Left, margin.Top);
 }

@@ -137,9 +137,7 @@ public partial class SmartLineBuilder : ObservableObject
 
         var centerPoint = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(start, end, 0.5);
 
-        var p3 = GeometryMath.MovePointPerpendicularToLine(start, centerPoint, distanceToMove, yPosIsBigger);
-
-        return p3;
+        return GeometryMath.MovePointPerpendicularToLine(start, centerPoint, distanceToMove, yPosIsBigger);
     }
 
     /// <summary>
@@ -175,10 +173,10 @@ public partial class SmartLineBuilder : ObservableObject
         var clippedPercentageMove = GeometryMath.ClipToBoundaries(percentageMove, 0.0000000001, 1);
         // The halving keeps both base points within the first half of the line, measured from
         // their own end. At the maximum ratio of 1 they meet at the centre.
-        var adjsutedPercentageMove = clippedPercentageMove * 0.5;
+        var adjustedPercentageMove = clippedPercentageMove * 0.5;
 
-        var calculationPoint1 = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(start, end, adjsutedPercentageMove);
-        var calculationPoint2 = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(end, start, adjsutedPercentageMove);
+        var calculationPoint1 = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(start, end, adjustedPercentageMove);
+        var calculationPoint2 = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(end, start, adjustedPercentageMove);
 
         //Determine the X and Y delta move direction
         var yPosIsBigger = !isY_Negative;
@@ -249,8 +247,7 @@ public partial class SmartLineBuilder : ObservableObject
         var bezierSegment = new QuadraticBezierSegment(controlPoint, end, isStroked: true);
         var pathSegmentCollection = new PathSegmentCollection([bezierSegment]);
         var pathFigure = new PathFigure(start, pathSegmentCollection, closed: false);
-        var pathGeometry = new PathGeometry([pathFigure]);
-        return pathGeometry;
+        return new PathGeometry([pathFigure]);
     }
 
     /// <summary>
@@ -264,16 +261,13 @@ public partial class SmartLineBuilder : ObservableObject
     {
         var pathSegmentCollection = new PathSegmentCollection([segment]);
         var pathFigure = new PathFigure(start, pathSegmentCollection, closed: false);
-        var pathGeometry = new PathGeometry([pathFigure]);
-        return pathGeometry;
+        return new PathGeometry([pathFigure]);
     }
 
     public static QuadraticBezierSegment CreateQuadraticBezierSegment(Point start, Point end)
     {
         var p3 = CreateQuadraticControlPoint(start, end);
-        var quadraticBezierSegment = new QuadraticBezierSegment(p3, end, isStroked: true);
-
-        return quadraticBezierSegment;
+        return new QuadraticBezierSegment(p3, end, isStroked: true);
     }
 
     /// <summary>
@@ -287,9 +281,7 @@ public partial class SmartLineBuilder : ObservableObject
     public Path CreateQuadraticBezierPath(Point start, Point controlPoint, Point end)
     {
         var pathGeometry = CreateQuadraticBezierPathGeometry(start, controlPoint, end);
-        var path = CreatePath(pathGeometry);
-
-        return path;
+        return CreatePath(pathGeometry);
     }
 
     /// <summary>
@@ -304,9 +296,7 @@ public partial class SmartLineBuilder : ObservableObject
     public Path CreateCubicBezierPath(Point start, Point controlPoint1, Point controlPoint2, Point end)
     {
         var pathGeometry = CreateCubicBezierPathGeometry(start, controlPoint1, controlPoint2, end);
-        var path = CreatePath(pathGeometry);
-
-        return path;
+        return CreatePath(pathGeometry);
     }
 
     public static PathGeometry CreateCubicBezierPathGeometry(Point start, Point controlPoint1, Point controlPoint2, Point end)
@@ -315,9 +305,7 @@ public partial class SmartLineBuilder : ObservableObject
 
         var pathSegmentCollection = new PathSegmentCollection([bezierSegment]);
         var pathFigure = new PathFigure(start, pathSegmentCollection, closed: false);
-        var pathGeometry = new PathGeometry([pathFigure]);
-
-        return pathGeometry;
+        return new PathGeometry([pathFigure]);
     }
 
     /// <summary>
@@ -488,14 +476,12 @@ public partial class SmartLineBuilder : ObservableObject
 
     private void AddColliderForStraightLine(List<Collider> collider, Point start, Point end)
     {
-        double radius = CollisionRadius;
-        collider.Add(new LineCollider(start, end, radius));
+        collider.Add(new LineCollider(start, end, CollisionRadius));
     }
 
     private void AddCollisionCirclesForStraightLine(List<Collider> collider, Point start, Point end)
     {
-        double radius = CollisionRadius;
-        AddCollisionCirclesForStraightLine(collider, start, end, radius);
+        AddCollisionCirclesForStraightLine(collider, start, end, CollisionRadius);
     }
 
     /// <summary>
@@ -515,8 +501,8 @@ public partial class SmartLineBuilder : ObservableObject
         // example, 4.5 runs i = 0 through 4.
         for (int i = 0; i < sliceCount; i++)
         {
-            double percentageDurationTimer = i / sliceCount;
-            Point currentPosition = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(start, end, percentageDurationTimer);
+            double relativePosition = i / sliceCount;
+            Point currentPosition = GeometryMath.CalculatePointBasedOnPercentageDistanceToA(start, end, relativePosition);
             collider.Add(new CircleCollider(currentPosition, radius));
         }
 
@@ -525,8 +511,7 @@ public partial class SmartLineBuilder : ObservableObject
 
     private void AddColliderForQuadraticBezier(List<Collider> collider, Point start, Point controlPoint, Point end)
     {
-        double radius = CollisionRadius;
-        AddColliderForQuadraticBezier(collider, start, controlPoint, end, radius);
+        AddColliderForQuadraticBezier(collider, start, controlPoint, end, CollisionRadius);
     }
 
     /// <summary>
@@ -544,10 +529,10 @@ public partial class SmartLineBuilder : ObservableObject
 
         for (int i = 0; i < sliceCount; i++)
         {
-            double percentageDurationTimer = i / sliceCount;
+            double relativePosition = i / sliceCount;
 
-            double currentPositionX = GeometryMath.CalculateQuadraticBezierCoordinate(percentageDurationTimer, start.X, controlPoint.X, end.X);
-            double currentPositionY = GeometryMath.CalculateQuadraticBezierCoordinate(percentageDurationTimer, start.Y, controlPoint.Y, end.Y);
+            double currentPositionX = GeometryMath.CalculateQuadraticBezierCoordinate(relativePosition, start.X, controlPoint.X, end.X);
+            double currentPositionY = GeometryMath.CalculateQuadraticBezierCoordinate(relativePosition, start.Y, controlPoint.Y, end.Y);
             collider.Add(new CircleCollider(currentPositionX, currentPositionY, radius));
         }
 
@@ -556,8 +541,7 @@ public partial class SmartLineBuilder : ObservableObject
 
     private void AddColliderForCubicBezier(List<Collider> collider, Point start, Point controlPoint1, Point controlPoint2, Point end)
     {
-        double radius = CollisionRadius;
-        AddColliderForCubicBezier(collider, start, controlPoint1, controlPoint2, end, radius);
+        AddColliderForCubicBezier(collider, start, controlPoint1, controlPoint2, end, CollisionRadius);
     }
 
     /// <summary>
@@ -573,10 +557,10 @@ public partial class SmartLineBuilder : ObservableObject
     
         for (int i = 0; i < sliceCount; i++)
         {
-            double percentageDurationTimer = i / sliceCount;
+            double relativePosition = i / sliceCount;
 
-            double currentPositionX = GeometryMath.CalculateCubicBezierCoordinate(percentageDurationTimer, start.X, controlPoint1.X, controlPoint2.X, end.X);
-            double currentPositionY = GeometryMath.CalculateCubicBezierCoordinate(percentageDurationTimer, start.Y, controlPoint1.Y, controlPoint2.Y, end.Y);
+            double currentPositionX = GeometryMath.CalculateCubicBezierCoordinate(relativePosition, start.X, controlPoint1.X, controlPoint2.X, end.X);
+            double currentPositionY = GeometryMath.CalculateCubicBezierCoordinate(relativePosition, start.Y, controlPoint1.Y, controlPoint2.Y, end.Y);
             collider.Add(new CircleCollider(currentPositionX, currentPositionY, radius));
         }
 

@@ -24,10 +24,10 @@ public static class GeometryMath
             return new LinearFunctionParameter(yIntercept, slope, [a, b]);
         }
 
-        double mprime = deltay / deltax;
-        var t = a.Y - (a.X * mprime);
+        double lineSlope = deltay / deltax;
+        var lineYIntercept = a.Y - (a.X * lineSlope);
 
-        return new LinearFunctionParameter(t, mprime, [a, b]);
+        return new LinearFunctionParameter(lineYIntercept, lineSlope, [a, b]);
     }
 
     /// <summary>
@@ -94,10 +94,10 @@ public static class GeometryMath
         }
 
         var angleInRadian = angleInDegree * Math.PI / 180;
-        var rotatedX = Math.Cos(angleInRadian);
-        var rotatedY = Math.Sin(angleInRadian);
-        var resultVectorX = vectorX * rotatedX - vectorY * rotatedY;
-        var resultVectorY = vectorY * rotatedX + vectorX * rotatedY;
+        var cosAngle = Math.Cos(angleInRadian);
+        var sinAngle = Math.Sin(angleInRadian);
+        var resultVectorX = vectorX * cosAngle - vectorY * sinAngle;
+        var resultVectorY = vectorY * cosAngle + vectorX * sinAngle;
         return (resultVectorX, resultVectorY);
     }
 
@@ -189,8 +189,7 @@ public static class GeometryMath
         // For two Vectors, Multiply is the dot product. Because line is normalised, this is the
         // signed distance along the line.
         var distancePStart = Vector.Multiply(line, vectorStartToReferencePoint); // length A->P'
-        var position = start + line * distancePStart;
-        return position;
+        return start + line * distancePStart;
     }
 
     public static Point FindClosestPointToQuadraticBezier(
@@ -202,8 +201,7 @@ public static class GeometryMath
     {
         var relativeDistance = FindClosestRelativePositionToQuadraticBezier(start, controlPoint, end, referencePoint,
             slices, iterations);
-        var position = QuadraticBezierCurvePosition(start, controlPoint, end, relativeDistance);
-        return position;
+        return QuadraticBezierCurvePosition(start, controlPoint, end, relativeDistance);
     }
 
     /// <summary>
@@ -285,8 +283,7 @@ public static class GeometryMath
     {
         var relativeDistance = FindClosestRelativePositionToCubicBezier(start, controlPoint1, controlPoint2, end,
             referencePoint, slices, iterations);
-        var position = CubicBezierCurvePosition(start, controlPoint1, controlPoint2, end, relativeDistance);
-        return position;
+        return CubicBezierCurvePosition(start, controlPoint1, controlPoint2, end, relativeDistance);
     }
 
     /// <summary>

@@ -87,7 +87,7 @@ namespace PelroVan.WPF.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -144,7 +144,7 @@ namespace PelroVan.WPF.Services
                 return false;
             }
 
-            if (IsMacroOuputDK(dksname))
+            if (IsMacroOutputDK(dksname))
             {
                 return false;
             }
@@ -176,7 +176,7 @@ namespace PelroVan.WPF.Services
             return dksname.StartsWith(_PageConfigDKPrefix);
         }
 
-        private static bool IsMacroOuputDK(string dksname)
+        private static bool IsMacroOutputDK(string dksname)
         {
             return dksname.StartsWith(_MacroOutputDKPrefix);
         }

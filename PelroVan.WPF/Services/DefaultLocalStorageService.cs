@@ -49,14 +49,14 @@ namespace PelroVan.WPF.Services
 
             foreach (var filepath in filepaths)
             {
-                var profilesAndPasswords = await GetUserProfilesFromLocalFileStorage(filepath);
+                var profiles = await GetUserProfilesFromLocalFileStorage(filepath);
 
-                if (profilesAndPasswords == null || profilesAndPasswords.Count == 0)
+                if (profiles == null || profiles.Count == 0)
                     continue;
 
                 // Profiles are grouped by GetAdvancedHash, so within one file only the first
                 // profile with a given hash is kept.
-                var uniqueProfileLookUp = profilesAndPasswords.ToLookup(x => x.GetAdvancedHash(), x => x);
+                var uniqueProfileLookUp = profiles.ToLookup(x => x.GetAdvancedHash(), x => x);
 
                 foreach (var lookUpGroup in uniqueProfileLookUp)
                 {
@@ -507,15 +507,13 @@ namespace PelroVan.WPF.Services
 
         private string CreateExpectedImagePath(clsBilder image, string? hostNetworkName)
         {
-            var location = _DefaultImageStorageLocation;
-            return LocalImageHandler.CreateExpectedImagePath(location, image, hostNetworkName);
+            return LocalImageHandler.CreateExpectedImagePath(_DefaultImageStorageLocation, image, hostNetworkName);
         }
 
         public Dictionary<clsBilder, LocalImageInformation>
             CollectLocalImageInformation(IEnumerable<clsBilder> images, string? hostNetworkName)
         {
-            var location = _DefaultImageStorageLocation;
-            return LocalImageHandler.CollectLocalImageInformation(location, images, hostNetworkName);
+            return LocalImageHandler.CollectLocalImageInformation(_DefaultImageStorageLocation, images, hostNetworkName);
         }
 
         public async Task LoadLocalImageBinaries(clsBilder image, string filepath)
@@ -525,20 +523,17 @@ namespace PelroVan.WPF.Services
 
         public async Task StoreLocalImageBinaries(string? hostNetworkName, clsBilder image)
         {
-            var location = _DefaultImageStorageLocation;
-            await LocalImageHandler.StoreLocalImageBinaries(location, image, hostNetworkName);
+            await LocalImageHandler.StoreLocalImageBinaries(_DefaultImageStorageLocation, image, hostNetworkName);
         }
 
         public async Task RemoveLocalImagesForNetworkName(string? hostNetworkName, IEnumerable<long> imageIDsToKeep)
         {
-            var location = _DefaultImageStorageLocation;
-            await LocalImageHandler.RemoveLocalImagesForNetworkName(location, imageIDsToKeep, hostNetworkName);
+            await LocalImageHandler.RemoveLocalImagesForNetworkName(_DefaultImageStorageLocation, imageIDsToKeep, hostNetworkName);
         }
 
         public async Task RemoveLocalImageForNetworkName(string? hostNetworkName, clsBilder image)
         {
-            var location = _DefaultImageStorageLocation;
-            await LocalImageHandler.RemoveLocalImageForNetworkName(location, image, hostNetworkName);
+            await LocalImageHandler.RemoveLocalImageForNetworkName(_DefaultImageStorageLocation, image, hostNetworkName);
         }
 
         #endregion image handling

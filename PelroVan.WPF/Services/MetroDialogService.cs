@@ -958,8 +958,7 @@ namespace PelroVan.WPF.Services
 
             if (message.HasReceivedResponse)
             {
-                var response = await message.Response;
-                return response;
+                return await message.Response;
             }
 
             return null;
@@ -968,11 +967,11 @@ namespace PelroVan.WPF.Services
 
         public async Task OpenTextInEditorWindow(string title, string message, bool openAsDialogWindow = false, string? dialogIdentifier = null)
         {
-            // The cast throws if no owner window has been set, since the constructor taking only a
+            // If no owner window has been set, Owner is null, since the constructor taking only a
             // messenger leaves it null until Init is called.
             var window = new CodeEditorWindow(title, message)
             {
-                Owner = (Window)_OwnerWindow,
+                Owner = _OwnerWindow,
                 WindowStartupLocation = WindowStartupLocation.CenterOwner
             };
 
@@ -1594,8 +1593,7 @@ namespace PelroVan.WPF.Services
             };
 
             var defaultDesktopLocation = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
-            var dialogLocation = TryGetDialogStartupLocation(m.StartupLocation, defaultDesktopLocation);
-            openFileDialog.InitialDirectory = dialogLocation;
+            openFileDialog.InitialDirectory = TryGetDialogStartupLocation(m.StartupLocation, defaultDesktopLocation);
 
             if (openFileDialog.ShowDialog() == true)
             {
@@ -1621,8 +1619,7 @@ namespace PelroVan.WPF.Services
             fbd.AutoUpgradeEnabled = true;
 
             var defaultDesktopLocation = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
-            var dialogLocation = TryGetDialogStartupLocation(m.StartupLocation, defaultDesktopLocation);
-            fbd.InitialDirectory = dialogLocation;
+            fbd.InitialDirectory = TryGetDialogStartupLocation(m.StartupLocation, defaultDesktopLocation);
 
             var result = fbd.ShowDialog();
 

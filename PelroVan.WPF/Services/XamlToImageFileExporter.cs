@@ -38,8 +38,7 @@ public static class XamlToImageFileExporter
         var rtb = new RenderTargetBitmap((int)size.Width, (int)size.Height, 96d, 96d, PixelFormats.Pbgra32);
         rtb.Render(element);
 
-        var pathString = path.LocalPath;
-		using FileStream outStream = new(pathString, FileMode.Create);
+		using FileStream outStream = new(path.LocalPath, FileMode.Create);
         // The frame is added to a fresh encoder each call, since an encoder can only be saved
         // once.
         encoder.Frames.Add(BitmapFrame.Create(rtb));

@@ -15,10 +15,10 @@ namespace PelroVan.WPF.Static
         {
             get
             {
-                var codeBase = System.Reflection.Assembly.GetExecutingAssembly().Location;
+                var assemblyLocation = System.Reflection.Assembly.GetExecutingAssembly().Location;
                 // UriBuilder and UnescapeDataString turn escaped characters such as %20 back into
                 // plain characters before the directory is taken.
-                var uri = new UriBuilder(codeBase);
+                var uri = new UriBuilder(assemblyLocation);
                 var path = Uri.UnescapeDataString(uri.Path);
                 // GetDirectoryName removes the file name and returns null when the path has no
                 // directory part.

@@ -372,7 +372,7 @@ namespace PelroVan.WPF.Static
         /// </summary>
         public static void UpdateXAMLHighlight(IHighlightingDefinition definition, ResourceDictionary resources)
         {
-            HighlightingColor creference = definition.FindColor("Comment");
+            HighlightingColor comment = definition.FindColor("Comment");
             HighlightingColor cdata = definition.FindColor("CData");
             HighlightingColor doctype = definition.FindColor("DocType");
             HighlightingColor xmldecl = definition.FindColor("XmlDeclaration");
@@ -395,7 +395,7 @@ namespace PelroVan.WPF.Static
             Color idealForeground = resources.GetColor(ColorResource.IdealForeground);
             Color themeForeground = resources.GetColor(ColorResource.ThemeForeground);
 
-            creference.SetForeground(gray1);
+            comment.SetForeground(gray1);
             cdata.SetForeground(idealForeground);
             doctype.SetForeground(gray2);
             xmldecl.SetForeground(gray3);
@@ -413,7 +413,7 @@ namespace PelroVan.WPF.Static
         /// </summary>
         public static void UpdateXAMLHighlight(IHighlightingDefinition definition, ThemeManager themeManager)
         {
-            HighlightingColor creference = definition.FindColor("Comment");
+            HighlightingColor comment = definition.FindColor("Comment");
             HighlightingColor cdata = definition.FindColor("CData");
             HighlightingColor doctype = definition.FindColor("DocType");
             HighlightingColor xmldecl = definition.FindColor("XmlDeclaration");
@@ -440,7 +440,7 @@ namespace PelroVan.WPF.Static
             Color idealForeground = resources.GetColor(ColorResource.IdealForeground);
             Color themeForeground = resources.GetColor(ColorResource.ThemeForeground);
 
-            creference.SetForeground(gray1);
+            comment.SetForeground(gray1);
             cdata.SetForeground(idealForeground);
             doctype.SetForeground(gray2);
             xmldecl.SetForeground(gray3);

@@ -187,19 +187,19 @@ namespace PelroVan.WPF.ViewModels
 			// Two separate copies, so removals from SelectableItems during filtering never touch
 			// AvailableItems or the caller's collection. Both start unfiltered, whatever
 			// StringFilter currently holds.
-			ObservableCollection<GenericDialogSelectable> oc = [];
+			ObservableCollection<GenericDialogSelectable> selectableItemsCopy = [];
 			foreach (GenericDialogSelectable gds in items)
 			{
-				oc.Add(gds);
+				selectableItemsCopy.Add(gds);
 			}
-			SelectableItems = oc;
+			SelectableItems = selectableItemsCopy;
 
-			ObservableCollection<GenericDialogSelectable> a = [];
+			ObservableCollection<GenericDialogSelectable> availableItemsCopy = [];
 			foreach (GenericDialogSelectable gds in items)
 			{
-				a.Add(gds);
+				availableItemsCopy.Add(gds);
 			}
-			AvailableItems = a;
+			AvailableItems = availableItemsCopy;
 
 			// Completes synchronously; the await only gives the method the Task shape that
 			// AsyncRelayCommand expects.
@@ -217,12 +217,12 @@ namespace PelroVan.WPF.ViewModels
 
 			// Copies the input so that later additions and removals leave the caller's collection
 			// unchanged.
-			ObservableCollection<GenericDialogSelectable> a = [];
+			ObservableCollection<GenericDialogSelectable> selectedItemsCopy = [];
 
 			foreach (GenericDialogSelectable gds in items)
-				a.Add(gds);
+				selectedItemsCopy.Add(gds);
 
-			SelectedItems = a;
+			SelectedItems = selectedItemsCopy;
 
 			HasSelectedItems = SelectedItems.Count > 0;
 

@@ -23,10 +23,9 @@ namespace PelroVan.WPF.ViewModels
         public BackgroundMessageDetailViewModel(clsCacheBase cache)
         {
             _Cache = cache;
-            var observableCollectionBackgroundLogs = cache.BackgroundLogs;
             // GetDefaultView returns the view shared by every binding to the same collection, so
             // the sort and filter set here apply to all of them.
-            LogCollection = CollectionViewSource.GetDefaultView(observableCollectionBackgroundLogs);
+            LogCollection = CollectionViewSource.GetDefaultView(cache.BackgroundLogs);
             LogCollection.SortDescriptions.Add(new SortDescription("Timestamp", ListSortDirection.Descending));
             LogCollection.Filter = LogCollectionFilter;
 

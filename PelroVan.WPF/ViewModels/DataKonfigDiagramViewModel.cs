@@ -256,9 +256,7 @@ namespace PelroVan.WPF.ViewModels
             // A changed data point that has no series is ignored.
             if(!_ItemSources.TryGetValue(dk.sName, out var dataPoints)) return;
 
-            var dataPoint = GetDataPointFromLastValue(dk);
-
-            dataPoints.Add(dataPoint);
+            dataPoints.Add(GetDataPointFromLastValue(dk));
         }
 
         private void HighlightDKValueChange()

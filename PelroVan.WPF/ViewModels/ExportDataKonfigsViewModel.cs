@@ -24,7 +24,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 	private readonly clsCacheBase _Cache;
 	private readonly List<clsDataKonfig> _DataKonfigs = new();
 	private readonly IMessenger _Messenger;
-	private readonly List<SelectableItem<ExportDatakonfigProperty>> _SelectedProperties = new();
+	private readonly List<SelectableItem<ExportDatakonfigProperty>> _SelectableProperties = new();
 	private readonly List<SelectableItem<ExportDatakonfigProperty>> _OrderedProperties = new();
 	private readonly ILogger _Logger;
 	private readonly ISimonDialogService _DialogService;
@@ -57,8 +57,8 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 		_Logger = logger;
 
 		// Generate selection
-		_SelectedProperties = GenerateSelectableProperties();
-		SelectedPropertiesView = CollectionViewSource.GetDefaultView(_SelectedProperties);
+		_SelectableProperties = GenerateSelectableProperties();
+		SelectedPropertiesView = CollectionViewSource.GetDefaultView(_SelectableProperties);
 
 		// Generate order
 		PropertyOrderView = CollectionViewSource.GetDefaultView(_OrderedProperties);
@@ -196,8 +196,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 
 	private void SendClose()
 	{
-		var message = new CloseLocalWindowMessage();
-		_Messenger.Send(message);
+		_Messenger.Send(new CloseLocalWindowMessage());
 	}
 
 	/// <summary>
@@ -233,8 +232,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 	/// </summary>
 	private async Task UpdateOrderedProperties()
 	{
-		var allItems = _SelectedProperties;
-		var selectedItems = allItems.Where(x => x.IsSelected);
+		var selectedItems = _SelectableProperties.Where(x => x.IsSelected);
 		var currentlyOrderedItems = selectedItems.OrderBy(x => x.OrderID).ToList();
 
 		// Order whole list
@@ -258,7 +256,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 
 	private async Task SelectAllProperties()
 	{
-		foreach (var item in _SelectedProperties)
+		foreach (var item in _SelectableProperties)
 		{
 			item.IsSelected = true;
 		}
@@ -268,7 +266,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 
 	private async Task UnselectAllProperties()
 	{
-		foreach (var item in _SelectedProperties)
+		foreach (var item in _SelectableProperties)
 		{
 			item.IsSelected = false;
 		}
@@ -488,7 +486,7 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 	/// </summary>
 	private static List<SelectableItem<ExportDatakonfigProperty>> GenerateSelectableProperties()
 	{
-		List<SelectableItem<ExportDatakonfigProperty>> items = new()
+		return new List<SelectableItem<ExportDatakonfigProperty>>
 		{
 			new SelectableItem<ExportDatakonfigProperty>(ExportDatakonfigProperty.Name, "Name", true, 0),
 			new SelectableItem<ExportDatakonfigProperty>(ExportDatakonfigProperty.LastValue, "Last value", true, 1),
@@ -498,8 +496,6 @@ public partial class ExportDataKonfigsViewModel : ObservableObject
 			new SelectableItem<ExportDatakonfigProperty>(ExportDatakonfigProperty.History, "Has History", false, 5),
 			new SelectableItem<ExportDatakonfigProperty>(ExportDatakonfigProperty.ValueType, "Value type", false, 6),
 		};
-
-		return items;
 	}
 
 	/// <summary>

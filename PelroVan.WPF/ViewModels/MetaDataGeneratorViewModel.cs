@@ -438,8 +438,7 @@ public partial class MetaDataGeneratorViewModel : ObservableObject
 
     private void SendResultReadyMessage(object result)
     {
-        var messenger = _DialogService.GetMessenger();
-        messenger.Send(new ResultReadyMessage(result));
+        _DialogService.GetMessenger().Send(new ResultReadyMessage(result));
     }
 
     private async Task EvaluateInputDKCount()
@@ -558,16 +557,12 @@ public partial class MetaDataGeneratorViewModel : ObservableObject
             return;
         }
 
-        var parser = _CurrentParser;
-
         if (!TryCreateMetaDataFromSetValues(true, out var metadata))
         {
             return;
         }
 
-        var message = new MetaDataChangedMessage(_LoadedTemplate, metadata!, SaveTemplateWhenPressingApply);
-
-        _DialogMessenger.Send(message);
+        _DialogMessenger.Send(new MetaDataChangedMessage(_LoadedTemplate, metadata!, SaveTemplateWhenPressingApply));
 
         await Task.CompletedTask;
     }
@@ -589,7 +584,7 @@ public partial class MetaDataGeneratorViewModel : ObservableObject
 
     private async Task<bool> AskForUserItemDeleteConfirmation()
     {
-        var result = await _DialogService.SendYesNoCancelRequest("Are you sure?", "This will remove some entries. Are you sure?", "metagen_remove_entries_confirmation",
+        var result = await _DialogService.SendYesNoCancelRequest("Are you sure?", "This will remove some entries. Are you sure?", CommonDefaults.MetaGenEntryDeletionDialogID,
             YesNoCancelDialogButtonFocus.No, true, YesNoCancelDialogResult.Yes, DialogIconKind.Question);
 
         if (result == null) return false;

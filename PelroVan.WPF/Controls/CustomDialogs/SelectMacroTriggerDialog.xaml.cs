@@ -78,7 +78,7 @@ namespace PelroVan.WPF.Controls.CustomDialogs
 
             if (e.Key == Key.Return || e.Key == Key.Escape)
             {
-                ICommand preferedButtonCommand = null;
+                ICommand preferredButtonCommand = null;
 
                 switch (e.Key)
                 {
@@ -86,19 +86,19 @@ namespace PelroVan.WPF.Controls.CustomDialogs
                         // Any other focus value leaves Return without an action.
                         switch (_ButtonFocus)
                         {
-                            case SelectMacroTriggerDialogButtonFocus.Send: { preferedButtonCommand = vm.AcceptInputCommand; break; }
-                            case SelectMacroTriggerDialogButtonFocus.Cancel: { preferedButtonCommand = vm.CancelInputCommand; break; }
+                            case SelectMacroTriggerDialogButtonFocus.Send: { preferredButtonCommand = vm.AcceptInputCommand; break; }
+                            case SelectMacroTriggerDialogButtonFocus.Cancel: { preferredButtonCommand = vm.CancelInputCommand; break; }
                         }
                         break;
 
-                    case Key.Escape: { preferedButtonCommand = vm.CancelInputCommand; break; }
+                    case Key.Escape: { preferredButtonCommand = vm.CancelInputCommand; break; }
                 }
 
-                //Execute the specific preferedButtonCommand (accept or cancel)
-                if(!(preferedButtonCommand is null))
+                //Execute the specific preferredButtonCommand (accept or cancel)
+                if(!(preferredButtonCommand is null))
                 {
-                    if (preferedButtonCommand.CanExecute(null))
-                        preferedButtonCommand.Execute(null);
+                    if (preferredButtonCommand.CanExecute(null))
+                        preferredButtonCommand.Execute(null);
                 }
             }
         }
