@@ -93,8 +93,7 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
     /// </summary>
     private async void OnlineOrOfflineSelectionWindow_Loaded(object sender, RoutedEventArgs e)
     {
-        var col = await BuildServiceCollection();
-        _ServiceProvider = col;
+        _ServiceProvider = await BuildServiceProvider();
         RegisterMessageHandler();
 
         var loginAttemptViewModel = _ServiceProvider.GetRequiredService<OnlineOrOfflineSelectionViewModel>();
@@ -121,7 +120,7 @@ public partial class OnlineOrOfflineSelectionWindow : MetroWindow
         _Messenger.Register<FinishedPullingDockerImageMessage>(this, HandleFinishedPullingDockerImageMessage);
     }
 
-    private async Task<IServiceProvider> BuildServiceCollection()
+    private async Task<IServiceProvider> BuildServiceProvider()
     {
         var collection = new ServiceCollection();
 

@@ -162,7 +162,7 @@ namespace PelroVan.WPF.Login.Services
                 SendBusyNotification(_LoggingInMessage);
 
                 // 10 is passed as the default for the stored timeout setting.
-                var loginTimeout = await _LocalStorageService.GetStoredTimeoutSetting(nameof(LoginSettings.TimeoutLoginAttempt), 10);
+                var loginTimeout = await _LocalStorageService.GetStoredTimeoutSetting(nameof(LoginSettings.TimeoutLoginAttempt), CommonDefaults.TimeoutLoginAttempt);
                 var globalForceRouterSetting = await _LocalStorageService.GetStoredBoolSetting(nameof(LoginSettings.ForceRouterConnection), false); // default: false
                 // Either the global setting or the profile flag forces the router. Neither one can
                 // switch the other off.

@@ -61,9 +61,9 @@ namespace PelroVan.WPF.Login.ViewModels
                 return;
             }
 
-            List<clsUserProfileBag> exisitingGroups = await _LocalStorageService.GetUserProfileBags();
+            List<clsUserProfileBag> existingGroups = await _LocalStorageService.GetUserProfileBags();
             // Names are compared ignoring case, so "Team" and "team" count as the same group.
-            clsUserProfileBag foundGroup = exisitingGroups.Find(x => string.Equals(x.BagName, BagName, StringComparison.OrdinalIgnoreCase));
+            clsUserProfileBag foundGroup = existingGroups.Find(x => string.Equals(x.BagName, BagName, StringComparison.OrdinalIgnoreCase));
             // An unused name is written to the bag and stored, then the window closes.
             if(foundGroup is null)
             {

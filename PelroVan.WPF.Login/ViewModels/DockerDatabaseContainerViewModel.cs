@@ -168,10 +168,9 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
         // HasRunningContainers becomes false.
         runningContainerResult.TryPickT0(out var container, out _);
 
-        var resultTask = runningContainerResult.Match(_ => Task.CompletedTask,
+        await runningContainerResult.Match(_ => Task.CompletedTask,
             error => ShowErrorNotification("Error", "Error while trying to fetch running containers", error),
             daemonOffline => ShowDaemonOfflineToast());
-        await resultTask;
 
         _ExistingDatabaseContainer.Clear();
         if (container is not null)
@@ -272,10 +271,9 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
             var containerData = containerParameterBuilder.Build();
             var result = await _MsSqlDockerDatabaseService.CreateAndStartContainer(containerData);
 
-            var resultTask = result.Match(_ => ShowToast("Started container"),
+            await result.Match(_ => ShowToast("Started container"),
                 e => ShowErrorNotification("Error", "Failed to start container", e.Value),
                 _ => ShowDaemonOfflineToast());
-            await resultTask;
 
             // The running-container list is refreshed whatever the start result was.
             await Task.Run(TryToFindRunningContainers);
@@ -299,10 +297,9 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
             // Task.Run there is none, so pull messages are sent from pool threads.
             var progress = new Progress<JSONMessage>(x => _Messenger.Send(new PullingDockerImageMessage(x)));
             var result = await _MsSqlDockerDatabaseService.PullImage(progress);
-            var resultTask = result.Match(_ => Task.CompletedTask,
+            await result.Match(_ => Task.CompletedTask,
                 error => ShowErrorNotification("Error", "Failed to pull image", error),
                 _ => ShowDaemonOfflineToast());
-            await resultTask;
 
             // The finished message is sent even when the pull failed, so listeners always see a
             // closing message.
@@ -325,10 +322,9 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
             await Task.Delay(500);
             var result = await _MsSqlDockerDatabaseService.RunInitScript();
 
-            var resultTask = result.Match(_ => ShowToast("Initialised container"),
+            await result.Match(_ => ShowToast("Initialised container"),
                 e => ShowErrorNotification("Error", "Failed to initialise container", e.Value),
                 _ => ShowDaemonOfflineToast());
-            await resultTask;
 
             return result;
         }
@@ -346,10 +342,9 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
         clsIniOutput? settings = null;
         // Only the success branch assigns settings. Error and daemon-offline branches leave it
         // null.
-        var resultTask = result.Match(async success => { settings = success.Value; await Task.CompletedTask; },
+        await result.Match(async success => { settings = success.Value; await Task.CompletedTask; },
             e => ShowErrorNotification("Error", "Failed to fetch settings", e.Value),
             _ => ShowDaemonOfflineToast());
-        await resultTask;
 
         // Any failure yields an empty clsIniOutput rather than null.
         return settings is not null && result.IsT0 ? settings : new clsIniOutput();

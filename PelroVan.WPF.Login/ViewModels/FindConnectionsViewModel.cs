@@ -77,7 +77,7 @@ public partial class FindConnectionsViewModel : ObservableObject, ILoginViewMode
             foreach (var ipAddress in localIps) {
                 var listener = new UdpListener(ipAddress, 18978);
                 _UdpListener.Add(listener);
-                var readTask = listener.StartListening(OnUpdReceiveResult, token);
+                var readTask = listener.StartListening(OnUdpReceiveResult, token);
                 _UdpListenerTasks.Add(readTask);
                 var OutputString = string.Format(_UDPListenerStartedOnIP, ipAddress);
 #if DEBUG
@@ -91,7 +91,7 @@ public partial class FindConnectionsViewModel : ObservableObject, ILoginViewMode
         }
     }
 
-    private void OnUpdReceiveResult(UdpListener listener, UdpReceiveResult result) {
+    private void OnUdpReceiveResult(UdpListener listener, UdpReceiveResult result) {
         if (_CancellationTokenSource?.IsCancellationRequested == true) return;
         var sender = result.RemoteEndPoint;
         var data = result.Buffer;

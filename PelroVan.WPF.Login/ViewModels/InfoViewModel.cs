@@ -46,9 +46,9 @@ public class InfoViewModel : ObservableObject
         customAttributes = assembly?.GetCustomAttributes(typeof(AssemblyCompanyAttribute), true);
         if (customAttributes != null && customAttributes.Length != 0)
         {
-            var copyright = ((AssemblyCompanyAttribute)customAttributes[0]).Company;
-            if (!string.IsNullOrWhiteSpace(copyright))
-                Company = copyright;
+            var company = ((AssemblyCompanyAttribute)customAttributes[0]).Company;
+            if (!string.IsNullOrWhiteSpace(company))
+                Company = company;
         }
 
         customAttributes = assembly?.GetCustomAttributes(typeof(AssemblyCopyrightAttribute), true);

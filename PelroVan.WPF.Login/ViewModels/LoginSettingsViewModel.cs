@@ -305,11 +305,11 @@ namespace PelroVan.WPF.Login.ViewModels
             {
                 _IsCurrentlyLoading = true;
 
-                // These defaults of 10, 60 and 5 match the reset methods; changing one means
-                // changing the other.
-                TimeoutLoginAttempt = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutLoginAttempt", timeoutInSeconds: 10);
-                TimeoutFetchingInitData = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutFetchingInitData", timeoutInSeconds: 60);
-                ShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", defaultValue: 5);
+                // These defaults come from CommonDefaults, which the reset methods use as well, so
+                // both stay in step.
+                TimeoutLoginAttempt = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutLoginAttempt", timeoutInSeconds: CommonDefaults.TimeoutLoginAttempt);
+                TimeoutFetchingInitData = await _LocalStorageService.GetStoredTimeoutSetting("TimeoutFetchingInitData", timeoutInSeconds: CommonDefaults.TimeoutFetchingInitData);
+                ShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", defaultValue: CommonDefaults.ShowLastXLogins);
                 // A bool that was never stored reads as false.
                 ForceRouterConnections = await _LocalStorageService.GetStoredBoolSetting("ForceRouterConnection", false);
                 ShowDialogAnimations = await _LocalStorageService.GetStoredBoolSetting("ShowDialogAnimations", false);
@@ -344,17 +344,17 @@ namespace PelroVan.WPF.Login.ViewModels
         /// </summary>
         private void ResetLoginTimeout()
         {
-            TimeoutLoginAttempt = 10;
+            TimeoutLoginAttempt = CommonDefaults.TimeoutLoginAttempt;
         }
 
         private void ResetInitDataTimeout()
         {
-            TimeoutFetchingInitData = 60;
+            TimeoutFetchingInitData = CommonDefaults.TimeoutFetchingInitData;
         }
 
         private void ResetShowLastXLogins()
         {
-            ShowLastXLogins = 5;
+            ShowLastXLogins = CommonDefaults.ShowLastXLogins;
         }
 
         /// <summary>

@@ -44,7 +44,7 @@ public abstract partial class OfflineHostParameterViewModel : ObservableObject, 
         _DispatcherService = dispatcherService;
         _Messenger = messenger;
 
-        // Lists every enumDBType value, but the filter below leaves only Firebase and MSSQL
+        // Lists every enumDBType value, but the filter below leaves only Firebird and MSSQL
         // selectable in the view.
         SupportedDatabaseTypes = CollectionViewSource.GetDefaultView(Enum.GetValues<enumDBType>());
         SupportedDatabaseTypes.Filter = x => x is enumDBType d && (d == enumDBType.firebird || d == enumDBType.sqlserver);
@@ -310,7 +310,7 @@ public abstract partial class OfflineHostParameterViewModel : ObservableObject, 
 
     private HostStartupSettings GatherStartupSettings()
     {
-        HostStartupSettings startupSettings = new HostStartupSettings()
+        return new HostStartupSettings()
         {
             WebIP = WebIP,
             WebPort = WebPort.ToString(),
@@ -318,20 +318,17 @@ public abstract partial class OfflineHostParameterViewModel : ObservableObject, 
             GlobalDebugMode = DebugConsole ? 5 : 1,
             EnableLoggingCallbacks = true
         };
-
-        return startupSettings;
     }
 
     /// <summary>Gets a suggested port depending on <paramref name="value">the specific databases chosen</paramref>.</summary>
     protected static int GetDefaultPort(enumDBType value)
     {
-        int port = value switch
+        return value switch
         {
             enumDBType.firebird => 3050,
             enumDBType.sqlserver => 1433,
             _ => 0
         };
-        return port;
     }
 
     #endregion

@@ -249,12 +249,11 @@ namespace PelroVan.WPF.Login.ViewModels
             // Each failure is reported here, once: a dialog for an error and a toast for an
             // offline Docker daemon. Success needs nothing, so callers only have to check the
             // first case.
-            Task resultTask = result.Match<Task>(
+            await result.Match<Task>(
                 _ => Task.CompletedTask, // Nothing to do in case of success
                 error => _DialogService.SendNotification("Error", $"Error while fetching database settings: {error.Value.ToDialogString(true)}"),
                 daemonOffline => ShowToastAsync(true, "Docker daemon is offline") // Show notification that the daemon is offline
             );
-            await resultTask;
 
             // The offline-daemon case is folded into a plain Error, so callers see only success or
             // failure.
@@ -267,7 +266,7 @@ namespace PelroVan.WPF.Login.ViewModels
             // the selection message, so the receiver decides when to await it and sees any
             // exception it throws. The builder is shared, so Reset must run first or settings from
             // an earlier selection could leak into this host.
-            var task = Task.Run(async () =>
+            return Task.Run(async () =>
             {
                 // Reset the host builder
                 await _HostInstanceBuilder.Reset();
@@ -285,8 +284,6 @@ namespace PelroVan.WPF.Login.ViewModels
 
                 return new OfflineHostParameter(hostInstance, startupSettings, databaseSettings);
             });
-
-            return task;
         }
 
         private bool FilterRecentDevOpsProject(object item)

@@ -202,7 +202,7 @@ namespace PelroVan.WPF.Login.ViewModels {
 					// int.MinValue means the setting has not been read yet, so only the first load
 					// stores it; later loads compare against this stored value.
 					if(_LastShowLatestXLoginsValue == int.MinValue) {
-						_LastShowLatestXLoginsValue = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", 5);
+						_LastShowLatestXLoginsValue = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", CommonDefaults.ShowLastXLogins);
 					}
 					// Runs on the dispatcher because it rebuilds _Bags and refreshes the view
 					// bound to the UI. The awaits above use ConfigureAwait(false), so this point
@@ -216,7 +216,7 @@ namespace PelroVan.WPF.Login.ViewModels {
 		}
 
 		private async Task TryUpdateProfileContainer(clsUserProfileContainer container) {
-			var currentShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", 5);
+			var currentShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", CommonDefaults.ShowLastXLogins);
 			var currentShowLastXLoginsHasChanged = !(_LastShowLatestXLoginsValue == currentShowLastXLogins);
 			// Rebuilds the bags only when no container is held yet, the loaded one is not Equal to
 			// the held one, or the recent-logins count differs from the stored value.
@@ -258,7 +258,7 @@ namespace PelroVan.WPF.Login.ViewModels {
 			// Without any profiles there is no recent-logins bag.
 			if (!(container.HasProfiles && container.Profiles != null) || container.Profiles.Count == 0) return;
 			List<clsUserProfile> profiles = container.Profiles;
-			var currentShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", 5);
+			var currentShowLastXLogins = await _LocalStorageService.GetStoredIntSetting("ShowLastXLogins", CommonDefaults.ShowLastXLogins);
 			// A setting of zero or below turns the recent-logins bag off.
 			if (currentShowLastXLogins <= 0) return;
 

@@ -59,11 +59,11 @@ public partial class ContentView : UserControl, IRecipient<SwitchLoginMenuMessag
 
     private async Task<bool> HandleChangeToLoginMaskMessageAsync(ChangeToLoginMaskMessage message)
     {
-        var removeAction = new Action(async () => await this.SwitchView(typeof(LoginView), ""));
+        var switchToLoginViewAction = new Action(async () => await this.SwitchView(typeof(LoginView), ""));
 
         // Queues the switch to the login form on the UI thread before the form is reset and
         // prefilled.
-        await _Dispatcher.BeginInvoke(removeAction);
+        await _Dispatcher.BeginInvoke(switchToLoginViewAction);
 
         LoginView? control = _ServiceProvider.GetRequiredService<LoginView>();
         if (control == null) return false;
@@ -95,9 +95,7 @@ public partial class ContentView : UserControl, IRecipient<SwitchLoginMenuMessag
 
     private async Task<bool> SwitchView(Type targetView, string header = "")
     {
-        var control = GetView(targetView);
-
-        this.CurrentContentControl = control;
+        this.CurrentContentControl = GetView(targetView);
 
         await Task.CompletedTask;
 

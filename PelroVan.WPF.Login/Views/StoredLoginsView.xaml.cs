@@ -110,8 +110,8 @@ namespace PelroVan.WPF.Login.Views
         {
             var profileBag = m.Bag;
 
-            var editStorageSettingsWindow = new ChangeProfileGroupSettingsWindow(_LocalStorageService, profileBag);
-            editStorageSettingsWindow.ShowDialog();
+            var editGroupSettingsWindow = new ChangeProfileGroupSettingsWindow(_LocalStorageService, profileBag);
+            editGroupSettingsWindow.ShowDialog();
             return true;
         }
 
