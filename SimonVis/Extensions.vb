@@ -9,7 +9,7 @@ Friend Module Extensions
     Public Function GetTag(Of Tin As FrameworkElement, Tout)(ByVal item As Tin) As Tout
 
         If item IsNot Nothing AndAlso TypeOf item Is FrameworkElement Then
-            Dim tagobject As Object = DirectCast(item, FrameworkElement).Tag
+            Dim tagobject As Object = item.Tag
             If tagobject IsNot Nothing AndAlso TypeOf tagobject Is Tout Then
                 Return tagobject
             End If

@@ -176,11 +176,11 @@ Public Class SimonGauge
             'calculate angle, we have all values
 
             ' Gesamtbreite berechnen
-            Dim rangeWith = maxValue - minValue
+            Dim rangeWidth = maxValue - minValue
 
             ' Example with min 0 and max 100: 25 gives 60.25, 150 clamps to 100 and gives 241, -5
             ' clamps to 0 and gives 0.
-            retVal = ((currentValue - minValue) / (rangeWith)) * 241
+            retVal = ((currentValue - minValue) / (rangeWidth)) * 241
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -203,8 +203,8 @@ Public Class SimonGauge
             End If
 
             ' Gesamtbreite berechnen       
-            Dim maxAngleWith As Double = maxVal - minVal ' Gesamtbreite des Bereichs
-            retVal = (((currVal - minVal) / (maxAngleWith))) * 241 - 120
+            Dim maxAngleWidth As Double = maxVal - minVal ' Gesamtbreite des Bereichs
+            retVal = (((currVal - minVal) / (maxAngleWidth))) * 241 - 120
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -658,7 +658,7 @@ Public Class SimonGauge
         End If
 
         'Test if DK is numeric
-        If targetKonfig.valuetyp = 1 Or targetKonfig.valuetyp = 3 Then
+        If targetKonfig.valuetyp = clsDataKonfig.DataKonfigTyp._Integer Or targetKonfig.valuetyp = clsDataKonfig.DataKonfigTyp._Numeric Then
             'OK, do nothing
         Else
             Logging.LogError(New Exception(String.Format(simon_gauge_needs_integer_numeric, TargetDataKonfig, targetKonfig.valuetyp)))

@@ -123,25 +123,25 @@ Partial Public Class simonControlToggle
 
                 ' Nicht IsMaster: Setzen jedes DK einzeln
                 Dim datk() As String = userControl.GetValue(TargetDataKonfigProperty).ToString.Split("|", StringSplitOptions.None)
-                For Each dkX In datk
-                    Dim dxk As clsDataKonfig = Nothing
-                    If CacheInstance.NewDKCacheDictionary.TryGetValue(dkX, dxk) Then
+                For Each dkName In datk
+                    Dim dk As clsDataKonfig = Nothing
+                    If CacheInstance.NewDKCacheDictionary.TryGetValue(dkName, dk) Then
 
                         ' Each target flips its own value independently, with the same 0/1 rule as
                         ' the master branch; a failing conversion stops the remaining targets.
-                        Dim newValue As Integer = CInt(dxk.LastValue)
-                        Select Case dxk.LastValue
+                        Dim newValue As Integer = CInt(dk.LastValue)
+                        Select Case dk.LastValue
                             Case 0
                                 newValue = 1
                             Case 1
                                 newValue = 0
                         End Select
-                        Dim str = String.Format(SiMon_Languages.Resources.user_dk_changes, CacheInstance.UserName, dxk.sName, dxk.LastValue, newValue)
+                        Dim str = String.Format(SiMon_Languages.Resources.user_dk_changes, CacheInstance.UserName, dk.sName, dk.LastValue, newValue)
                         CacheInstance.TryDKLog(str)
                         If DoActivityLog = 1 Then
-                            CacheInstance.DoActivityLogDKChange(dxk.sName, dxk.LastValue, CStr(newValue), "")
+                            CacheInstance.DoActivityLogDKChange(dk.sName, dk.LastValue, CStr(newValue), "")
                         End If
-                        websocketSender.PostDKToWebsocket(dxk, newValue.ToString, "")
+                        websocketSender.PostDKToWebsocket(dk, newValue.ToString, "")
 
                     End If
 

@@ -155,15 +155,15 @@ Partial Public Class simonControl
     ''' </summary>
     Private Shared Sub ParseValue(newValue As Object, ByRef valueToChange As Double, ByRef IsSetProperty As Boolean)
         Try
-            Dim textStep As String = DirectCast(newValue, String)
+            Dim valueText As String = DirectCast(newValue, String)
 
-            Dim valueStepAsDouble As Double = 0
-            If Not TryParseDoubleForViewerCulture(textStep, valueStepAsDouble) Then
+            Dim parsedValue As Double = 0
+            If Not TryParseDoubleForViewerCulture(valueText, parsedValue) Then
 
                 valueToChange = 0.0
                 IsSetProperty = False
             Else
-                valueToChange = valueStepAsDouble
+                valueToChange = parsedValue
                 IsSetProperty = True
             End If
         Catch ex As Exception

@@ -88,25 +88,25 @@ Public Class ViewerControl
 
 
     Private Sub SetCulture(Optional culture As Globalization.CultureInfo = Nothing)
-        Dim backupCulture As Globalization.CultureInfo
+        Dim effectiveCulture As Globalization.CultureInfo
 
         ' With no culture given, Language and the resource culture follow the current culture.
         ' SetThreadCulture still receives the argument exactly as passed.
         If culture Is Nothing Then
-            backupCulture = Globalization.CultureInfo.CurrentCulture
+            effectiveCulture = Globalization.CultureInfo.CurrentCulture
         Else
-            backupCulture = culture
+            effectiveCulture = culture
         End If
 
         ' This sets the always running thread to the new values. Attention, the language setting in the MainWindow (XAML) only works for XAML content
         ILocalisationService.SetThreadCulture(culture)
 
         ' This will update the language property for the UI control
-        Language = System.Windows.Markup.XmlLanguage.GetLanguage(backupCulture.Name)
+        Language = System.Windows.Markup.XmlLanguage.GetLanguage(effectiveCulture.Name)
 
         ' This is a shared setting, so it changes every lookup through Resources, not only the
         ' lookups in this control.
-        SiMon_Languages.Resources.Culture = backupCulture
+        SiMon_Languages.Resources.Culture = effectiveCulture
     End Sub
 
     ''' <summary>
@@ -541,19 +541,18 @@ Public Class ViewerControl
             cache.CheckForGlobalResources()
             cache.CheckForCorrectStartupSchema()
 
-            ' The local variable shadows the field. The assignment below goes through the property
-            ' so that the binding updates.
-            Dim _ParsedXamlContent As New XamlDisplay(cache, cache.StartUpSchema, Nothing, True, False, _DialogService,
+            ' The assignment below goes through the property so that the binding updates.
+            Dim mainDisplay As New XamlDisplay(cache, cache.StartUpSchema, Nothing, True, False, _DialogService,
                                                       Nothing, AppSettings._DebuggerVersion, False, Nothing, False)
-            ParsedXamlContent = _ParsedXamlContent
-            ParsedXamlPreviewBrush = New System.Windows.Media.VisualBrush(_ParsedXamlContent)
+            ParsedXamlContent = mainDisplay
+            ParsedXamlPreviewBrush = New System.Windows.Media.VisualBrush(mainDisplay)
 
             ' This is set only after the content exists, which keeps RefreshXAMLfromHost from
             ' requesting XAML with no display.
             IsLoadingRoutingDone = True
 
-            AddHandler _ParsedXamlContent.NavigationToSchema, AddressOf NavigationEventHandler
-            AddHandler _ParsedXamlContent.WantsToClose, AddressOf XamlControlWantsToCloseHandler
+            AddHandler mainDisplay.NavigationToSchema, AddressOf NavigationEventHandler
+            AddHandler mainDisplay.WantsToClose, AddressOf XamlControlWantsToCloseHandler
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -565,15 +564,15 @@ Public Class ViewerControl
 
     Private Sub InitialiseHostLogControl(cache As clsCache, websocketSender As Simon_MobileAppWebsocketVBHandler.IWebsocketSender, logger As SiMon_Classes.ILogger)
         Dim dataKonfigPushService As DataKonfigPushService = New DataKonfigPushService(cache, websocketSender, logger)
-        Dim hostLogControlControl As HostLogControl = New HostLogControl(cache, dataKonfigPushService)
-        hostLogControlControl.Background = Brushes.White
-        hostLogControlControl.HasCloseButton = True
+        Dim newHostLogControl As HostLogControl = New HostLogControl(cache, dataKonfigPushService)
+        newHostLogControl.Background = Brushes.White
+        newHostLogControl.HasCloseButton = True
         ' Closing only hides the control. The instance is kept and shown again by
         ' ToggleHostLogControl.
-        AddHandler hostLogControlControl.WantsToClose, Sub(sender, e)
+        AddHandler newHostLogControl.WantsToClose, Sub(sender, e)
                                                            Me.ShowHostLogControl = False
                                                        End Sub
-        Me.HostLogControl = hostLogControlControl
+        Me.HostLogControl = newHostLogControl
     End Sub
 
     Private Sub InitWebsocketStatusControl(socket As Simon_MobileAppWebsocketVBHandler.IWebsocket)

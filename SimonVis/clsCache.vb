@@ -483,7 +483,7 @@ Public Class clsCache
                     neuDK.lastvalueint = CLng(Value)
                     neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._Integer
                 Case clsDataKonfig.DataKonfigTyp._String
-                    neuDK.lastvaluetext = CStr(Value)
+                    neuDK.lastvaluetext = Value
                     neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     neuDK.lastvaluenumeric = CDbl(Value)
@@ -491,10 +491,10 @@ Public Class clsCache
                 ' A list value is stored as plain text, so the resulting entry reports valuetyp
                 ' text rather than list.
                 Case clsDataKonfig.DataKonfigTyp._String
-                    neuDK.lastvaluetext = CStr(Value)
+                    neuDK.lastvaluetext = Value
                     neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._String
                 Case clsDataKonfig.DataKonfigTyp._XAML
-                    neuDK.lastvaluetext = CStr(Value)
+                    neuDK.lastvaluetext = Value
                     neuDK.valuetyp = clsDataKonfig.DataKonfigTyp._XAML
                 Case clsDataKonfig.DataKonfigTyp._DateTime
                     neuDK.lastvaluedatetime = CDate(Value)

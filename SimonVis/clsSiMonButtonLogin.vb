@@ -34,8 +34,7 @@ Public Class clsSiMonButtonLogin
 
         ' Else we have to see if we have to ask for the password. Usually used for trainventory component as we only except
         ' request for resetbutton when we have the correct password
-        Dim LoginSuccess As Boolean = Await WasLoginSuccessful(LoginInfo)
-        Return LoginSuccess
+        Return Await WasLoginSuccessful(LoginInfo)
     End Function
 
     ''' <summary>
@@ -86,8 +85,7 @@ Public Class clsSiMonButtonLogin
         If LoginInfo.LoginNames.StartsWith("@"c) Then
             ' With a "@" prefix the rest of the string is the code, for example "@1234" expects
             ' "1234", and no user names are checked.
-            Dim LoginSuccess As Boolean = Await AskAndCheckForCorrectNumpadPassword(LoginInfo)
-            Return LoginSuccess
+            Return Await AskAndCheckForCorrectNumpadPassword(LoginInfo)
         End If
 
         ' Get a list of all usernames which are allowed, multiple names can be inputted separated by |
@@ -102,8 +100,7 @@ Public Class clsSiMonButtonLogin
 
         ' The user was not already logged in, we have to ask via dialog
         ' The dialog function returns False if the inserted login/password combination were not overridden be the viewer or were not correct
-        Dim LoginSuccess2 As Boolean = Await AskAndCheckForCorrectLoginAndPassword(allowedUserNames, LoginInfo)
-        Return LoginSuccess2
+        Return Await AskAndCheckForCorrectLoginAndPassword(allowedUserNames, LoginInfo)
     End Function
 
 
@@ -195,7 +192,7 @@ Public Class clsSiMonButtonLogin
 
 
     Private Shared Async Function AskAndCheckForCorrectNumpadPassword(LoginInfo As clsSiMonLoginData) As Task(Of Boolean)
-        Dim expetedNumpadPassword As String = GetExpectedNumpadPassword(LoginInfo.LoginNames)
+        Dim expectedNumpadPassword As String = GetExpectedNumpadPassword(LoginInfo.LoginNames)
         Dim displayNumpadPassword As Boolean = ShouldNumpadCodeInputBeDisplayed(LoginInfo)
         Dim enteredPassword As String = Await OpenNumpadPasswordDialog(LoginInfo, displayNumpadPassword)
 
@@ -204,7 +201,7 @@ Public Class clsSiMonButtonLogin
             Return False
         End If
 
-        Dim success As Boolean = String.Equals(expetedNumpadPassword, enteredPassword)
+        Dim success As Boolean = String.Equals(expectedNumpadPassword, enteredPassword)
 
         If success = False Then
             ' The wrongly entered code itself is passed to the callback.

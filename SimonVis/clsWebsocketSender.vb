@@ -366,8 +366,7 @@ Public Class clsWebsocketSender
                                                                   ' Only a boxed Integer passes; Long, Short or String
                                                                   ' answers are rejected and the result stays 0.
                                                                   If Not TypeOf returnedAnswerstream Is Integer Then Exit Try
-                                                                  Dim respList As Integer = CInt(returnedAnswerstream)
-                                                                  ReturnValue = respList
+                                                                  ReturnValue = CInt(returnedAnswerstream)
 
                                                               Finally
                                                                   myevent.Set()

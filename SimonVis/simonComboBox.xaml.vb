@@ -198,17 +198,17 @@ Partial Public Class simonComboBox
     ''' entry, a blank last value or no match, the box stays unselected.
     ''' </summary>
     Private Sub SetSelectedItemOnInitialLoad()
-        Dim pl = ""
+        Dim lastValue = ""
 
         If Not String.IsNullOrWhiteSpace(TargetDataKonfig) Then
             Dim dk As New clsDataKonfig
             If CacheInstance.NewDKCacheDictionary.TryGetValue(TargetDataKonfig, dk) Then
 
                 If Not String.IsNullOrWhiteSpace(dk.LastValue) Then
-                    pl = dk.LastValue
+                    lastValue = dk.LastValue
                     Dim cbItemList As List(Of clsSimonComboBoxItemsource) = cb.ItemsSource
                     If cbItemList IsNot Nothing AndAlso cbItemList.Count > 0 Then
-                        Dim selectItem = cbItemList.Find(Function(x) x.Value = pl)
+                        Dim selectItem = cbItemList.Find(Function(x) x.Value = lastValue)
                         If selectItem IsNot Nothing Then
                             cb.SelectedItem = selectItem
                         End If

@@ -395,12 +395,11 @@ Public Class simonDataDisplay
         For Each singleKey As String In jsonDic.Keys
             newDataTable.Columns.Add(singleKey)
         Next
-        ' Despite its name, this is the last row index, taken from the first list. Every other
-        ' list needs at least as many entries or the indexing throws. An empty dictionary makes
-        ' First throw. Example: {"A":["1","2"],"B":["3","4"]} gives columns A and B with rows 1|3
-        ' and 2|4.
-        Dim columnCount As Integer = jsonDic.Values.First.Count - 1
-        For singleIndex As Integer = 0 To columnCount
+        ' Every other list needs at least as many entries or the indexing throws. An empty
+        ' dictionary makes First throw. Example: {"A":["1","2"],"B":["3","4"]} gives columns A
+        ' and B with rows 1|3 and 2|4.
+        Dim lastRowIndex As Integer = jsonDic.Values.First.Count - 1
+        For singleIndex As Integer = 0 To lastRowIndex
             Dim singleRow As Data.DataRow = newDataTable.NewRow()
             For Each singleKey As String In jsonDic.Keys
                 singleRow(singleKey) = jsonDic(singleKey)(singleIndex)
@@ -608,14 +607,12 @@ Public Class simonDataDisplay
             Next
             jsonDic.Add(singleColumn.ColumnName, singleList)
         Next
-        Dim jsonString As String = JsonConvert.SerializeObject(jsonDic, Formatting.None)
-        Return jsonString
+        Return JsonConvert.SerializeObject(jsonDic, Formatting.None)
     End Function
 
     Private Function CreateBasicCSVFromDataTable(dataDisplayGrid As DataGrid) As String
         Dim exportDataTable As Data.DataTable = CType(dataDisplayGrid.ItemsSource, Data.DataView).ToTable()
-        Dim csvString As String = ConvertDataTableToCSVString(exportDataTable)
-        Return csvString
+        Return ConvertDataTableToCSVString(exportDataTable)
     End Function
 
     Private Function ConvertDataTableToCSVString(dTable As Data.DataTable) As String
@@ -654,19 +651,19 @@ Public Class simonDataDisplay
     ''' The string counts as saved before the sender checks. It is not posted again later, even when
     ''' no target, cache or sender was present.
     ''' </summary>
-    Private Sub SendChangedDataStringToHost(jsonString As String)
+    Private Sub SendChangedDataStringToHost(dataString As String)
         ' CurrentCellChanged fires on every cell move, so this comparison stops repeated posts
         ' when the text has not changed.
-        If jsonString = _LastSavedString Then
+        If dataString = _LastSavedString Then
             Exit Sub
         End If
 
-        _LastSavedString = jsonString
+        _LastSavedString = dataString
         If Not TargetDataKonfigObject Is Nothing Then
             If Not CacheInstance Is Nothing Then
                 With CacheInstance
                     If Not .WebsocketSender Is Nothing Then
-                        .WebsocketSender.PostDKToWebsocket(TargetDataKonfigObject, jsonString, "")
+                        .WebsocketSender.PostDKToWebsocket(TargetDataKonfigObject, dataString, "")
                     End If
                 End With
             End If

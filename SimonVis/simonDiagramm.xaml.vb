@@ -1189,10 +1189,10 @@ Partial Public Class simonDiagramm
             ' A zero range would divide by zero below. Returning 0 gives the highlight
             ' rectangle zero width.
             If valueRange = 0 Then Return 0
-            Dim maxLeftEnd As ScreenPoint = currXAxis.Transform(currXAxis.ActualMaximum, 0, currYAxis)
-            Dim minRightEnd As ScreenPoint = currXAxis.Transform(currXAxis.ActualMinimum, 0, currYAxis)
+            Dim maxRightEnd As ScreenPoint = currXAxis.Transform(currXAxis.ActualMaximum, 0, currYAxis)
+            Dim minLeftEnd As ScreenPoint = currXAxis.Transform(currXAxis.ActualMinimum, 0, currYAxis)
 
-            Dim bottomXValueWidth As Double = (maxLeftEnd.X - minRightEnd.X) / valueRange
+            Dim bottomXValueWidth As Double = (maxRightEnd.X - minLeftEnd.X) / valueRange
 
             'calculate spacing between Categories
             Dim gapPercentage As Double = currXAxis.GapWidth / (currXAxis.GapWidth + 1)
@@ -1772,30 +1772,26 @@ Partial Public Class simonDiagramm
     End Function
 
     Public Sub InsertIntoQueue(item As Object, ByRef myQ As ConcurrentQueue(Of clsValueDate))
-        Dim SyncObject = SyncHandle
         ' item is cast to the queue's element type; a mismatched item throws
         ' InvalidCastException.
-        SyncLock SyncObject
+        SyncLock SyncHandle
             myQ.Enqueue(CType(item, clsValueDate))
         End SyncLock
     End Sub
     Public Sub InsertIntoQueue(item As Object, ByRef myQ As ConcurrentQueue(Of OxyPlot.DataPoint))
-        Dim SyncObject = SyncHandle
-        SyncLock SyncObject
+        SyncLock SyncHandle
             myQ.Enqueue(CType(item, OxyPlot.DataPoint))
         End SyncLock
     End Sub
     Public Sub RemoveFromQueue(count As Integer, ByRef myQ As ConcurrentQueue(Of clsValueDate))
-        Dim SyncObject = SyncHandle
-        SyncLock SyncObject
+        SyncLock SyncHandle
             For i As Integer = 0 To count
                 myQ.TryDequeue(myQ.ElementAtOrDefault(0))
             Next
         End SyncLock
     End Sub
     Public Sub RemoveFromQueue(count As Integer, ByRef myQ As ConcurrentQueue(Of OxyPlot.DataPoint))
-        Dim SyncObject = SyncHandle
-        SyncLock SyncObject
+        SyncLock SyncHandle
             For i As Integer = 0 To count
                 myQ.TryDequeue(myQ.ElementAtOrDefault(0))
             Next

@@ -176,25 +176,25 @@ Public Class simonPopout
     ''' </summary>
     Public Sub DoActivityLogSiMonButton(schemaName As String, wasLoginAttempt As Boolean, loginFailed As Boolean)
         'wenn als Autostart ausgeführt dann anderer Log Text!
-        Dim adlg As String = ""
+        Dim loginSuffix As String = ""
         ' loginFailed only matters when wasLoginAttempt is True. Otherwise no login suffix is
         ' added.
         If wasLoginAttempt Then
             If loginFailed Then
-                adlg = " Log: Login attempt failed"
+                loginSuffix = " Log: Login attempt failed"
             Else
-                adlg = " Log: Login attempt succeeded"
+                loginSuffix = " Log: Login attempt succeeded"
             End If
         End If
 
         If CacheInstance.TempUserName = "None" Then
             If CacheInstance.UserName = "None" Then
-                CacheInstance.DoActivityLog("U: " & "Autostart TargetSchema: " & schemaName & adlg, "")
+                CacheInstance.DoActivityLog("U: " & "Autostart TargetSchema: " & schemaName & loginSuffix, "")
             Else
-                CacheInstance.DoActivityLog("U: " & CacheInstance.UserName & " TargetSchema: " & schemaName & adlg, "")
+                CacheInstance.DoActivityLog("U: " & CacheInstance.UserName & " TargetSchema: " & schemaName & loginSuffix, "")
             End If
         Else
-            CacheInstance.DoActivityLog("TempU: " & CacheInstance.TempUserName & " TargetSchema: " & schemaName & adlg, "")
+            CacheInstance.DoActivityLog("TempU: " & CacheInstance.TempUserName & " TargetSchema: " & schemaName & loginSuffix, "")
         End If
     End Sub
 

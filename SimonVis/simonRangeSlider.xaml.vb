@@ -160,7 +160,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly StartValueProperty As DependencyProperty _
     = DependencyProperty.Register("StartValue", GetType(String),
                                     GetType(simonRangeSlider),
-                                    New FrameworkPropertyMetadata(CStr(""),
+                                    New FrameworkPropertyMetadata("",
                                                                   FrameworkPropertyMetadataOptions.AffectsRender,
                                                                   New PropertyChangedCallback(AddressOf StartValueChanged)))
 
@@ -180,7 +180,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly MinValueProperty As DependencyProperty _
             = DependencyProperty.Register("MinValue", GetType(String),
                                           GetType(simonRangeSlider),
-                                          New FrameworkPropertyMetadata(CStr("0,0"),
+                                          New FrameworkPropertyMetadata("0,0",
                                                                         FrameworkPropertyMetadataOptions.AffectsRender,
                                                                         New PropertyChangedCallback(AddressOf MinValueChanged)))
 
@@ -217,7 +217,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly MaxValueProperty As DependencyProperty _
         = DependencyProperty.Register("MaxValue", GetType(String),
                                       GetType(simonRangeSlider),
-                                      New FrameworkPropertyMetadata(CStr("100,0"),
+                                      New FrameworkPropertyMetadata("100,0",
                                                                     FrameworkPropertyMetadataOptions.AffectsRender,
                                                                     New PropertyChangedCallback(AddressOf MaxValueChanged)))
 
@@ -253,7 +253,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly TargetDataKonfigsStartProperty As DependencyProperty _
     = DependencyProperty.Register("TargetDataKonfigsStart", GetType(String),
                                     GetType(simonRangeSlider),
-                                    New FrameworkPropertyMetadata(CStr(""),
+                                    New FrameworkPropertyMetadata("",
                                                                   FrameworkPropertyMetadataOptions.AffectsRender,
                                                                   New PropertyChangedCallback(AddressOf TargetDataKonfigsStartChanged)))
 
@@ -273,7 +273,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly TargetDataKonfigsEndProperty As DependencyProperty _
     = DependencyProperty.Register("TargetDataKonfigsEnd", GetType(String),
                                     GetType(simonRangeSlider),
-                                    New FrameworkPropertyMetadata(CStr(""),
+                                    New FrameworkPropertyMetadata("",
                                                                   FrameworkPropertyMetadataOptions.AffectsRender,
                                                                   New PropertyChangedCallback(AddressOf TargetDataKonfigsEndChanged)))
 
@@ -341,7 +341,7 @@ Public Class simonRangeSlider
     Public Shared ReadOnly TicksProperty As DependencyProperty _
     = DependencyProperty.Register("Ticks", GetType(String),
                                     GetType(simonRangeSlider),
-                                    New FrameworkPropertyMetadata(CStr(""),
+                                    New FrameworkPropertyMetadata("",
                                                                   FrameworkPropertyMetadataOptions.AffectsRender,
                                                                   New PropertyChangedCallback(AddressOf TicksChanged)))
 
@@ -561,9 +561,8 @@ Public Class simonRangeSlider
     ''' be empty.
     ''' </summary>
     Private Function ParseDataKonfigs(targetDKs As String) As List(Of clsDataKonfig)
-        Dim targetDKs1 = targetDKs
-        If String.IsNullOrWhiteSpace(targetDKs1) Then Return New List(Of clsDataKonfig)
-        Dim dKsStr = targetDKs1.Split("|"c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+        If String.IsNullOrWhiteSpace(targetDKs) Then Return New List(Of clsDataKonfig)
+        Dim dKsStr = targetDKs.Split("|"c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
         If dKsStr Is Nothing Then Return New List(Of clsDataKonfig)
         If dKsStr.Count = 0 Then Return New List(Of clsDataKonfig)
 
@@ -698,7 +697,7 @@ Public Class simonRangeSlider
         End Select
         ' Example: a last value of 120 with Minimum 0 and Maximum 100 puts the handle at 100.
         ' Math.Clamp raises an ArgumentException if Minimum is greater than Maximum.
-        LastValueClamped = Math.Clamp(CDbl(LastValue), Minimum, Maximum)
+        LastValueClamped = Math.Clamp(LastValue, Minimum, Maximum)
         SliderValueLower = LastValueClamped
 
         Select Case useDKupper.valuetyp
@@ -709,7 +708,7 @@ Public Class simonRangeSlider
             Case Else
                 Exit Sub
         End Select
-        LastValueClamped = Math.Clamp(CDbl(LastValue), Minimum, Maximum)
+        LastValueClamped = Math.Clamp(LastValue, Minimum, Maximum)
         SliderValueUpper = LastValueClamped
 
     End Sub
@@ -788,18 +787,18 @@ Public Class simonRangeSlider
     ''' observed. Integer and numeric targets are posted, and any other value type is skipped
     ''' without a log entry. A key listed twice in the target string gets posted twice.
     ''' </summary>
-    Private Sub PostDK(valueLower As Double, dkStartEnd As List(Of clsDataKonfig))
-        For Each item As clsDataKonfig In dkStartEnd
+    Private Sub PostDK(value As Double, targets As List(Of clsDataKonfig))
+        For Each item As clsDataKonfig In targets
             Select Case item.valuetyp
                 Case clsDataKonfig.DataKonfigTyp._Integer
                     ' CInt rounds half to even, so 2.5 sends 2 and 3.5 sends 4. Values outside
                     ' the Integer range raise an OverflowException.
-                    Dim intValue As Integer = CInt(valueLower)
+                    Dim intValue As Integer = CInt(value)
                     _WebsocketSender.PostDKToWebsocket(item, intValue.ToString, "")
                 Case clsDataKonfig.DataKonfigTyp._Numeric
                     ' Numeric targets get the unrounded Double, while integer targets above
                     ' get the rounded value as text.
-                    _WebsocketSender.PostDKToWebsocket(item, valueLower, "")
+                    _WebsocketSender.PostDKToWebsocket(item, value, "")
                 Case Else
                     Continue For
             End Select

@@ -518,8 +518,8 @@ Public Class simonTimeout
         If _DateTimeForIdleElapse > Date.Now Then
             ' The fraction of a second is dropped, not rounded. With a 300 s duration, the first
             ' update right after a reset sees about 299.98 s and shows "04:59", not "05:00".
-            Dim elapsedTimeTimeSpan As TimeSpan = TimeSpan.FromSeconds((_DateTimeForIdleElapse - Date.Now).TotalSeconds)
-            _TimeRemainingString = elapsedTimeTimeSpan.ToString("mm\:ss")
+            Dim remainingTimeSpan As TimeSpan = TimeSpan.FromSeconds((_DateTimeForIdleElapse - Date.Now).TotalSeconds)
+            _TimeRemainingString = remainingTimeSpan.ToString("mm\:ss")
             ' The DispatcherTimer was created in Loaded on the UI thread, so Tick already runs
             ' there and this Invoke runs inline.
             _DispatchTimer.Dispatcher.Invoke(Sub()

@@ -115,7 +115,7 @@ Partial Public Class simonValueBar
 
             ' Grid definitions may only change on the UI thread. Invoke runs the update there and
             ' waits for it, whichever thread raised PropertyChanged.
-            Application.Current.Dispatcher.Invoke(Sub() UpdateRowsOrColumnsForOrienation(currentValue))
+            Application.Current.Dispatcher.Invoke(Sub() UpdateRowsOrColumnsForOrientation(currentValue))
         End If
 
     End Sub
@@ -124,7 +124,7 @@ Partial Public Class simonValueBar
     ''' Rebuilds two star-sized tracks whose weights add up to 1. For example, 0.3 gives 0.3* active
     ''' and 0.7* inactive. InnerGrid is placed in the active track.
     ''' </summary>
-    Private Sub UpdateRowsOrColumnsForOrienation(currentValue As Double)
+    Private Sub UpdateRowsOrColumnsForOrientation(currentValue As Double)
 
         Dim currentOrientation As SiMon_Classes.Orientation = Orientation
         ' Both collections are cleared because the orientation may switch between rows and

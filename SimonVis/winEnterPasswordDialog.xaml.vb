@@ -11,10 +11,10 @@ Public Class winEnterPasswordDialog
     End Sub
 
     Private Sub OK_Button_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        CheckPasswords()
+        CloseWithoutResult()
     End Sub
 
-    Private Sub CheckPasswords()
+    Private Sub CloseWithoutResult()
         DialogResult = False
         Me.Close()
     End Sub
@@ -35,7 +35,7 @@ Public Class winEnterPasswordDialog
 
             Select Case e.Key
                 Case Key.Enter
-                    CheckPasswords()
+                    CloseWithoutResult()
             End Select
         Catch ex As Exception
             Logging.LogError(ex)

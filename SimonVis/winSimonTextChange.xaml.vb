@@ -85,7 +85,7 @@ Public Class winSimonTextChange
                                         tbMain.Text
                                        )
                     .TryDKLog(log)
-                    Dim userInput As String = tbMain.Text.ToString
+                    Dim userInput As String = tbMain.Text
 
                     Dim correctFormat As String = GetInputInCorrectFormat(dk, userInput)
 
