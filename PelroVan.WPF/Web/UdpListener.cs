@@ -22,7 +22,10 @@ namespace PelroVan.WPF.Web {
 
 		public string ListenerInfo => $"{_ListenerIP}:{_ListenPort}";
 
-		public async Task StartListening(Action<UdpListener, UdpReceiveResult> callback, CancellationToken token)
+		public Task StartListening(Action<UdpListener, UdpReceiveResult> callback, CancellationToken token)
+			=> StartListening((listener, result) => { callback?.Invoke(listener, result); return Task.CompletedTask; }, token);
+
+		public async Task StartListening(Func<UdpListener, UdpReceiveResult, Task> asyncCallback, CancellationToken token)
 		{
 			lock (_Lock)
 			{
@@ -48,38 +51,6 @@ namespace PelroVan.WPF.Web {
 					{
 						break;
 					}
-					callback?.Invoke(this, recResult);
-				}
-			}
-			finally
-			{
-				// Reset on every exit, including when the bind, ReceiveAsync or the callback throws.
-				_CurrentlyActive = false;
-			}
-		}
-
-		public async Task StartListening(Func<UdpListener, UdpReceiveResult, Task> asyncCallback, CancellationToken token)
-		{
-			lock (_Lock)
-			{
-				if (_CurrentlyActive == true) return;
-				_CurrentlyActive = true;
-			}
-			try
-			{
-				using UdpClient client = GetClient();
-
-				while (!token.IsCancellationRequested)
-				{
-					UdpReceiveResult recResult;
-					try
-					{
-						recResult = await client.ReceiveAsync(token);
-					}
-					catch (OperationCanceledException) when (token.IsCancellationRequested)
-					{
-						break;
-					}
 					// Awaiting the callback means the next datagram is not read until it completes.
 					if (asyncCallback is not null)
 						await asyncCallback(this, recResult);
@@ -87,6 +58,7 @@ namespace PelroVan.WPF.Web {
 			}
 			finally
 			{
+				// Reset on every exit, including when the bind, ReceiveAsync or the callback throws.
 				_CurrentlyActive = false;
 			}
 		}
