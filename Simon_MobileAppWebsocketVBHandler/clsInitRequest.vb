@@ -57,6 +57,7 @@ Public Class clsInitRequest
     Public Function SendAndWaitForInitRequest() As clsInitRequestResultArgs
         Try
             SendMessage("Trying to send init request and waiting for answer")
+            ResetStatusVariables()
             ' Both handlers are attached and the timer started before sending, so a reply that
             ' comes back quickly is not missed and the timeout also covers the send.
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
@@ -91,6 +92,9 @@ Public Class clsInitRequest
                 SendMessage("Init successful")
                 Return New clsInitRequestResultArgs(_WebsocketAnswerText, _WebsocketAnswerItem)
             End If
+        Catch ex As OperationCanceledException When _Token.IsCancellationRequested
+            SendMessage("Cancelled")
+            Return New clsInitRequestResultArgs(clsInitRequestResultArgs.UnsuccessfulInitRequestReason.Cancelled)
         Catch ex As Exception
             LogError(ex)
         Finally
