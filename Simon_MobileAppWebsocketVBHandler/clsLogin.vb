@@ -17,6 +17,7 @@ Public Class clsLogin
     Private _LoginWasSuccessful As Boolean
     Private _StartupSchema As String
     Private _UserXamlTag As String
+    Private _LoginSocket As IWebsocket
     Sub New(Optional socket As IWebsocket = Nothing,
             Optional timeoutInterval As Integer = 10000,
             Optional sendMessages As Boolean = False,
@@ -56,6 +57,7 @@ Public Class clsLogin
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
             AddHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
             RestartTimer()
+            _LoginSocket = socket
             _CurrentCallback = SendLoginRequest(socket, username, password)
             ' Blocks until the reply handler sets the event or the token is cancelled. An
             ' exception here is logged, and the outcome is read from the flags.
@@ -87,6 +89,7 @@ Public Class clsLogin
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
             AddHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
             RestartTimer(_TimeoutTimer, _TimeoutInterval)
+            _LoginSocket = socket
             _CurrentCallback = SendLoginRequest(socket, username, password)
             _ResetEvent.Wait(_CancellationToken)
         Catch ex As Exception
@@ -123,9 +126,9 @@ Public Class clsLogin
         Else
             If _LoginWasSuccessful Then
                 SendMessage("Login successful")
-                ' The success result carries the socket given to the constructor, not the one
-                ' passed to the call.
-                Return New clsHostLoginResultArgs(_Socket, _StartupSchema, _UserXamlTag)
+                ' The success result carries the socket passed to the call, not the one
+                ' given to the constructor.
+                Return New clsHostLoginResultArgs(_LoginSocket, _StartupSchema, _UserXamlTag)
             Else
                 Return New _
                clsHostLoginResultArgs(UnsuccessfulHostRequestReason.CouldNotLogin,
@@ -197,6 +200,7 @@ Public Class clsLogin
         If WasOperationCancelled() Then Exit Sub
         Dim loginObject As JObject = CType(JsonConvert.DeserializeObject(e.Text), JObject)
         Dim messageResponse As JToken = loginObject.GetValue("m")
+        If messageResponse Is Nothing Then Exit Sub
         Dim callbackTokenObject As JToken = loginObject.GetValue("c_id")
         ' Only "userlogin" messages are handled, matched without regard to case. Other messages
         ' pass through.
