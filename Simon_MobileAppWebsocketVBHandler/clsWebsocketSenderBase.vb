@@ -156,7 +156,7 @@ Public MustInherit Class clsWebsocketSenderBase
                 progress?.Report("Operation has been cancelled")
             End If
 
-        Catch ex As Exception
+        Catch ex As OperationCanceledException
             progress?.Report("Operation has been cancelled")
         Finally
             ' Stopping the timer and detaching the handlers before the callback is removed keeps
@@ -404,7 +404,7 @@ Public MustInherit Class clsWebsocketSenderBase
                 End If
 
                 If e.SignalTime >= timeOut Then
-                    success = True
+                    wasInit = True
                     progress?.Report("Reload: Operation timed out")
                     ResetEvent.Set()
                 End If
