@@ -167,7 +167,7 @@ Public Class CANKnoten
             ' Timestamps start at a fixed date in the past rather than at DateTime.MinValue.
             _lastDigitalSent = New DateTime(2016, 1, 1, 0, 0, 0)
             _lastDigitalSent2 = New DateTime(2016, 1, 1, 0, 0, 0)
-            For i As Integer = 1 To 4
+            For i As Integer = 1 To 8
                 _lastBlockSent(i) = New DateTime(2016, 1, 1, 0, 0, 0)
             Next
 
