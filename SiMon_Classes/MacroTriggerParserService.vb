@@ -256,6 +256,7 @@ Public Class MacroTriggerParserService
     If splitValues Is Nothing OrElse splitValues.Length = 0 Then Return resultTriggers
     For Each current As String In splitValues
       Dim trimmedValue As String = current.Trim()
+      If trimmedValue.Length = 0 Then Continue For
       If foundItems.Contains(trimmedValue) Then Continue For
       foundItems.Add(trimmedValue)
     Next
