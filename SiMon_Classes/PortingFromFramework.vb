@@ -27,7 +27,7 @@ Public Module PortingFromFramework
             Case DateInterval.Day : lngDateDiffValue =
                      CLng(objTimeSpan.TotalDays)
             Case DateInterval.Month : lngDateDiffValue =
-                     CLng((Math.Abs(EndDate.Year - StartDate.Year) * 12) + Math.Abs(EndDate.Month - StartDate.Month))
+                     CLng(Math.Abs(((EndDate.Year - StartDate.Year) * 12) + (EndDate.Month - StartDate.Month)))
             ' Year is the calendar-year difference without sign and ignores months and days.
             Case DateInterval.Year : lngDateDiffValue =
                      CLng(Math.Abs(EndDate.Year - StartDate.Year))
