@@ -63,8 +63,9 @@ Public Module VersionCompareOperatorStringExtension
         Dim operatorTable = _OperatorTable.Value
         If operatorTable IsNot Nothing Then
             Dim compareOperator As VersionCompareOperator = VersionCompareOperator.Equal
-            operatorTable.TryGetValue(operatorValue, compareOperator)
-            Return compareOperator
+            If operatorTable.TryGetValue(operatorValue, compareOperator) Then
+                Return compareOperator
+            End If
         End If
         Return Nothing
     End Function
