@@ -219,7 +219,7 @@ Partial Public MustInherit Class XamlReplacer
         ' ! = optionally followed by =. A "!" right after the version asks for a warning box.
         Try
             'was modifiziert : ([<>=][=]*)
-            Dim myRegex = New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?(\d+\.\d+(\.\d+)?)(!)?\s*([\s\S]*?)@VIEWERVERSION\s*-->(([\S\s]*)<!-- @VIEWERVERSION ELSE -->)?)")
+            Dim myRegex = New Regex("(\<\!--\s*\@VIEWERVERSION ([<>!=]=?)?(\d+\.\d+(\.\d+)?)(!)?\s*([\s\S]*?)@VIEWERVERSION\s*-->(((?:(?!\<\!--\s*\@VIEWERVERSION)[\S\s])*)<!-- @VIEWERVERSION ELSE -->)?)")
             ' $1: ganzer match
             ' $2: operator
             ' $3: Version
