@@ -68,7 +68,7 @@ Public Class clsMacroTemplateMetaData
            OrElse Not String.Equals(DescriptionSchema, other.DescriptionSchema) _
            OrElse Not String.Equals(IOSchema, other.IOSchema) Then Return False
 
-        ' The count checks run before the per-item Contains scans, which walk the other list once
+        ' The count checks run before the per-item Remove scans, which walk the other list once
         ' for every item.
         If Me.InputDKs.Count <> other.InputDKs.Count Then Return False
 
@@ -76,13 +76,15 @@ Public Class clsMacroTemplateMetaData
 
         If Me.MaxMacroInstances <> other.MaxMacroInstances Then Return False
 
-        ' Contains matches items using the item type's own equality.
+        ' Remove matches items using the item type's own equality, and each match is used once.
+        Dim remainingInputDKs As New List(Of clsIODKMetaData)(other.InputDKs)
         For Each item In Me.InputDKs
-            If Not other.InputDKs.Contains(item) Then Return False
+            If Not remainingInputDKs.Remove(item) Then Return False
         Next
 
+        Dim remainingOutputDKs As New List(Of clsIODKMetaData)(other.OutputDKs)
         For Each item In Me.OutputDKs
-            If Not other.OutputDKs.Contains(item) Then Return False
+            If Not remainingOutputDKs.Remove(item) Then Return False
         Next
 
         Return True
