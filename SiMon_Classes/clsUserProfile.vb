@@ -194,7 +194,8 @@ Public Class clsUserProfile
     ''' DisplayName, ProfileGroup and ID do not count, so renamed copies still match.
     ''' </summary>
     Public Overloads Function Equals(other As clsUserProfile) As Boolean Implements IEquatable(Of clsUserProfile).Equals
-        Return (Me.ProfileType = other.ProfileType AndAlso
+        Return (other IsNot Nothing AndAlso
+                Me.ProfileType = other.ProfileType AndAlso
                 String.Equals(Me.HostIdentifier, other.HostIdentifier) AndAlso
                 Me.Port = other.Port AndAlso
                 String.Equals(Me.LoginName, other.LoginName))
