@@ -129,8 +129,8 @@ Public Class clsUserProfileBag
 
 #Region "IEquatable implementing"
     ''' <summary>
-    ''' Profile order is ignored. Each profile only needs an Equals match in other, so with equal
-    ''' counts {A,A} equals {A,B}.
+    ''' Profile order is ignored. Each profile in other is matched at most once, so with equal
+    ''' counts {A,A} does not equal {A,B}.
     ''' </summary>
     Public Overloads Function Equals(other As clsUserProfileBag) As Boolean Implements IEquatable(Of clsUserProfileBag).Equals
         If other Is Nothing Then Return False
@@ -146,9 +146,12 @@ Public Class clsUserProfileBag
 
         If Not GroupnameAreEqual OrElse Not GroupisDefaultAreEqual OrElse Not GroupIsVisibleAreEqual OrElse Not NumberOfProfilesAreEqual Then Return False
 
+        Dim remaining = other.Profiles.ToList()
         For Each p In Me.Profiles
             ' The match uses clsUserProfile.Equals: type, host, port and login.
-            If other.Profiles.FirstOrDefault(Function(x) x.Equals(p)) Is Nothing Then Return False
+            Dim idx = remaining.FindIndex(Function(x) x.Equals(p))
+            If idx < 0 Then Return False
+            remaining.RemoveAt(idx)
         Next
 
         Return True
@@ -163,13 +166,13 @@ Public Class clsUserProfileBag
 
     ''' <summary>
     ''' Both the bag and the collection are new, and each profile is shallow-copied. PropertyChanged
-    ''' subscribers of the original bag are copied too, so they see the Profiles change below with
-    ''' the clone as sender.
+    ''' subscribers of the original bag are not copied to the clone.
     ''' </summary>
     Public Function DeepClone() As clsUserProfileBag
         Dim clones = Me.Profiles.Clone
 
         Dim c = Me.ShallowCopy
+        c.PropertyChangedEvent = Nothing
 
         c.Profiles = New ObservableCollection(Of clsUserProfile)(clones)
 
