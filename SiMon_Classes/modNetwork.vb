@@ -70,7 +70,7 @@ Public Module modNetwork
                         ' DontRoute keeps the packet on directly attached networks and bypasses
                         ' gateways.
                         client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.DontRoute, 1)
-                        client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.IpTimeToLive, True)
+                        client.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.IpTimeToLive, True)
 
                         client.EnableBroadcast = True
 
