@@ -92,16 +92,13 @@ Public Class GlobalResourceService
                     If Application.Current.Resources.Contains(dictKey) Then
                         Application.Current.Resources.Remove(dictKey)
                     End If
-                    ' Only string keys are copied back; any other key is removed from the
-                    ' application resources above and not added again.
-                    If dictKey.GetType Is GetType(String) Then
-                        Application.Current.Resources.Add(dictKey, dict(dictKey))
-                    End If
+                    ' Every key is copied back, whether a string or a type key such as an
+                    ' implicit style.
+                    Application.Current.Resources.Add(dictKey, dict(dictKey))
                 Next
 
                 If AppSettings._DebuggerVersion Then
-                    ' The count covers every key of the parsed dictionary, including keys that
-                    ' were not copied.
+                    ' The count covers every key of the parsed dictionary.
                     LogInfo(dict.Keys.Count & SiMon_Languages.Resources.resources_added_successfully)
                 End If
             Else
