@@ -430,6 +430,9 @@ Public Class clsDiagramDataStorage
             Dim diagramHash As Integer = diagramSettings.SettingsHash
             If Not _SubscribedDiagrams.Contains(diagram) Then Return
             _SubscribedDiagrams.Remove(diagram)
+            SyncLock _RefreshingDiagramsLock
+                _RefreshingDiagrams.Remove(diagram)
+            End SyncLock
 
             For Each dk As clsDiagramDataKonfig In diagramSettings.DatakonfigCollection
                 Dim dksname As String = dk.DKSName
@@ -751,7 +754,11 @@ Public Class clsDiagramDataStorage
             Case RefreshBehaviour.Missing
                 Return
             Case RefreshBehaviour.All
-                Dim updateSucceeded As Boolean = Await UpdateAllDiagramValuesAsync(diagram, settings)
+                Try
+                    Dim updateSucceeded As Boolean = Await UpdateAllDiagramValuesAsync(diagram, settings)
+                Catch ex As Exception
+                    Logging.LogError(ex)
+                End Try
         End Select
     End Sub
 
