@@ -65,14 +65,11 @@ Public Class clsSiMonButtonLogin
         ' This handles the case when an admin resets an alarm
         Dim CurrentUserName As String = LoginInfo.CacheInstance.UserName
         ' Users are matched by exact Benutzername in the cached list. If the current user is not
-        ' cached, the result is False before any dialog, including the numpad path.
+        ' cached, the checks below and their dialogs decide the result.
         Dim CurrentUser As clsUser = LoginInfo.CacheInstance.CachedUser.FirstOrDefault(Function(x) x.Benutzername = CurrentUserName)
-        If CurrentUser Is Nothing Then
-            Return False
-        End If
 
         ' Administrators skip both the numpad code and the allowed-names list.
-        If CurrentUser.IsAtLeastAdministrator Then
+        If CurrentUser IsNot Nothing AndAlso CurrentUser.IsAtLeastAdministrator Then
             Return True
         End If
 
@@ -177,6 +174,11 @@ Public Class clsSiMonButtonLogin
         Dim numpadPassword As String = GetExpectedNumpadPassword(LoginInfo.LoginNames)
         ' The dialog receives the same exact-match check against the code taken from LoginNames.
         Dim enteredPasswordIsValid As Func(Of String, Boolean) = (Function(enteredPassword) String.Equals(enteredPassword, numpadPassword))
+
+        If LoginInfo.DialogService Is Nothing Then
+            Trace.WriteLine("DialogService was null")
+            Return Nothing
+        End If
 
         Dim password As String = Await LoginInfo.DialogService.SendNumpadPasswordRequest(showNumpadPassword, enteredPasswordIsValid, SiMon_Languages.Resources.password_not_correct)
 
