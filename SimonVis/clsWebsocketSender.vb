@@ -535,7 +535,7 @@ Public Class clsWebsocketSender
             Dim infoMsg As String = String.Format(SiMon_Languages.Resources.sending_request, waitingForAnswerString)
             If AppSettings._DebuggerVersion Then Logging.LogInfo(infoMsg)
 
-
+            SendWebsocketRequest(waitingForAnswer, requestParameter, myCallbackHandler.CallBackID, "value", Nothing)
             aTimer.Start()
 
             myevent.Wait(token)
