@@ -583,12 +583,14 @@ Public Class simonDataDisplay
     Private Sub SaveConfigurationBasedOnDataType(dataDisplayGrid As DataGrid)
         If Not dataDisplayGrid Is Nothing Then
             Dim basicText As String = ""
-            ' Only JSON and CSV are converted back. The other kinds pass the empty string on.
+            ' Only JSON and CSV are converted back. The other kinds send nothing.
             Select Case DisplayDataType
                 Case DataDisplayKind.JSON
                     basicText = CreateBasicJSONFromDataTable(dataDisplayGrid)
                 Case DataDisplayKind.CSV
                     basicText = CreateBasicCSVFromDataTable(dataDisplayGrid)
+                Case Else
+                    Exit Sub
             End Select
 
             SendChangedDataStringToHost(basicText)
