@@ -107,19 +107,23 @@ Public Class simonSlider
 
         _WebsocketSender = _Cache.WebsocketSender
 
-        ' CDbl parses with the current culture and throws on text it cannot read. MinValueChanged
-        ' and MaxValueChanged instead ignore unreadable text.
-        Minimum = CDbl(MinValue)
-        Maximum = CDbl(MaxValue)
+        ' Parsed for the viewer culture, as in MinValueChanged and MaxValueChanged. Unreadable text
+        ' keeps the current bound.
+        Dim minParsed As Double
+        Dim maxParsed As Double
+        If Not TryParseDoubleForViewerCulture(MinValue, minParsed) Then minParsed = Minimum
+        If Not TryParseDoubleForViewerCulture(MaxValue, maxParsed) Then maxParsed = Maximum
+        Minimum = minParsed
+        Maximum = maxParsed
 
         ' Minimum and Maximum stay in value order. Only the display bounds follow the visual ends.
         ' For example, 0 to 100 reversed gives DisplayMinimum 100 and DisplayMaximum 0.
         If IsDirectionReversed Then
-            DisplayMinimum = CDbl(MaxValue)
-            DisplayMaximum = CDbl(MinValue)
+            DisplayMinimum = maxParsed
+            DisplayMaximum = minParsed
         Else
-            DisplayMinimum = CDbl(MinValue)
-            DisplayMaximum = CDbl(MaxValue)
+            DisplayMinimum = minParsed
+            DisplayMaximum = maxParsed
         End If
 
 
@@ -360,7 +364,7 @@ Public Class simonSlider
     Public Shared ReadOnly MinValueProperty As DependencyProperty = DependencyProperty.Register(
         NameOf(MinValue),
         GetType(String),
-        GetType(simonHorizontalSlider),
+        GetType(simonSlider),
         New FrameworkPropertyMetadata(
             "0,0",
             FrameworkPropertyMetadataOptions.AffectsRender,
