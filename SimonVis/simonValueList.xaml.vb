@@ -67,8 +67,8 @@ Partial Class simonValueList
 #Region "Methods"
 
     ''' <summary>
-    ''' Runs on every DkObj change, including the write-back from TryGetValue in the Loaded
-    ''' handler.
+    ''' Runs on every DkObj change, including the assignment after a successful lookup in the
+    ''' Loaded handler.
     ''' </summary>
     Private Shared Sub DataKonfigChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
@@ -78,11 +78,11 @@ Partial Class simonValueList
             ' DependencyObject in benötigten Typ convertieren
             Dim ctl As simonValueList = CType(d, simonValueList)
             Dim ls As ObservableCollection(Of clsWertMig) = ctl.lstMain.ItemsSource
-            ' With an empty list the index is -1; that exception lands in the Catch below and
-            ' is only logged.
-            If ctl.lstMain.ItemsSource IsNot Nothing AndAlso ls(ls.Count - 1).Wert = ctl.DkObj.LastValue Then
+            ' An empty list takes the value directly; otherwise only a value that differs
+            ' from the last entry is added.
+            If ctl.lstMain.ItemsSource IsNot Nothing AndAlso (ls.Count = 0 OrElse ls(ls.Count - 1).Wert <> ctl.DkObj.LastValue) Then
                 Dim ys As New ObservableCollection(Of clsWertMig)
-                ls.Append(New clsWertMig With {.Datum = Date.Now, .Wert = ctl.DkObj.LastValue})
+                ls.Add(New clsWertMig With {.Datum = Date.Now, .Wert = ctl.DkObj.LastValue})
             End If
         Catch ex As Exception
             Logging.LogError(ex)
@@ -150,11 +150,13 @@ Partial Class simonValueList
                 Dim curTargetDataKonfig = valueTupleForDKAndLastValueNumber.outDataKonfig
                 Dim curNumberOfLastValues = valueTupleForDKAndLastValueNumber.numberOfLastValues
 
-                ' The TryGetValue below writes its result back into DkObj through the property
-                ' setter even when the key is missing, and then DkObj becomes Nothing.
+                ' The TryGetValue below writes its result into a local; DkObj is set only
+                ' when the key is found.
                 Dim lsWerte = New ObservableCollection(Of clsWertMig)
+                Dim foundDk As clsDataKonfig = Nothing
                 ' Try to get name for DK
-                If curCache.NewDKCacheDictionary.TryGetValue(curTargetDataKonfig, DkObj) Then
+                If curCache.NewDKCacheDictionary.TryGetValue(curTargetDataKonfig, foundDk) Then
+                    DkObj = foundDk
 
                     lbDK.Content = DkObj.bez
                     ' The request runs on a thread-pool thread so the UI stays responsive;
