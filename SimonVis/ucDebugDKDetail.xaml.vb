@@ -75,8 +75,24 @@ Public Class ucDebugDKDetail
 
             ' Add Eventhandling for change the contet in the Text value
             AddHandler Me._SelectedDK.ValueChanged, AddressOf clsDataKonfig_LastValueChanged
+            AddHandler Me.Loaded, AddressOf ucDebugDKDetail_Loaded
+            AddHandler Me.Unloaded, AddressOf ucDebugDKDetail_Unloaded
         End If
 
+    End Sub
+
+    Private Sub ucDebugDKDetail_Loaded(sender As Object, e As System.Windows.RoutedEventArgs)
+        If Me._SelectedDK IsNot Nothing Then
+            RemoveHandler Me._SelectedDK.ValueChanged, AddressOf clsDataKonfig_LastValueChanged
+            AddHandler Me._SelectedDK.ValueChanged, AddressOf clsDataKonfig_LastValueChanged
+            clsDataKonfig_LastValueChanged(Me._SelectedDK, Nothing)
+        End If
+    End Sub
+
+    Private Sub ucDebugDKDetail_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs)
+        If Me._SelectedDK IsNot Nothing Then
+            RemoveHandler Me._SelectedDK.ValueChanged, AddressOf clsDataKonfig_LastValueChanged
+        End If
     End Sub
 #End Region
 
