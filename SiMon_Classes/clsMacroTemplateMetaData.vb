@@ -60,6 +60,7 @@ Public Class clsMacroTemplateMetaData
     ''' then by membership, so item order does not matter.
     ''' </summary>
     Public Overloads Function Equals(other As clsMacroTemplateMetaData) As Boolean Implements IEquatable(Of clsMacroTemplateMetaData).Equals
+        If other Is Nothing Then Return False
 
         If Not String.Equals(SName, other.SName) _
            OrElse Not String.Equals(Header, other.Header) _

@@ -78,7 +78,7 @@ Public Class clsTriggerDKMetaData
     ''' Names are compared case-insensitively, unlike the ordinal compare in the template metadata.
     ''' </summary>
     Public Overloads Function Equals(other As clsTriggerDKMetaData) As Boolean Implements IEquatable(Of clsTriggerDKMetaData).Equals
-        Return String.Equals(SName, other.SName, StringComparison.OrdinalIgnoreCase) _
+        Return other IsNot Nothing AndAlso String.Equals(SName, other.SName, StringComparison.OrdinalIgnoreCase) _
                 AndAlso String.Equals(PName, other.PName, StringComparison.OrdinalIgnoreCase) _
                 AndAlso UsesPlaceholder = other.UsesPlaceholder
     End Function
