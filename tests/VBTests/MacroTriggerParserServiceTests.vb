@@ -42,6 +42,9 @@ Public Class MacroTriggerParserServiceTests
         Assert.True(metaData.IsValidMetaData().IsT0)
         Assert.Equal(3, metaData.InputDKs.Count)
         Assert.True(metaData.Equals(metaData.DeepClone()))
+        Dim duplicated = metaData.DeepClone()
+        duplicated.InputDKs(0) = duplicated.InputDKs(1)
+        Assert.False(duplicated.Equals(metaData))
 
         metaData.InputDKs(1).SName = ""
         Dim invalid = metaData.IsValidMetaData().AsT1

@@ -44,4 +44,16 @@ Public Class UserProfileTests
         Assert.Equal(UserProfileType.REMOTE, profile.ProfileType)
         Assert.Equal(UserProfileType.Local, clsUserProfile.CreateUser("a", "b", False).ProfileType)
     End Sub
+
+    <Fact>
+    Public Sub BagsMatchEachProfileOnce()
+        Dim a = clsUserProfile.CreateUser("a", "pc1", True)
+        Dim b = clsUserProfile.CreateUser("b", "pc1", True)
+        Dim twice As New clsUserProfileBag With {.BagName = "G", .Profiles = New ObjectModel.ObservableCollection(Of clsUserProfile) From {a, a}}
+        Dim both As New clsUserProfileBag With {.BagName = "G", .Profiles = New ObjectModel.ObservableCollection(Of clsUserProfile) From {a, b}}
+        Assert.False(twice.Equals(both))
+        Assert.False(both.Equals(twice))
+        Assert.True(both.Equals(both.DeepClone()))
+        Assert.False(a.Equals(Nothing))
+    End Sub
 End Class

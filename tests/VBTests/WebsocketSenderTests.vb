@@ -23,6 +23,12 @@ Public Class WebsocketSenderTests
             viewer.Cache.NewDKCacheDictionary.Clear()
             Assert.True(viewer.Sender.RequestDKsAndWaitForAnswer(CancellationToken.None, 5))
             Assert.Equal(3, viewer.Cache.NewDKCacheDictionary.Count)
+
+            ' A request the host leaves unanswered ends by its token and says so.
+            Using cancellation As New CancellationTokenSource(300)
+                Dim unanswered = Await New clsInitRequest(viewer.Socket, MessageType.REQUESTTEMPLATE, cancellation.Token).SendAndWaitForInitRequestAsync()
+                Assert.Equal(clsInitRequestResultArgs.UnsuccessfulInitRequestReason.Cancelled, unanswered.UnsuccessfulReason)
+            End Using
         End Using
     End Function
 
@@ -75,6 +81,10 @@ Public Class WebsocketSenderTests
             ' Finished by the host's "@OnStartUp" push, not by the waiting time.
             Assert.True(watch.Elapsed < TimeSpan.FromSeconds(5))
             Assert.Equal(1, viewer.Cache.xNetDKOnStartUp.lastvalueint)
+
+            ' A reload whose end is never reported fails by its time.
+            viewer.Cache.xNetDKOnStartUp = New clsDataKonfig With {.sName = "@Unreported"}
+            Assert.False(viewer.Sender.SendReloadHostRequestAndWaitUntilFinished(CancellationToken.None, 1))
         End Using
     End Function
 
@@ -86,12 +96,14 @@ Public Class WebsocketSenderTests
         Implements IDisposable
 
         Public ReadOnly Cache As New clsCacheBase()
+        Public ReadOnly Socket As IWebsocket
         Private ReadOnly _Handler As ViewerHandler
 
         Public Sub New(servers As HostStandInServers)
             Dim login = servers.NewLogin().TryLogin("127.0.0.1", False, "alice", "pw-alice")
             Assert.True(login.WasSuccessful)
-            _Handler = New ViewerHandler(Cache, login.ResultingSocket, New StrongReferenceMessenger())
+            Socket = login.ResultingSocket
+            _Handler = New ViewerHandler(Cache, Socket, New StrongReferenceMessenger())
         End Sub
 
         Public ReadOnly Property Sender As IWebsocketSender

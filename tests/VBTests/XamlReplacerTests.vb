@@ -43,6 +43,9 @@ Public Class XamlReplacerTests
         Assert.Equal("", replacer.ReplaceVersionTags("<!-- @VIEWERVERSION <2.5.1 a @VIEWERVERSION -->", v))
         Assert.Equal("a", replacer.ReplaceVersionTags("<!-- @VIEWERVERSION <=2.5.1 a @VIEWERVERSION -->", v).Trim())
         Assert.Contains("Required: >=3.0", replacer.ReplaceVersionTags("<!-- @VIEWERVERSION 3.0! a @VIEWERVERSION -->", v))
+        ' A fallback belongs to the block right before it.
+        Assert.Equal("a<b/>d", replacer.ReplaceVersionTags("<!-- @VIEWERVERSION =2.5 a@VIEWERVERSION --><b/>" &
+                                                           "<!-- @VIEWERVERSION 3.0 c@VIEWERVERSION -->d<!-- @VIEWERVERSION ELSE -->", v))
     End Sub
 
     <Fact>
