@@ -311,7 +311,6 @@ Partial Public MustInherit Class XamlReplacer
                 Function(match As Match) As String
                     Dim matchGroups As GroupCollection = match.Groups
 
-                    Dim groupMatch = matchGroups(1).Value
                     Dim groupPlatform = matchGroups(2).Value
                     Dim groupContent = matchGroups(3).Value
 

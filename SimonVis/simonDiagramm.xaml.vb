@@ -960,8 +960,6 @@ Partial Public Class simonDiagramm
     Private Function CalculatePosition(myAxis As Axis) As Double
         Try
             Dim axisWidth As Double = myAxis.AbsoluteMaximum - myAxis.AbsoluteMinimum
-            Dim actualMax As Double = myAxis.ActualMaximum
-            Dim actualMin As Double = myAxis.ActualMinimum
 
             Dim epsilon As Double = 0.0
             If Math.Abs(myAxis.ActualMinimum - myAxis.AbsoluteMinimum) < epsilon Then Return 0
@@ -1415,7 +1413,6 @@ Partial Public Class simonDiagramm
 
     Private Sub RequestDiagramData(seriesDK As String, usedVonDate As DateTime, usedBisDate As DateTime)
         Try
-            Dim marshallConcurrentValueDates As ConcurrentQueue(Of clsValueDate) = New ConcurrentQueue(Of clsValueDate)
             Dim myCBCH As clsCallBackHandler = New clsCallBackHandler With {.Info = seriesDK & "|" & FillDataOnlyOnChange,
                                                                          .UsedVonDate = usedVonDate,
                                                                          .UsedBisDate = usedBisDate}

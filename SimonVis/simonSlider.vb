@@ -227,7 +227,6 @@ Public Class simonSlider
         _DispatcherTimer.Stop()
 
         Dim newValue As Double = _LatestSliderValue
-        Dim newTime As DateTime = DateTime.Now
 
 
         LogControl($"Sending value: {_LatestSliderValue}")

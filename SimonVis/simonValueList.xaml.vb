@@ -81,7 +81,6 @@ Partial Class simonValueList
             ' An empty list takes the value directly; otherwise only a value that differs
             ' from the last entry is added.
             If ctl.lstMain.ItemsSource IsNot Nothing AndAlso (ls.Count = 0 OrElse ls(ls.Count - 1).Wert <> ctl.DkObj.LastValue) Then
-                Dim ys As New ObservableCollection(Of clsWertMig)
                 ls.Add(New clsWertMig With {.Datum = Date.Now, .Wert = ctl.DkObj.LastValue})
             End If
         Catch ex As Exception

@@ -407,7 +407,6 @@ Public Class clsHostLogin
         Dim jDict As JObject = Newtonsoft.Json.JsonConvert.DeserializeObject(e.Text)
 
         Dim j_act = jDict.GetValue("m")
-        Dim j_call = jDict.GetValue("c_id")
 
         Dim act = j_act.ToString().ToLower()
 

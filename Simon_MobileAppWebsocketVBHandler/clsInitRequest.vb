@@ -142,7 +142,6 @@ Public Class clsInitRequest
             Dim tokenM = json.GetValue("m")
             If tokenM IsNot Nothing Then
                 Dim messageType = tokenM.ToString
-                Dim tokenCID = json.GetValue("c_id")
                 ' A reply counts as matching by its "m" name alone, compared case-insensitively
                 ' against the request description.
                 If String.Equals(messageType, _RequestString, StringComparison.OrdinalIgnoreCase) AndAlso

@@ -518,7 +518,6 @@ Public MustInherit Class clsWebsocketSenderBase
 
         Dim cbh As clsCallBackHandler
         Dim result As New List(Of clsValueDate)
-        Dim dataqueue As New ConcurrentQueue(Of clsValueDate)
 
         ' Info is checked again when the answer arrives, and a blank Info then gives an empty
         ' result.
