@@ -149,9 +149,7 @@ Public Class clsUserProfileBag
         Dim remaining = other.Profiles.ToList()
         For Each p In Me.Profiles
             ' The match uses clsUserProfile.Equals: type, host, port and login.
-            Dim idx = remaining.FindIndex(Function(x) x.Equals(p))
-            If idx < 0 Then Return False
-            remaining.RemoveAt(idx)
+            If Not remaining.Remove(p) Then Return False
         Next
 
         Return True

@@ -17,7 +17,6 @@ Public Class clsLogin
     Private _LoginWasSuccessful As Boolean
     Private _StartupSchema As String
     Private _UserXamlTag As String
-    Private _LoginSocket As IWebsocket
     Sub New(Optional socket As IWebsocket = Nothing,
             Optional timeoutInterval As Integer = 10000,
             Optional sendMessages As Boolean = False,
@@ -57,7 +56,6 @@ Public Class clsLogin
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
             AddHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
             RestartTimer()
-            _LoginSocket = socket
             _CurrentCallback = SendLoginRequest(socket, username, password)
             ' Blocks until the reply handler sets the event or the token is cancelled. An
             ' exception here is logged, and the outcome is read from the flags.
@@ -72,7 +70,7 @@ Public Class clsLogin
             RemoveHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
         End Try
 
-        Return EvaluateResults()
+        Return EvaluateResults(socket)
     End Function
 
     Public Function SendAndWaitForLoginRequest(
@@ -89,7 +87,6 @@ Public Class clsLogin
             AddHandler _TimeoutTimer.Elapsed, AddressOf TimeoutTimerElapsedHandler
             AddHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
             RestartTimer(_TimeoutTimer, _TimeoutInterval)
-            _LoginSocket = socket
             _CurrentCallback = SendLoginRequest(socket, username, password)
             _ResetEvent.Wait(_CancellationToken)
         Catch ex As Exception
@@ -100,14 +97,14 @@ Public Class clsLogin
             RemoveHandler socket.TextReceived, AddressOf WebsocketReceivedHandler
         End Try
 
-        Return EvaluateResults()
+        Return EvaluateResults(socket)
     End Function
 
     ''' <summary>
     ''' The checks run in order of precedence: cancellation over timeout, and timeout over a missing
     ''' answer. A received answer that is not a success reports reason Unknown.
     ''' </summary>
-    Private Function EvaluateResults() As clsHostLoginResultArgs
+    Private Function EvaluateResults(socket As IWebsocket) As clsHostLoginResultArgs
         If WasOperationCancelled() Then
             SendMessage("Cancelled")
             Return New _
@@ -128,7 +125,7 @@ Public Class clsLogin
                 SendMessage("Login successful")
                 ' The success result carries the socket passed to the call, not the one
                 ' given to the constructor.
-                Return New clsHostLoginResultArgs(_LoginSocket, _StartupSchema, _UserXamlTag)
+                Return New clsHostLoginResultArgs(socket, _StartupSchema, _UserXamlTag)
             Else
                 Return New _
                clsHostLoginResultArgs(UnsuccessfulHostRequestReason.CouldNotLogin,
