@@ -73,12 +73,12 @@ Public MustInherit Class clsXNSystemBase
     End Property
 
     ''' <summary>
-    ''' Creates a shallow copy of the current instance
+    ''' Creates a shallow copy of the current instance, of its own subclass
     ''' </summary>
     ''' <returns></returns>
-    Public Function Clone() As clsXNSystem
+    Public Function Clone() As clsXNSystemBase
         ' MemberwiseClone also copies the PropertyChanged delegate, so the copy notifies the same
         ' listeners as the original.
-        Return DirectCast(MyBase.MemberwiseClone(), clsXNSystem)
+        Return DirectCast(MyBase.MemberwiseClone(), clsXNSystemBase)
     End Function
 End Class

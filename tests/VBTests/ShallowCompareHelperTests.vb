@@ -17,6 +17,11 @@ Public Class ShallowCompareHelperTests
         Dim diff = Point("Pump", "kW").ShallowEquals(Point("Fan", "W")).AsT1
         Assert.Equal({"bez", "Einheit"}, diff.UnequalProperties.Select(Function(p) p.Name).OrderBy(Function(n) n))
         Assert.Equal(GetType(clsDataKonfig), diff.ItemType)
+
+        ' A history entry's copy is a history entry too, and compares unchanged.
+        Dim entry As New clsXNSystemHistory With {.BEZ = "Limit", .WERTTEXT = "5"}
+        Dim copy As Object = entry.Clone()
+        Assert.True(entry.ShallowEquals(copy).IsT0)
     End Sub
 
     <Fact>
