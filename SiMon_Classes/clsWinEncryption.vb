@@ -12,7 +12,7 @@ Public Class clsWinEncryption
             ' LocalMachine scope lets any account on this machine decrypt the result, but no other
             ' machine can. On any failure, including Nothing input, the error is logged and an
             ' empty string is returned.
-            _Encrypted = Convert.ToBase64String(ProtectedData.Protect(Text.Encoding.ASCII.GetBytes(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
+            _Encrypted = Convert.ToBase64String(ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
         Catch ex As Exception
             LogError(ex, True)
         End Try
@@ -26,9 +26,8 @@ Public Class clsWinEncryption
         Try
             ' Blank input returns an empty string without calling Unprotect.
             If String.IsNullOrWhiteSpace(input) Then Return _Decrypted
-            ' ASCII turns non-ASCII characters into '?', so such text does not come back
-            ' unchanged.
-            _Decrypted = Text.Encoding.ASCII.GetString(ProtectedData.Unprotect(Convert.FromBase64String(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
+            ' UTF-8 keeps every character; secrets stored as ASCII read the same.
+            _Decrypted = Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(input), s_additionalEntropy, DataProtectionScope.LocalMachine))
         Catch ex As Exception
             LogError(ex, True)
         End Try
