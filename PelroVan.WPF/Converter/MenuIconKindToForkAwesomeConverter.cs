@@ -12,7 +12,7 @@ public class MenuIconKindToForkAwesomeConverter : IValueConverter
     public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
     {
         // Values of other types pass through unchanged.
-        if (value is not DialogIconKind iconKind) return value;
+        if (value is not MenuIconKind iconKind) return value;
         return IconKindTranslator.ToForkAwesome(iconKind);
     }
 
