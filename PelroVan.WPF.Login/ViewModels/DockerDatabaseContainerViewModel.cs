@@ -97,23 +97,24 @@ public partial class DockerDatabaseContainerViewModel : OfflineHostParameterView
             await Task.Delay(1000);
 
             // The four setup steps run on a worker thread and pass false so the busy overlay stays
-            // up between them. The first failing step returns and skips the rest.
-            await Task.Run(async () =>
+            // up between them. The first failing step returns false and skips the rest and the
+            // local host.
+            var setupSucceeded = await Task.Run(async () =>
             {
                 var pullImageSuccess = await PullImage(false);
-                if (!pullImageSuccess) return;
+                if (!pullImageSuccess) return false;
 
                 var result = await StartDatabaseContainer(false);
-                if (!result.IsT0) return;
+                if (!result.IsT0) return false;
 
                 var healthy = await WaitForDatabaseHealthy();
-                if (!healthy) return;
+                if (!healthy) return false;
 
                 var initResult = await StartInitScript(false);
-                if (!initResult.IsT0) return;
+                return initResult.IsT0;
             });
 
-            await StartLocalHost();
+            if (setupSucceeded) await StartLocalHost();
         }
         finally
         {
