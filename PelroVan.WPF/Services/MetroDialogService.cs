@@ -442,9 +442,9 @@ namespace PelroVan.WPF.Services
                 if (_SendGenericSelectionHandlerRegistered) UnregisterGenericSelectionMessageHandler();
                 if (_SendSimpleSelectionHandlerRegistered) UnregisterSimpleSelectionMessageHandler();
                 if (_OpenDataKonfigWindowHandlerRegistered) UnregisterOpenDataKonfigWindowMessageHandler();
+                if (_SendValueSelectionHandlerRegistered) UnregisterRequestValueFromSelectionMessageHandler();
+                if (_SendValueDescriptionTupleSelectionHandlerRegistered) UnregisterRequestValueDescriptionTupleFromSelectionMessageHandler();
 
-                // Neither value-selection handler is unregistered here, so after this call both
-                // stay registered while _AllHandlerRegistered is false.
                 _AllHandlerRegistered = false;
             }
         }
