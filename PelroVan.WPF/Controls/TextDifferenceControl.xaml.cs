@@ -141,7 +141,7 @@ namespace PelroVan.WPF.Controls
         {
             if (MoveScrollBarsSimultaneously)
             {
-                RightEditor.ScrollToVerticalOffset(e.Delta);
+                RightEditor.ScrollToVerticalOffset(RightEditor.VerticalOffset - e.Delta);
             }
         }
 
@@ -149,7 +149,7 @@ namespace PelroVan.WPF.Controls
         {
             if (MoveScrollBarsSimultaneously)
             {
-                LeftEditor.ScrollToVerticalOffset(e.Delta);
+                LeftEditor.ScrollToVerticalOffset(LeftEditor.VerticalOffset - e.Delta);
             }
         }
 

@@ -120,6 +120,8 @@ namespace ICSharpCode.AvalonEdit
 
         public void ScrollToVerticalOffset(double offset) => TextArea.Box.ScrollToVerticalOffset(offset);
 
+        public double VerticalOffset => TextArea.Box.VerticalOffset;
+
         protected virtual void OnTextChanged(EventArgs e) => TextChanged?.Invoke(this, e);
 
         private void OnDocumentTextChanged(object sender, EventArgs e) => OnTextChanged(e);
