@@ -321,9 +321,9 @@ namespace PelroVan.WPF.ViewModels
                 }
             }
 
-            // _nix and unhandled types keep NaN and return a default DataPoint instead of a
-            // real value.
-            if(double.IsNaN(value)) return default;
+            // _nix and unhandled types keep NaN and return an undefined DataPoint, which the
+            // series skips, instead of a real value.
+            if(double.IsNaN(value)) return DataPoint.Undefined;
 
             var updatedTime = dk.get_beforelastvalueupdate(true, 1);
             // The time is turned into the axis double of DateTimeAxis, so points line up with the
@@ -372,7 +372,7 @@ namespace PelroVan.WPF.ViewModels
                 }
             }
 
-            if(double.IsNaN(value)) return default;
+            if(double.IsNaN(value)) return DataPoint.Undefined;
 
             var updatedTime = dk.get_lastvalueupdate(true, 1);
             var updatedTimeInOAD = DateTimeAxis.ToDouble(updatedTime);
