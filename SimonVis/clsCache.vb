@@ -255,30 +255,29 @@ Public Class clsCache
     ''' <param name="timestamp"></param>
     ''' <remarks></remarks>
     Public Overrides Sub AddHostLogMessage(logMessage As String, Optional timestamp As DateTime? = Nothing)
-        ' The count is read before the dispatched call, so every writer of HostLogs has to go
-        ' through _HostLogLock. Otherwise the computed remove count could be stale and RemoveAt(0)
-        ' could run on too few entries.
-        SyncLock _HostLogLock
+        ' The count is read inside the dispatched call and under _HostLogLock, so the computed
+        ' remove count cannot be stale. The lock is taken on the dispatcher's thread, never held
+        ' while waiting for it.
+        DispatcherService.Invoke(Sub()
+                                     SyncLock _HostLogLock
 
-            Dim msg = New clsHostLogMessage(logMessage, timestamp, "")
-            Dim currentCount = HostLogs.Count
-            Dim limitReached As Boolean = (HostLogLimit > 0) AndAlso (currentCount >= HostLogLimit)
-            ' Trims the log back to HostLogLimit after the add. With limit 1000 and 1000 entries,
-            ' remove = 1000 + 1 - 1000 = 1, so 1000 remain. If the limit was lowered to 1000 while
-            ' 1005 entries exist, remove = 6, which again leaves 1000. A limit of 0 or less
-            ' disables the cap, and remove stays 0.
-            Dim remove As Integer = If(limitReached, currentCount + 1 - HostLogLimit, 0)
+                                         Dim msg = New clsHostLogMessage(logMessage, timestamp, "")
+                                         Dim currentCount = HostLogs.Count
+                                         Dim limitReached As Boolean = (HostLogLimit > 0) AndAlso (currentCount >= HostLogLimit)
+                                         ' Trims the log back to HostLogLimit after the add. With limit 1000 and 1000 entries,
+                                         ' remove = 1000 + 1 - 1000 = 1, so 1000 remain. If the limit was lowered to 1000 while
+                                         ' 1005 entries exist, remove = 6, which again leaves 1000. A limit of 0 or less
+                                         ' disables the cap, and remove stays 0.
+                                         Dim remove As Integer = If(limitReached, currentCount + 1 - HostLogLimit, 0)
 
-            ' Runs the add and the trim in a single dispatched call. Removal goes from index 0, so
-            ' the earliest entries go first. Because remove never exceeds currentCount, the
-            ' message just added always survives the trim.
-            DispatcherService.Invoke(Sub()
+                                         ' Removal goes from index 0, so the earliest entries go first. Because remove never
+                                         ' exceeds currentCount, the message just added always survives the trim.
                                          HostLogs.Add(msg)
                                          For index As Integer = 0 To remove - 1
                                              HostLogs.RemoveAt(0)
                                          Next
-                                     End Sub)
-        End SyncLock
+                                     End SyncLock
+                                 End Sub)
     End Sub
 
     ''' <summary>
@@ -286,13 +285,13 @@ Public Class clsCache
     ''' </summary>
     ''' <remarks></remarks>
     Public Overrides Sub ClearHostLogMessages()
-        ' Uses the same lock as AddHostLogMessage, so a clear cannot fall between an add's count
-        ' read and its trim.
-        SyncLock _HostLogLock
-            DispatcherService.Invoke(Sub()
+        ' Uses the same lock as AddHostLogMessage, on the dispatcher's thread, so a clear cannot
+        ' fall between an add's count read and its trim.
+        DispatcherService.Invoke(Sub()
+                                     SyncLock _HostLogLock
                                          HostLogs.Clear()
-                                     End Sub)
-        End SyncLock
+                                     End SyncLock
+                                 End Sub)
     End Sub
 
     ''' <summary>
