@@ -164,7 +164,9 @@ Partial Public Class simonDiagramm
             ' seconds.
             If RefreshTimer <> "0" And RefreshTimer <> "" Then
                 Init_DTimer()
-                IsTimerSet = True
+                ' A refresh value that does not give a positive interval sets no timer, which would
+                ' otherwise tick without pause.
+                IsTimerSet = RefreshDTimer.Interval > TimeSpan.Zero
                 IsTimerActive = True
                 RefreshActive_Grid.Visibility = Visibility.Visible
                 RefreshInactive_Grid.Visibility = Visibility.Collapsed
@@ -222,7 +224,7 @@ Partial Public Class simonDiagramm
 
             If ChartType = "Bar" Then
                 ' Same 120 px per label rule as GdMain_SizeChanged.
-                barChartLabelAmount = Math.Floor(MyModel.Width / 120)
+                barChartLabelAmount = Math.Max(1, Math.Floor(MyModel.Width / 120))
                 CalculateMajorStep()
             End If
 
@@ -233,6 +235,24 @@ Partial Public Class simonDiagramm
         ' Placed outside the Try, so the timer still starts when setup fails after IsTimerSet
         ' was set.
         If IsTimerSet Then RefreshDTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Releases the live value and refresh handlers, so an unloaded control is not kept alive or
+    ''' fed; Loaded adds them again and restarts the timer.
+    ''' </summary>
+    Private Sub UserControl_Unloaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        Try
+            If MyBase.IsPreviewView Then Exit Sub
+            RefreshDTimer.Stop()
+            RemoveHandler Me.RefreshDTimer.Tick, AddressOf RefreshDTimer_Tick
+            For Each series As OxyPlot.Series.Series In MyModel.Series
+                Dim myDk As clsDataKonfig = Nothing
+                If CacheInstance.NewDKCacheDictionary.TryGetValue(series.Tag.ToString, myDk) Then RemoveHandler myDk.ValueChanged, AddressOf DKPropertyChangedHandler
+            Next
+        Catch ex As Exception
+            Logging.LogError(ex)
+        End Try
     End Sub
 
     Private Sub SetZoombarLeftMargin()
@@ -474,7 +494,9 @@ Partial Public Class simonDiagramm
             Dim seriesItemSource As ConcurrentQueue(Of OxyPlot.DataPoint) = GetSeriesItemSource(myDk.sName)
             If seriesItemSource Is Nothing Then Exit Sub
 
-            Dim lastDPBeforeAdding As OxyPlot.DataPoint = seriesItemSource.Last
+            ' An empty series (an empty answer) has no last point; the default one lies before any
+            ' new point.
+            Dim lastDPBeforeAdding As OxyPlot.DataPoint = seriesItemSource.LastOrDefault
             Dim lastDPValue As Double = myDk.lastvaluenumeric
             Dim lastDPDate As Double = DateTimeAxis.ToDouble(myDk.lastvalueupdate)
             Dim newDP As New OxyPlot.DataPoint(lastDPDate, lastDPValue)
@@ -482,6 +504,7 @@ Partial Public Class simonDiagramm
             seriesItemSource.Enqueue(newDP)
             If lastDPBeforeAdding.X > newDP.X Then
                 seriesItemSource = New ConcurrentQueue(Of OxyPlot.DataPoint)(seriesItemSource.OrderBy(Function(item) item.X))
+                CType(MyModel.Series.First(Function(series) series.Tag.ToString.Equals(myDk.sName)), OxyPlot.Series.LineSeries).ItemsSource = seriesItemSource
             End If
             Dim currAxis As Axis = MyModel.Axes.FirstOrDefault(Function(axis) axis.Position = AxisPosition.Bottom)
             ' Zoom state is measured before AbsoluteMaximum is raised. Afterwards
@@ -1907,7 +1930,7 @@ New PropertyChangedCallback(AddressOf RefreshTimerChanged)))
     ''' "1" enables filling; any other value leaves it off.
     ''' </summary>
     Public Shared ReadOnly FillDataOnlyOnChangeProperty As DependencyProperty =
-        DependencyProperty.Register("fillDataOnlyOnChange", GetType(String), GetType(simonDiagramm),
+        DependencyProperty.Register("FillDataOnlyOnChange", GetType(String), GetType(simonDiagramm),
         New FrameworkPropertyMetadata("",
         FrameworkPropertyMetadataOptions.AffectsRender,
         New PropertyChangedCallback(AddressOf FillDataOnlyOnChangeChanged)))
@@ -2345,9 +2368,9 @@ New PropertyChangedCallback(AddressOf StaticYAxis_MaxChanged)))
 
     Public Sub GdMain_SizeChanged(ByVal sender As System.Object, ByVal e As System.Windows.SizeChangedEventArgs)
         If e.WidthChanged Then
-            ' One label per 120 px of plot width, so 600 px gives 5. MyModel.Width is the
-            ' width of the last render.
-            barChartLabelAmount = Math.Floor(MyModel.Width / 120)
+            ' One label per 120 px of plot width, so 600 px gives 5, and at least one. MyModel.Width
+            ' is the width of the last render.
+            barChartLabelAmount = Math.Max(1, Math.Floor(MyModel.Width / 120))
             CalculateMajorStep()
             MyModel.InvalidatePlot(updateData:=False)
         End If
