@@ -104,15 +104,16 @@ Public Class simonTimeout
             Logging.LogError(ex)
         End Try
 
-        'Close the timers
-        _PeriodicResetTimer.Stop()
-        _PeriodicResetTimer.Close()
-        _PeriodicResetTimer.Dispose()
+        'Close the timers; a load whose setup stopped at a duration of zero or less made no
+        ' periodic or dispatch timer.
+        _PeriodicResetTimer?.Stop()
+        _PeriodicResetTimer?.Close()
+        _PeriodicResetTimer?.Dispose()
         _IdleResetTimer.Stop()
         _IdleResetTimer.Close()
         _IdleResetTimer.Dispose()
-        _DispatchTimer.Stop()
-        _DispatchTimer.IsEnabled = False
+        _DispatchTimer?.Stop()
+        If _DispatchTimer IsNot Nothing Then _DispatchTimer.IsEnabled = False
         ' Setting this to Nothing is what the guard in ResetAndStartIdleTimer checks for.
         _DispatchTimer = Nothing
 
@@ -323,7 +324,7 @@ Public Class simonTimeout
     End Property
 
     Public Shared ReadOnly StartIdleResetImmediatelyProperty As System.Windows.DependencyProperty =
-        System.Windows.DependencyProperty.Register("m_StartIdleResetImmediately", GetType(Integer),
+        System.Windows.DependencyProperty.Register("StartIdleResetImmediately", GetType(Integer),
         GetType(simonTimeout), New FrameworkPropertyMetadata(0, FrameworkPropertyMetadataOptions.AffectsRender,
         New PropertyChangedCallback(AddressOf StartIdleResetImmediatelyChanged)))
 
