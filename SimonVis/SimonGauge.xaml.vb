@@ -149,7 +149,8 @@ Public Class SimonGauge
     End Sub
 
     ''' <summary>
-    ''' Clamps currentValue into [minValue, maxValue] and scales it linearly onto 0..241.
+    ''' Clamps currentValue into [minValue, maxValue] and scales it linearly onto 0..240, the
+    ''' positions of the arc and its slider.
     ''' </summary>
     Private Shared Function DisplayValueToAngle(ByVal currentValue As Double, ByVal minValue As Double, ByVal maxValue As Double) As Nullable(Of Double)
 
@@ -178,9 +179,9 @@ Public Class SimonGauge
             ' Gesamtbreite berechnen
             Dim rangeWidth = maxValue - minValue
 
-            ' Example with min 0 and max 100: 25 gives 60.25, 150 clamps to 100 and gives 241, -5
+            ' Example with min 0 and max 100: 25 gives 60, 150 clamps to 100 and gives 240, -5
             ' clamps to 0 and gives 0.
-            retVal = ((currentValue - minValue) / (rangeWidth)) * 241
+            retVal = ((currentValue - minValue) / (rangeWidth)) * 240
 
         Catch ex As Exception
             Logging.LogError(ex)
@@ -204,7 +205,7 @@ Public Class SimonGauge
 
             ' Gesamtbreite berechnen       
             Dim maxAngleWidth As Double = maxVal - minVal ' Gesamtbreite des Bereichs
-            retVal = (((currVal - minVal) / (maxAngleWidth))) * 241 - 120
+            retVal = (((currVal - minVal) / (maxAngleWidth))) * 240 - 120
 
         Catch ex As Exception
             Logging.LogError(ex)
