@@ -599,20 +599,23 @@ Public Class simonRangeSlider
         If sCache Is Nothing Then Exit Sub
         _WebsocketSender = sCache.WebsocketSender
 
-        ' Unlike the MinValue and MaxValue callbacks, which skip text that does not parse,
-        ' CDbl reads the text with the current culture and raises on text it cannot convert.
-        Minimum = CDbl(MinValue)
-        Maximum = CDbl(MaxValue)
+        ' Read with the viewer culture, as the MinValue and MaxValue callbacks do; text that does
+        ' not parse keeps the current bounds.
+        Dim minDouble, maxDouble As Double
+        If Not TryParseDoubleForViewerCulture(MinValue, minDouble) Then minDouble = Minimum
+        If Not TryParseDoubleForViewerCulture(MaxValue, maxDouble) Then maxDouble = Maximum
+        Minimum = minDouble
+        Maximum = maxDouble
 
         ' Minimum and Maximum always keep the logical range used for clamping. Only the
         ' display bounds swap when reversed: Min 0 and Max 100 reversed gives DisplayMinimum
         ' 100 and DisplayMaximum 0.
         If IsDirectionReversed Then
-            DisplayMinimum = CDbl(MaxValue)
-            DisplayMaximum = CDbl(MinValue)
+            DisplayMinimum = maxDouble
+            DisplayMaximum = minDouble
         Else
-            DisplayMinimum = CDbl(MinValue)
-            DisplayMaximum = CDbl(MaxValue)
+            DisplayMinimum = minDouble
+            DisplayMaximum = maxDouble
         End If
 
         Dim targetDKsStart = ParseDataKonfigs(TargetDataKonfigsStart)
