@@ -146,13 +146,13 @@ Partial Public Class simonValueBar
                 OuterGrid.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(relativeActiveBarValue, GridUnitType.Star)})
                 Grid.SetColumn(InnerGrid, 1)
 
-            Case SiMon_Classes.Orientation.TopToBottom
-                ' Rows: inactive above, active below.
+            Case SiMon_Classes.Orientation.BottomToTop
+                ' Rows: inactive above, active below, so the bar fills from the bottom.
                 OuterGrid.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(relativeInactiveBarValue, GridUnitType.Star)})
                 OuterGrid.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(relativeActiveBarValue, GridUnitType.Star)})
                 Grid.SetRow(InnerGrid, 1)
 
-            Case SiMon_Classes.Orientation.BottomToTop
+            Case SiMon_Classes.Orientation.TopToBottom
                 OuterGrid.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(relativeActiveBarValue, GridUnitType.Star)})
                 OuterGrid.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(relativeInactiveBarValue, GridUnitType.Star)})
                 Grid.SetRow(InnerGrid, 0)
