@@ -224,7 +224,7 @@ Partial Public Class simonDiagramm
 
             If ChartType = "Bar" Then
                 ' Same 120 px per label rule as GdMain_SizeChanged.
-                barChartLabelAmount = Math.Max(1, Math.Floor(MyModel.Width / 120))
+                barChartLabelAmount = Math.Floor(MyModel.Width / 120)
                 CalculateMajorStep()
             End If
 
@@ -1619,9 +1619,10 @@ Partial Public Class simonDiagramm
             If GetCurrentXAxis.GetType IsNot GetType(CategoryAxis) Then Exit Sub
             Dim currAxis As CategoryAxis = GetCurrentXAxis()
             ' Counts the visible categories, rounded outward. Example: visible -0.5..23.5
-            ' gives 24 - (-1) = 25, and with 5 labels the step is 5.
+            ' gives 24 - (-1) = 25, and with 5 labels the step is 5. A chart narrower than 120 px,
+            ' or not yet rendered, still gets one label.
             Dim visibleCatCount As Double = Math.Ceiling(currAxis.ActualMaximum) - Math.Floor(currAxis.ActualMinimum)
-            Dim calculatedMajorStep As Double = visibleCatCount / barChartLabelAmount
+            Dim calculatedMajorStep As Double = visibleCatCount / Math.Max(1, barChartLabelAmount)
 
             ' Each category is labelled at most once; narrow windows keep a step of 1.
             If calculatedMajorStep < 1 Then calculatedMajorStep = 1
@@ -2368,9 +2369,9 @@ New PropertyChangedCallback(AddressOf StaticYAxis_MaxChanged)))
 
     Public Sub GdMain_SizeChanged(ByVal sender As System.Object, ByVal e As System.Windows.SizeChangedEventArgs)
         If e.WidthChanged Then
-            ' One label per 120 px of plot width, so 600 px gives 5, and at least one. MyModel.Width
-            ' is the width of the last render.
-            barChartLabelAmount = Math.Max(1, Math.Floor(MyModel.Width / 120))
+            ' One label per 120 px of plot width, so 600 px gives 5. MyModel.Width is the
+            ' width of the last render.
+            barChartLabelAmount = Math.Floor(MyModel.Width / 120)
             CalculateMajorStep()
             MyModel.InvalidatePlot(updateData:=False)
         End If
