@@ -112,8 +112,10 @@ Public Class simonTimeout
         _IdleResetTimer.Stop()
         _IdleResetTimer.Close()
         _IdleResetTimer.Dispose()
-        _DispatchTimer?.Stop()
-        If _DispatchTimer IsNot Nothing Then _DispatchTimer.IsEnabled = False
+        If _DispatchTimer IsNot Nothing Then
+            _DispatchTimer.Stop()
+            _DispatchTimer.IsEnabled = False
+        End If
         ' Setting this to Nothing is what the guard in ResetAndStartIdleTimer checks for.
         _DispatchTimer = Nothing
 
